@@ -1,0 +1,30 @@
+Imports System.IO
+Imports System.Management
+Imports System.ServiceProcess
+
+Partial Public Class Service
+    Inherits ServiceBase
+
+    Private Sub OnWmiEventArrived(e As Object, f As EventArrivedEventArgs)
+        ' Events that arrive before setup completes are dropped, not queued for later.
+        If GlobalVariables.SetupCompleted Then
+            'Config file new was created
+            GlobalVariables.LogApp.Write(Logger.TipoMensaje.Informacion, Texts.StartLoadingNewConfigFiles, GlobalVariables.LogDebug)
+            Dim ev As ManagementBaseObject = DirectCast(f.NewEvent(Texts.Target), ManagementBaseObject)
+            Try
+                ' Cast or scan failures are logged and swallowed here, so the end message below is
+                ' still written.
+                ScanFiles(CStr(ev("Name")), CInt(ev("Drive")), CStr(ev("Path")))
+            Catch ex As Exception
+                GlobalVariables.LogApp.Write(Logger.TipoMensaje.Informacion, Texts.LoadConfigFilesError & LogUtils.GetExceptionData(ex), {Texts.StoppingServices}, GlobalVariables.LogDebug)
+            Finally
+                ' Disposed whether or not the scan succeeded.
+                If ev IsNot Nothing Then ev.Dispose()
+            End Try
+            GlobalVariables.LogApp.Write(Logger.TipoMensaje.Informacion, Texts.LoadedConfigFiles, GlobalVariables.LogDebug)
+        End If
+    End Sub
+    Private Shared Sub OnWatcherError(e As Object, f As ErrorEventArgs)
+        If GlobalVariables.LogDebug Then GlobalVariables.LogApp.Write(Texts.Desconocido, Texts.WatcherError & LogUtils.GetExceptionData(f.GetException), Nothing)
+    End Sub
+End Class
