@@ -10,6 +10,15 @@ Public Class Logger
         TEXT
         ALERT
         [ERROR]
+        ' Names other parts of the program use for the levels above.
+        Informacion = INFO
+        MensajeInfo = INFO
+        TechInfo = DEBUG
+        Advertencia = ALERT
+        Aviso = ALERT
+        Warning = ALERT
+        Critico = [ERROR]
+        MensajeError = [ERROR]
     End Enum
 
     Public Enum TipoLog
@@ -212,7 +221,7 @@ Public Class Logger
                 statusMsg = String.Concat(statusMsg, rm.GetString("IncluyeParams"), Join(Data.ToArray(), ","), rm.GetString("FinLlaves"))
             End If
 
-            Dim fileTrazas As Boolean = ToFile(PathFile, statusMsg, True)
+            Dim fileTrazas As Boolean = WriteFileandClose(PathFile, statusMsg & vbCrLf, True)
             If Not IsNothing(Data) Then
                 Data.Clear()
             End If
@@ -235,7 +244,7 @@ Public Class Logger
                 statusMsg = String.Concat(statusMsg, rm.GetString("IncluyeParams"), Join(Data.ToArray(), ","), rm.GetString("FinLlaves"))
             End If
 
-            ToFile(PathFile, statusMsg, True)
+            WriteFileandClose(PathFile, statusMsg & vbCrLf, True)
             If Not IsNothing(Data) Then
                 Data.Clear()
             End If

@@ -199,7 +199,7 @@ Partial Public Class SystemOS
                 ' Errors are logged only for a defaulted pid or when debug logging is on.
                 ' Otherwise they are swallowed and False is returned.
                 If AndExe OrElse GlobalVariables.LogDebug Then
-                    Debugger(GlobalVariables.LogApp, "SYSTEM PROCCESS -> ", String.Concat("pid:", CStr(pid), "Error" & vbCrLf, ex.Message), Nothing)
+                    Logger.Debug(GlobalVariables.LogApp, "SYSTEM PROCCESS -> ", String.Concat("pid:", CStr(pid), "Error" & vbCrLf, ex.Message), Nothing)
                 End If
             End Try
 
