@@ -16,7 +16,7 @@ Partial Public Class JSONObject
             Set(value As Object)
                 Try
                     ' Handle IList(value)
-                    If (IsList(value)) Then
+                    If (TypeOf (value) Is IList) Then
                         Select Case Type2
                             Case JSONType.ARRAY_
                                 Dim tmp As IList = value
@@ -87,7 +87,7 @@ Partial Public Class JSONObject
                                         ' The text is stored already escaped and wrapped in
                                         ' quotes, so it is written out as a JSON string
                                         ' literal.
-                                        _obj.Add(name, New JSONValue("""" & Utilities.ReplaceJSONSpecialChars(CStr(value)) & """"))
+                                        _obj.Add(name, New JSONValue("""" & JSONObject.EscapeString(CStr(value)) & """"))
 
                                     ' Boolean
                                     Case TypeOf (value) Is Boolean    ' bool gets handled within the JSONValue type

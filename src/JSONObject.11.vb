@@ -67,14 +67,14 @@ Partial Public Class JSONObject
         Public Function Item(ByVal name As String) As JSONValue
             If Not IsNothing(_rawValue) Then
                 If Type2 = JSONType.Arrayj Then
-                    If _rawValue.Item(name) Then
+                    If _rawValue.ContainsKey(name) Then
                         Return JSONObject.CreateJsonValue(_rawValue(name), name, _cachedValue)
                     End If
                 Else
                     Dim number As Integer = 0
                     If Integer.TryParse(name, number) Then
                         If CType(_rawValue, ArrayList).Count >= name Then
-                            Return JSONObject.CreateJsonValue(_rawValue, name, _cachedValue)
+                            Return JSONObject.CreateJsonValue(_rawValue(number), name, _cachedValue)
                         End If
                     ElseIf CType(_rawValue, ArrayList).Contains(name) Then
                         Return JSONObject.CreateJsonValue(_rawValue, name, _cachedValue)
@@ -156,7 +156,7 @@ Partial Public Class JSONObject
         End Function
 
         Public Function StringJSonFormat() As String
-            Return CStr(JSONObject.Prettify(CStr(Me)))
+            Return CStr(JSONObject.Prettify(StringJSonLine()))
         End Function
 
     End Class

@@ -48,5 +48,31 @@ Partial Public Class JSONObject
         list = 5
         [null] = 6
         undefined = 7
+        ' Other names the code uses for the same kinds.
+        [boolean] = [bool]
+        Booleans = [bool]
+        number = [double]
+        Numbers = [double]
+        value = [string]
+        Strings = [string]
+        anObject = collection
+        [Object] = collection
+        OBJECT_ = collection
+        Dictionary = collection
+        Arrayj = collection
+        array = list
+        ARRAY_ = list
+        Object_Array = list
+        Objectv = list
+        JSONNull = [null]
+        Nulls = [null]
+        UndefinedO = undefined
+        ' Serialize kinds that add no brackets, like the default.
+        JSON = undefined
+        AS_OBJECT = undefined
+        XML = undefined
+        ' Passed to SerializeValue as the indent depth: 0 for one line, 1 with line breaks.
+        XMLLine = 0
+        XMLFormat = 1
     End Enum
 End Class

@@ -8,7 +8,7 @@ Partial Public Class JSONObject : Implements IDisposable
     ' compared.
     Dim ty = o.GetType.GetInterface("IEnumerable")
     If ty IsNot Nothing AndAlso ty.Equals(GetType(Collections.IEnumerable)) Then
-      For Each item In o
+      For Each item As Object In o
         If TypeOf item Is ValueType OrElse TypeOf item Is String Then
           json.Add(item)
         ElseIf TypeOf item Is Collections.IEnumerable Then

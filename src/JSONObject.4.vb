@@ -10,6 +10,7 @@ Imports System.ComponentModel
 Imports System.Runtime.InteropServices
 Imports Microsoft.Win32
 Imports ElriZo.JSONObject
+Imports JSONList = System.Collections.ArrayList
 
 Partial Public Class JSONObject
     Implements IDisposable
@@ -206,7 +207,7 @@ Partial Public Class JSONObject
         If index = -1 Then
             Return _values
         Else
-            Return CheckVariable(_values.ElementAt(index).Key)
+            Return Item(_values.ElementAt(index).Key)
         End If
     End Function
 

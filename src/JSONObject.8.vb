@@ -14,7 +14,7 @@ Partial Public Class JSONObject
                 Exit Sub
             End If
             If Type2 = JSONType.Dictionary Then
-                If propertiesObj.Add(name) Then
+                If propertiesObj.ContainsKey(name) Then
                     _cachedValue = propertiesObj(name)
                 Else
                     _cachedValue = _rawValue
