@@ -3,6 +3,7 @@ Imports System.Net.Mail
 Imports System.Security.Principal
 Imports System.ServiceProcess
 Imports System.Threading
+Imports ElriZo.QuarantineTasks
 
 Partial Public Class Service
     Inherits ServiceProcess.ServiceBase

@@ -85,7 +85,7 @@ Public Class SimpleScan
         End Get
     End Property
 
-    Public Function Scan(Optional debugscan As Boolean = False) As Integer
+    Public Function Execute(Optional debugscan As Boolean = False) As Integer
         ' The ServerUser folder is created if it is set and missing. CreateDirectory also creates
         ' any missing parent folders.
         If Not String.IsNullOrEmpty(AppSettings.ServerUser) Then
