@@ -1,5 +1,5 @@
 ''' <summary>
-''' Five independent tallies that start at zero and only grow until ClearCount.
+''' Five independent tallies that start at zero and only grow until Reset.
 ''' </summary>
 Public Class LoggerStatsClam
 
@@ -13,26 +13,26 @@ Public Class LoggerStatsClam
     Private virusChecks As Double = 0
     Private totalError As Double = 0
 
-    Sub IncrementCheck()
+    Sub UnknownThreatFound()
         totalChecks += 1
     End Sub
-    Sub IncrementScan()
+    Sub RootKitFound()
         totalScan += 1
     End Sub
-    Sub IncrementNormal()
+    Sub PolicyWarningFound()
         normalChecks += 1
     End Sub
-    Sub IncrementVirus()
+    Sub SpywareFound()
         virusChecks += 1
     End Sub
-    Sub IncrementError()
+    Sub VirusFound()
         totalError += 1
     End Sub
 
     ''' <summary>
     ''' Nothing ties the totals together, so normal plus virus need not equal scans.
     ''' </summary>
-    Sub ClearCount()
+    Sub Reset()
         totalChecks = 0
         totalScan = 0
         normalChecks = 0
@@ -40,27 +40,27 @@ Public Class LoggerStatsClam
         totalError = 0
     End Sub
 
-    ReadOnly Property GetTotalChecks As Double
+    ReadOnly Property ScanStatsRead As Double
         Get
             Return totalChecks
         End Get
     End Property
-    ReadOnly Property GetTotalScan As Double
+    ReadOnly Property ScanStatsFiles As Double
         Get
             Return totalScan
         End Get
     End Property
-    ReadOnly Property GetNormalChecks As Double
+    ReadOnly Property ScanStatsScanned As Double
         Get
             Return normalChecks
         End Get
     End Property
-    ReadOnly Property GetVirusChecks As Double
+    ReadOnly Property ScanStatsVirus As Double
         Get
             Return virusChecks
         End Get
     End Property
-    ReadOnly Property GetTotalError As Double
+    ReadOnly Property ScanStatsDeleted As Double
         Get
             Return totalError
         End Get

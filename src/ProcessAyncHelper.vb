@@ -52,7 +52,7 @@ Public NotInheritable Class ProcessAyncHelper
                         AddHandler _process.ErrorDataReceived,
                             Sub(e, f)
                                 If f.Data IsNot Nothing Then
-                                    _outputBuilder.AppendLine(f.Data)
+                                    _errorBuilder.AppendLine(f.Data)
                                     RaiseEvent ErrorData(_process.Id.ToString(), f.Data, AddParam)
                                 End If
                             End Sub
@@ -64,7 +64,7 @@ Public NotInheritable Class ProcessAyncHelper
                         AddHandler _process.OutputDataReceived,
                             Sub(e, f)
                                 If f.Data IsNot Nothing Then
-                                    _errorBuilder.AppendLine(f.Data)
+                                    _outputBuilder.AppendLine(f.Data)
                                     RaiseEvent OutputData(_process.Id.ToString(), f.Data, AddParam)
                                 End If
                             End Sub

@@ -100,7 +100,7 @@ Partial Public Class Service
             startInfo.RedirectStandardInput = ResourceBlob.ReadInt32(13788) <> 0
 
             ' If anything above throws, the error is logged with its HResult and no task is added.
-            GlobalVariables.ScanTaskList.Add(RunProcessAsync(startInfo, Nothing, ResourceBlob.ReadInt32(13792), filePath))
+            GlobalVariables.ScanTaskList.Add(ProcessAyncHelper.RunProcessAsync(startInfo, Nothing, ResourceBlob.ReadInt32(13792), filePath))
 
         Catch ex As Exception
             GlobalVariables.LogApp.Log(Logger.TipoMensaje.Error, StringTable.GetString(27259) & CStr(ex.HResult) & StringTable.GetString(27290) & ex.Message, ResourceBlob.ReadInt32(13800) <> 0)

@@ -1,4 +1,5 @@
 Imports System.IO
+Imports Singletons
 
 Partial Public Class Service
     Inherits System.ServiceProcess.ServiceBase

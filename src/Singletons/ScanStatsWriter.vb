@@ -158,7 +158,7 @@ Namespace Global.Singletons
                 If newStats.Count > ResourceBlob.ReadInt32(7840) Then
                     ' Lines are joined with the same separator the file is read with, so the next
                     ' run can split them again.
-                    If Not WriteTextFile(StringTable.GetString(15318), Join(newStats.ToArray, StringTable.GetString(8907)), ResourceBlob.ReadInt32(7844) <> 0) Then
+                    If Not WriteFileandClose(StringTable.GetString(15318), Join(newStats.ToArray, StringTable.GetString(8907)), ResourceBlob.ReadInt32(7844) <> 0) Then
                         LogApp.WriteLog(Logger.TipoMensaje.Info, StringTable.GetString(15337))
                     End If
                 End If
@@ -314,7 +314,7 @@ Namespace Global.Singletons
                 End If
 
                 If newStats.Count > ResourceBlob.ReadInt32(8236) Then
-                    WriteTextFile(StringTable.GetString(15537), Join(newStats.ToArray, StringTable.GetString(8907)), ResourceBlob.ReadInt32(8240) <> 0)
+                    WriteFileandClose(StringTable.GetString(15537), Join(newStats.ToArray, StringTable.GetString(8907)), ResourceBlob.ReadInt32(8240) <> 0)
                 End If
             Catch ex As Exception
                 Dim TempString As String

@@ -1,0 +1,88 @@
+Imports System.IO
+Imports System.ServiceProcess
+
+Partial Public Class Service
+    Inherits ServiceBase
+
+    ''' <summary>
+    ''' The path-only exclusion list (isPathExcludeInNoExt), as the watch handlers call it.
+    ''' </summary>
+    Private ReadOnly FileExclusionCheck As Func(Of String, Boolean) = AddressOf isPathExcludeInNoExt
+
+    ''' <summary>
+    ''' True for a path without an extension; AddFileToScan then marks it "NoExt" for the scanner.
+    ''' </summary>
+    Private Function SearchBinary(filePath As String) As Boolean
+        Return Not Path.HasExtension(filePath)
+    End Function
+
+    ''' <summary>
+    ''' Starts the ClamAV service (the same table entry the scheduled tick resets) when it is not
+    ''' running, waiting up to the given seconds.
+    ''' </summary>
+    Private Sub ActivateFlexClamProc(timeoutSeconds As Integer)
+        If Not SystemOS.Services.IsRunning(StringTable.GetString(9412)) Then
+            SystemOS.Services.Reset(StringTable.GetString(9412), New TimeSpan(0, 0, timeoutSeconds))
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' After repeated refusals, restarts the ClamAV service, waiting up to the given seconds.
+    ''' </summary>
+    Private Sub CheckFaultScan(timeoutSeconds As Integer)
+        SystemOS.Services.Reset(StringTable.GetString(9412), New TimeSpan(0, 0, timeoutSeconds))
+    End Sub
+
+    ''' <summary>
+    ''' Writes the notice to the application log as an error, whatever the log level.
+    ''' </summary>
+    Private Sub NotifyAdministrator(message As String, data As List(Of String))
+        GlobalVariables.LogApp.Reg(Logger.TipoMensaje.ERROR, message, data, True)
+    End Sub
+
+    ''' <summary>
+    ''' Not recoverable from these sources: nothing shows which pattern or MIME types it matches.
+    ''' </summary>
+    Private Function RexSQLMatchMimeType(fileName As String) As Boolean
+        Throw New NotImplementedException()
+    End Function
+
+    ''' <summary>
+    ''' Stores the current time for the key in RecentTaskList (the indexer overwrites an older time).
+    ''' </summary>
+    Private Sub ActualizaTiempos(key As String)
+        GlobalVariables.RecentTaskList(key) = DateTime.Now
+    End Sub
+
+End Class
+
+''' <summary>
+''' Not recoverable from these sources: the update it runs and what its result means are not shown.
+''' </summary>
+Friend NotInheritable Class UpdateRunner
+    Public Shared Function Invoke() As Boolean
+        Throw New NotImplementedException()
+    End Function
+End Class
+
+''' <summary>
+''' Status of a Windows service, as a number.
+''' </summary>
+Public NotInheritable Class ClamAV
+    Public Shared Function GetStatus(serviceName As String) As Integer
+        Using controller As New ServiceController(serviceName)
+            Return CInt(controller.Status)
+        End Using
+    End Function
+End Class
+
+Namespace Global.Singletons
+    Partial Module ScanStatsWriter
+        ''' <summary>
+        ''' Drops blank lines, so a file holding only blank lines counts as empty.
+        ''' </summary>
+        Private Function PrepareStatLines(lines As List(Of String)) As List(Of String)
+            Return lines.Where(Function(line) Not String.IsNullOrWhiteSpace(line)).ToList()
+        End Function
+    End Module
+End Namespace
