@@ -13,14 +13,14 @@ Imports Singletons
 Partial Public Module Funciones
 
     Function GetSmarterMailPostOffices() As String
-        Dim cmd As String = GetSmarterMailPath()
+        Dim cmd As String = SmarterMailPath()
         ' A missing file or element throws out of this function; only a missing SmarterMail path
         ' becomes an empty result.
         Return If(String.IsNullOrWhiteSpace(cmd), String.Empty, CStr(XDocument.Load(cmd & StringTable.GetString(7932)).Element(StringTable.GetString(7993)).Element(StringTable.GetString(8010)).Value))
     End Function
 
     Function IsFilterSmarterMail() As Boolean
-        Dim cmd As String = GetSmarterMailPath()
+        Dim cmd As String = SmarterMailPath()
         ' CBool throws on any text it cannot read as a Boolean, and nothing here catches it.
         Return If(String.IsNullOrWhiteSpace(cmd), False, CBool(XDocument.Load(cmd & StringTable.GetString(7932)).Element(StringTable.GetString(7993)).Element(StringTable.GetString(8053)).Element(StringTable.GetString(8080)).Value))
     End Function
@@ -88,7 +88,7 @@ Partial Public Module Funciones
                     Return ResourceBlob.ReadInt32(1804) <> 0
                 End If
                 If checkservice Then
-                    If ServiceExists(StringTable.GetString(8828)) OrElse ServiceExists(StringTable.GetString(8845)) Then
+                    If SystemOS.Services.Exists(StringTable.GetString(8828)) OrElse SystemOS.Services.Exists(StringTable.GetString(8845)) Then
                         Return ResourceBlob.ReadInt32(1808) <> 0
                     Else
                         Return ResourceBlob.ReadInt32(1812) <> 0

@@ -9,7 +9,7 @@ Partial Public Module Funciones
         If Not IO.Directory.Exists(AppSettings.ServerUser) Then IO.Directory.CreateDirectory(AppSettings.ServerUser)
         ' --- CONFIGURACION MODIFICADA
         GlobalVariables.ClamSettingReload = True
-        Dim LogFile As String = SqlGetConfig(ConfigConstants.LogFile)
+        Dim LogFile As String = PleskExtSetting(ConfigConstants.LogFile)
         ' --- GENERAR EL FICHERO DE CONFIGURACION
         Dim CfgClam As New Text.StringBuilder
         ' CARPETA DE BASES DE DATOS
@@ -56,7 +56,7 @@ Partial Public Module Funciones
         CfgClam.AppendLine(ConfigClamConstants.AlertOLE2Macros)
         CfgClam.AppendLine(ConfigClamConstants.HeuristicAlerts)
         CfgClam.AppendLine(ConfigClamConstants.DetectPUA)
-        GuardarFichero(AppSettings.ServerHost & ConfigClamConstants.FicheroClamd, CfgClam.ToString(), False)
+        WriteFileandClose(AppSettings.ServerHost & ConfigClamConstants.FicheroClamd, CfgClam.ToString(), False)
         ' --- GENERAR EL FICHERO DE ACTUALIZACION
         CfgClam.Clear()
         ' Both files use the same database folder, so updates land where the scanner reads
@@ -68,12 +68,12 @@ Partial Public Module Funciones
         CfgClam.AppendLine(ConfigClamConstants.ConnectTimeout)
         ' The update file points back at the clamd file, so that file is written first.
         CfgClam.AppendLine(ConfigClamConstants.NotifyClamd & AppSettings.ServerHost & ConfigClamConstants.FicheroClamd)
-        GuardarFichero(AppSettings.ServerHost & ConfigClamConstants.FicheroFreshClam, CfgClam.ToString(), False)
+        WriteFileandClose(AppSettings.ServerHost & ConfigClamConstants.FicheroFreshClam, CfgClam.ToString(), False)
     End Sub
     ' --- RUTINA PARA OBTENER UN VALOR DEL CLAMD.CONF
     Public Function GetConfClam(setting As String) As String
         GetConfClam = String.Empty
-        Dim ClamdConf As String = LeerFichero(AppSettings.ServerHost & ConfigClamConstants.FicheroClamd, Nothing)
+        Dim ClamdConf As String = ReadFileandClose(AppSettings.ServerHost & ConfigClamConstants.FicheroClamd, Nothing)
         ' A missing or empty file returns an empty string, which is the same result as a setting
         ' that is not found.
         If IsEmpty(ClamdConf) Then Return GetConfClam

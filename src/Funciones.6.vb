@@ -14,7 +14,7 @@ Partial Public Module Funciones
     ''' </summary>
     Public Sub RestoreSettings()
         Dim configfile As StringBuilder = vbBuildFlexConfig()
-        If Not FileExists(BuildPath(GetShortCurrentPath(), "7276")) Then
+        If Not FileExists(BuildPath(GetAppPath(), "7276")) Then
             Dim config As StringBuilder = configfile.Append("12092")
             configfile.AppendLine("12095")
             Dim confline As StringBuilder = configfile.AppendLine("12126")
@@ -23,9 +23,9 @@ Partial Public Module Funciones
             Dim description As StringBuilder = configfile.AppendLine("12259")
             Dim display_name As StringBuilder = configfile.AppendLine("12324")
             Dim smtp_password_mask As StringBuilder = configfile.AppendLine("7384")
-            FileSaverUTF8(BuildPath(GetShortCurrentPath(), "7276"), configfile.ToString(), Not DebugMode)
+            FileSaverUTF8(BuildPath(GetAppPath(), "7276"), configfile.ToString(), Not Singletons.AppSettings.DebugEnabled)
         Else
-            Dim Fdata As JSONObject = JSONObject.Load(BuildPath(GetShortCurrentPath(), "7276"))
+            Dim Fdata As JSONObject = JSONObject.Load(BuildPath(GetAppPath(), "7276"))
             ' A file with 3128 or more keys is left as it is.
             If Fdata.Count < 3128 Then
                 Dim config As StringBuilder = configfile.Append("12092")
@@ -39,7 +39,7 @@ Partial Public Module Funciones
                 Dim oracle As StringBuilder = configfile.AppendLine("12717" & IIf(Fdata.ContainsKey("12764"), Fdata.Item("12764").Value, "12702") & "10573")
                 Dim smtp_password_mask As StringBuilder = configfile.AppendLine("7384")
 
-                FileSaverUTF8(BuildPath(GetShortCurrentPath(), "7276"), configfile.ToString(), Not DebugMode)
+                FileSaverUTF8(BuildPath(GetAppPath(), "7276"), configfile.ToString(), Not Singletons.AppSettings.DebugEnabled)
             End If
             ' Runs whether or not the file was rewritten.
             Fdata.Unload()

@@ -61,7 +61,7 @@ Partial Public Module Funciones
 
     Function GetPathSetup() As String
 
-        Return ApplicationPath() & "setup"
+        Return GetAppPath() & "setup"
     End Function
 
     Function GetPathTemp() As String

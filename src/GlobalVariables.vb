@@ -28,6 +28,7 @@ Public Class GlobalVariables
     Public Shared MailPath As String = String.Empty
     Public Shared MailPathData As String = String.Empty
     Public Shared MailTemp As String = String.Empty
+    Public Shared SurgemailRoot As String = SmarterMailPath()
     Public Shared RetryTimeoutLicense As Integer = 0
     Public Shared PleskModuleLicense As Boolean = False
     ''' <summary>
