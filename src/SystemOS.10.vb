@@ -69,7 +69,7 @@ Partial Public Class SystemOS
         End Function
 
         Public Shared Function Exists(ByVal servicename As String) As Boolean
-            If Findservice(servicename) IsNot Nothing Then
+            If GetServiceController(servicename) IsNot Nothing Then
                 Return True
             Else
                 Return False
@@ -206,12 +206,12 @@ Partial Public Class SystemOS
                 Threading.Thread.Sleep(3000)
                 serviceController.Close()
             End If
-            [Shadows].cmd("sc", " delete " & QuoteArg(servicename), "")
+            CallExeAndWaitExit("sc", " delete " & QuoteArg(servicename), "")
 
         End Sub
 
         Public Shared Sub SetAuto(ByVal servicename As String)
-            [Shadows].cmd("sc", "config " & QuoteArg(servicename) & " start= auto", "")
+            CallExeAndWaitExit("sc", "config " & QuoteArg(servicename) & " start= auto", "")
 
         End Sub
 
@@ -227,11 +227,11 @@ Partial Public Class SystemOS
                     DisplayName = servicename
                 End If
                 ' The sc tool needs the space after each "=", as in "start= auto".
-                [Shadows].cmd("sc", String.Concat(New String() {"create ", QuoteArg(servicename), " start= auto binPath= ", PathApp, " DisplayName= ", QuoteArg(DisplayName), " "}), "")
+                CallExeAndWaitExit("sc", String.Concat(New String() {"create ", QuoteArg(servicename), " start= auto binPath= ", PathApp, " DisplayName= ", QuoteArg(DisplayName), " "}), "")
                 If String.IsNullOrEmpty(Description) Then
                     Description = servicename
                 End If
-                [Shadows].cmd("sc", String.Concat(New String() {"description ", QuoteArg(servicename), " ", QuoteArg(Description), " "}), "")
+                CallExeAndWaitExit("sc", String.Concat(New String() {"description ", QuoteArg(servicename), " ", QuoteArg(Description), " "}), "")
             End If
             If serviceController IsNot Nothing Then
                 serviceController.Close()

@@ -40,9 +40,9 @@ Partial Public Class SystemOS
             Dim m_signed As Boolean = False
 
             Try
-                If File.GetExtension(fullfilepath) <> EXE Then
+                If Path.GetExtension(fullfilepath) <> EXE Then
 
-                    If File.GetExtension(fullfilepath) <> DLL Then
+                    If Path.GetExtension(fullfilepath) <> DLL Then
                         Return m_signed
                     End If
                 End If
@@ -69,9 +69,9 @@ Partial Public Class SystemOS
         Public Shared Function GetCertificateFile(ByVal fullfilepath As String, Item As String) As String
 
             Try
-                If File.GetExtension(fullfilepath) <> EXE Then
+                If Path.GetExtension(fullfilepath) <> EXE Then
 
-                    If File.GetExtension(fullfilepath) <> DLL Then
+                    If Path.GetExtension(fullfilepath) <> DLL Then
                         Return String.Empty
                     End If
                 End If
@@ -120,9 +120,9 @@ Partial Public Class SystemOS
         Public Shared Function GetCompanyInfo(ByVal filename As String) As String
             Dim m_CompanyInfo As String = String.Empty
             Try
-                If File.GetExtension(filename).ToLower <> EXE Then
+                If Path.GetExtension(filename).ToLower <> EXE Then
 
-                    If File.GetExtension(filename).ToLower <> DLL Then
+                    If Path.GetExtension(filename).ToLower <> DLL Then
                         Exit Try
                     End If
                 End If

@@ -15,7 +15,7 @@ Partial Public Class SystemOS
             Try
                 ' The file path is built on Environment.SystemDirectory. A missing file or
                 ' malformed XML is caught by the outer handler, so an empty list is returned.
-                Dim l_domains As String = File.ReadAllText(Environment.SystemDirectory & Singletons.StringConstants.GetString(53015))
+                Dim l_domains As String = IO.File.ReadAllText(Environment.SystemDirectory & Singletons.StringConstants.GetString(53015))
                 Dim doc As New XmlDocument()
                 doc.LoadXml(l_domains)
                 Dim nodeIndex As XmlNode = doc.DocumentElement

@@ -135,11 +135,11 @@ Partial Public Class SystemOS
             Try
                 ' Paths on a missing drive return False without touching the file system further.
                 If Directory.Exists(Path.GetPathRoot(StringPath)) Then
-                    If Not File.Exists(StringPath) Then
+                    If Not IO.File.Exists(StringPath) Then
                         ' File.Exists is False for directories, so only non-files get here.
                         ' GetAttributes throws for missing paths, and the handler below turns that
                         ' into False.
-                        Dim attributes As FileAttributes = File.GetAttributes(StringPath)
+                        Dim attributes As FileAttributes = IO.File.GetAttributes(StringPath)
                         If (attributes And FileAttributes.Directory) = FileAttributes.Directory Then
                             resultado = True
                         End If

@@ -24,7 +24,7 @@ Partial Public Class SystemOS
             ' and then deleted.
             Dim output As String = RunProcess("secedit", "/export /cfg " & pathCfg, Encoding.GetEncoding(850))
             Dim content As String = ReadTextFile(pathCfg, Nothing)
-            File.Delete(pathCfg)
+            IO.File.Delete(pathCfg)
 
             Dim lstLogon As Dictionary(Of String, Boolean)
 

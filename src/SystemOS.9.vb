@@ -23,7 +23,7 @@ Partial Public Class SystemOS
         Public Shared Function GetAdminAccountSID() As String
             ' The group name is looked up from its SID, so it matches the name Windows uses on
             ' this machine.
-            Dim UsersGroupName As String = GetNameSID(GetUsersGroupSID(), False)
+            Dim UsersGroupName As String = SIDToAccountName(GetUsersGroupSID(), False)
             Using rootDirectoryEntry As DirectoryEntry = New DirectoryEntry("WinNT://" & My.Computer.Name & "/" & UsersGroupName & ",Group")
                 For Each member As Object In rootDirectoryEntry.Invoke("Members")
                     Dim DirObject As New DirectoryEntry(member)
@@ -127,7 +127,7 @@ Partial Public Class SystemOS
         ''' <summary>
         ''' Returns empty when the SID is malformed or cannot be translated.
         ''' </summary>
-        Public Shared Function GetNameSID(SidString As String, Optional fullname As Boolean = False) As String
+        Public Shared Function SIDToAccountName(SidString As String, Optional fullname As Boolean = False) As String
             Dim result As String = String.Empty
             Try
                 result = New SecurityIdentifier(SidString).Translate(GetType(NTAccount)).ToString
@@ -144,7 +144,7 @@ Partial Public Class SystemOS
             Return result
         End Function
 
-        Public Shared Function GetSIDName(Username As String) As String
+        Public Shared Function AccountNameToSID(Username As String) As String
             If String.IsNullOrEmpty(Username) Then Return String.Empty
             Try
                 ' A bare name is qualified with this computer's name, so the local account is

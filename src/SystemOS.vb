@@ -60,7 +60,7 @@ Partial Public Class SystemOS
     End Function
 
     Public Shared Function isWindowsTLS13() As Boolean
-        If Windows.VersionType = Windows.Version.Server Then
+        If Windows.VersionType = Windows.TypeWindowsVersion.Server Then
             If Windows.ServerVersion >= Windows.MinVersionTLS13.Server Then Return True
             Return False
 
