@@ -35,7 +35,7 @@ Public Class HttpManager
     Private _TypeBinaryResponse As Boolean = False
     Private _ResponseBinary As MemoryStream
 
-    Private _Timeout As Integer = 0
+    Private _Timeout As Integer = 100000
     Private _ReadWriteTimeout As Integer = 0
 
     Dim disposed As Boolean
@@ -207,8 +207,7 @@ Public Class HttpManager
             Dim httpRequest As HttpWebRequest = CType(WebRequest.Create(_URL), HttpWebRequest)
             httpRequest.Pipelined = True
 
-            ' Passed through unchanged as milliseconds, including the default of 0, so set Timeout
-            ' before Send.
+            ' Passed through unchanged as milliseconds; the default is HttpWebRequest's own 100 seconds.
             httpRequest.Timeout = _Timeout
 
             ' Default credentials are replaced only when both a username and a password are set.

@@ -57,7 +57,7 @@ Partial Public Class Service
                     Me.Stop()
                 End If
                 StepExecution = "If has license, checking if need update config file"
-                Dim h As String = ReadConfigValue("", Nothing)
+                Dim h As String = PleskExtSetting("", Nothing)
                 StepExecution = GlobalVariables.LogApp.AddToLog(Logger.TipoMensaje.MensajeInfo, "" & h, detailLog)
                 If GlobalVariables.isLoadLicense = True And String.IsNullOrEmpty(h) = True Then
                     GlobalVariables.LogApp.AddToLog(Logger.TipoMensaje.MensajeInfo, "", detailLog)
@@ -67,7 +67,7 @@ Partial Public Class Service
                     If ValidatePromocionalCode(Trim(h)) Then
                         GlobalVariables.LogApp.AddToLog(Logger.TipoMensaje.MensajeInfo, "" & Now.ToString(), detailLog)
                         GlobalVariables.LogApp.AddToLog(Logger.TipoMensaje.MensajeInfo, "" & GlobalVariables.PromocionalCodeExpiredDate.ToString(), detailLog)
-                        If Now < GlobalVariables.PromocionalCodeExpiredDate Then
+                        If Now >= GlobalVariables.PromocionalCodeExpiredDate Then
                             If (GlobalVariables.PleskModuleLicense = True) And (GlobalVariables.isLoadLicense = False) Then
                                 GlobalVariables.LogApp.AddToLog(Logger.TipoMensaje.MensajeInfo, "License is valid. Code PLSKMOD", detailLog)
                             End If

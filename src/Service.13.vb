@@ -23,7 +23,7 @@ Partial Public Class Service
             End If
             GlobalVariables.LogApp.Log(Logger.TipoMensaje.Debug, "Retrieving licensse info for serial " & licstatus, GlobalVariables.LogDebug)
 
-            Dim http = New HttpManager("https://licensing.example/service/license/activate/?status=" & licstatus & "&machine=" & newserial.ToLower())
+            Dim http = New HttpManager(ParametrosSistema.Item("ServidorLicencias") & "/service/license/activate/?status=" & licstatus & "&machine=" & newserial.ToLower())
             Try
                 http.UserAgent = GlobalVariables.UserAgent
 
