@@ -42,7 +42,7 @@ Public Class EncryptData
     Private Function EncryptString(strText As String) As String
         Dim ReturnString As String = String.Empty
         Using aesAlg As Aes = System.Security.Cryptography.Aes.Create()
-            aesAlg.Key = Encoding.UTF8.GetBytes(sKey.PadRight(32).Substring(0, 32))
+            aesAlg.Key = Encoding.GetEncoding(28591).GetBytes(sKey.PadRight(32).Substring(0, 32))
             ' AES-256 key
             aesAlg.IV = New Byte(16 - 1) {}
             ' AES needs IV of length BlockSize / 8
@@ -67,7 +67,7 @@ Public Class EncryptData
                 strText = strText.PadRight(strText.Length + (4 - i), "="c)
             End If
             Using aesAlg As Aes = System.Security.Cryptography.Aes.Create()
-                aesAlg.Key = Encoding.UTF8.GetBytes(sKey.PadRight(32).Substring(0, 32))
+                aesAlg.Key = Encoding.GetEncoding(28591).GetBytes(sKey.PadRight(32).Substring(0, 32))
                 ' AES-256 key
                 aesAlg.IV = New Byte(16 - 1) {}
                 ' AES needs IV of length BlockSize / 8
