@@ -78,7 +78,7 @@ Partial Public Module Funciones
     ''' </summary>
     Function PleskExtSetting(datakey As String, Optional datavalue As String = Nothing) As String
         Try
-            Dim settingsDoc As JSONObject = New JSONObject(GlobalVariables.SurgemailRoot & "\Dbase\Global\Backend\DataMail.xml")
+            Dim settingsDoc As JSONObject = JSONObject.Load(GlobalVariables.SurgemailRoot & "\Dbase\Global\Backend\DataMail.xml")
             If IsNothing(datavalue) Then
                 Dim result As Object = String.Empty
                 ' Only the first two dotted parts are used, so "a.b.c" reads a.b.

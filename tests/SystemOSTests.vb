@@ -37,14 +37,17 @@ Public Class SystemOSTests
     <Fact>
     Public Sub ServicePathDropsQuotesArgumentsAndTheNTPrefix()
         Const name As String = "ElriZoTestService"
-        Using k As RegistryKey = MachineKey("SYSTEM\CurrentControlSet\Services\" & name)
-            k.SetValue("ImagePath", """C:\App\svc.exe"" -run")
-            Assert.Equal("C:\App\svc.exe", SystemOS.Services.GetPath(name, True))
-            k.SetValue("ImagePath", "C:\App\svc.exe -k net")
-            Assert.Equal("C:\App\svc.exe -k net", SystemOS.Services.GetPath(name, True))
-            k.SetValue("ImagePath", "\??\C:\Drivers\x.sys")
-            Assert.Equal("C:\Drivers\x.sys", SystemOS.Services.GetPath(name, True))
-        End Using
+        ' GetPath closes the key, and Mono shares one handle a key path, so each value is
+        ' written through a key opened afresh.
+        Dim imagePath = Function(value As String) As String
+                            Using k As RegistryKey = MachineKey("SYSTEM\CurrentControlSet\Services\" & name)
+                                k.SetValue("ImagePath", value)
+                            End Using
+                            Return SystemOS.Services.GetPath(name, True)
+                        End Function
+        Assert.Equal("C:\App\svc.exe", imagePath("""C:\App\svc.exe"" -run"))
+        Assert.Equal("C:\App\svc.exe -k net", imagePath("C:\App\svc.exe -k net"))
+        Assert.Equal("C:\Drivers\x.sys", imagePath("\??\C:\Drivers\x.sys"))
         Assert.Equal(String.Empty, SystemOS.Services.GetPath(name & "Missing", True))
     End Sub
 
