@@ -59,11 +59,11 @@ Partial Public Class JSONObject
     ''' </summary>
     ''' <param name="name">Name of Collection</param>
     Public Sub AddCollection(name As String)
-        ' An existing name gets a fresh empty JSONObject, whatever type of value it held before.
+        ' An existing name gets a fresh empty collection, whatever type of value it held before.
         If _values.ContainsKey(name) Then
-            _values(name) = New JSONObject
+            _values(name) = New Dictionary(Of String, Object)
         Else
-            _values.Add(name, New JSONObject)
+            _values.Add(name, New Dictionary(Of String, Object))
         End If
     End Sub
 

@@ -30,9 +30,10 @@ Public Class JSONObjectTests
         json("d") = 1.5
         json.AddList("l")
         CType(json.Items()("l"), ArrayList).Add("y")
+        json.AddCollection("c")
         ' StringJSonLine wraps this in two hidden strings, so only the body is checked.
-        Assert.Contains("""name"":""x"",""n"":5,""d"":""1.5"",""l"":[""y""]", json.StringJSonLine())
-        Assert.Equal("<JsonObject>""name"":""x""name""""n"":5""n""""d"":""1.5""d""""l""y""l""</JsonObject>", json.StringXmlLine())
+        Assert.Contains("""name"":""x"",""n"":5,""d"":""1.5"",""l"":[""y""],""c"":{}", json.StringJSonLine())
+        Assert.Equal("<JsonObject>""name"":""x""name""""n"":5""n""""d"":""1.5""d""""l""y""l""""c"":""c""</JsonObject>", json.StringXmlLine())
     End Sub
 
     <Fact>
@@ -43,7 +44,7 @@ Public Class JSONObjectTests
         json.AddCollection("c")
         json.AddList("l")
         Assert.Equal(2.0, json.Count)
-        Assert.IsType(Of JSONObject)(json.Item("c").Value)
+        Assert.Equal(0.0, json.Item("c").Count)
         Assert.Equal(0.0, json.Item("l").Count)
     End Sub
 
