@@ -57,11 +57,23 @@ Partial Public Class Service
 End Class
 
 ''' <summary>
-''' Not recoverable from these sources: the update it runs and what its result means are not shown.
+''' ClamAV's signature update (also Service._OnTimerUpdateClamAV): freshclam from the scanner's
+''' folder with the freshclam.conf ResetConfClam writes; True when it ends with code 0.
 ''' </summary>
 Friend NotInheritable Class UpdateRunner
     Public Shared Function Invoke() As Boolean
-        Throw New NotImplementedException()
+        Dim freshclam As String = Singletons.AppSettings.ServerName & "freshclam.exe"
+        Try
+            GlobalVariables.LogApp.Log(Logger.TipoMensaje.Informacion, "ClamAV update: " & freshclam, GlobalVariables.LogDebug)
+            Using update As Process = Process.Start(New ProcessStartInfo(freshclam, "--config-file=""" & Singletons.AppSettings.ServerHost & ConfigClamConstants.FicheroFreshClam & """") With {.UseShellExecute = False, .CreateNoWindow = True})
+                update.WaitForExit()
+                GlobalVariables.LogApp.Log(Logger.TipoMensaje.Informacion, "ClamAV update ended with code " & update.ExitCode, GlobalVariables.LogDebug)
+                Return update.ExitCode = 0
+            End Using
+        Catch ex As Exception
+            GlobalVariables.LogApp.Log(Logger.TipoMensaje.Error, "ClamAV update failed: " & ex.Message, True)
+            Return False
+        End Try
     End Function
 End Class
 

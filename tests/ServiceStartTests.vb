@@ -1,0 +1,40 @@
+Imports System.Reflection
+
+Public Class ServiceStartTests
+
+    ''' <summary>
+    ''' Starts the real Service as the start does (New Service(args), then OnStart), puts a task in
+    ''' its quarantine folder and waits for the monitor timer's DetectNewTask to take it; then OnStop.
+    ''' </summary>
+    <Fact>
+    Public Sub TheStartSetsTheQuarantineMonitorGoing()
+        Dim flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
+        Dim svc As New Service(New String() {})
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "start-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        Dim task As String = Path.Combine(folder, "mail1.na")
+        File.WriteAllText(task, "20240101|1|mail1")
+        Try
+            Dim text As String = LoadTaskLog.Capture(
+                Sub()
+                    GetType(Service).GetMethod("OnStart", flags).Invoke(svc, New Object() {New String() {}})
+                    GetType(Service).GetField("quarantine_folder", flags).SetValue(svc, folder)
+                    Dim deadline As Date = Date.Now.AddSeconds(12)
+                    Do While File.Exists(task) AndAlso Date.Now < deadline
+                        Threading.Thread.Sleep(100)
+                    Loop
+                    GetType(Service).GetMethod("OnStop", flags).Invoke(svc, Nothing)
+                End Sub)
+            Assert.Contains("OnStart: setup completed", text)
+            Assert.Contains("Check Recent Task Name: mail1", text)
+            Assert.Contains("OnStop: service stopped", text)
+            Assert.False(File.Exists(task))
+            Assert.True(File.Exists(Path.Combine(folder, "mail1")))
+        Finally
+            GlobalVariables.SetupCompleted = False
+            GlobalVariables.RecentTaskList.Remove(Path.Combine(folder, "mail1"))
+            svc.Dispose()
+        End Try
+    End Sub
+
+End Class
