@@ -105,8 +105,9 @@ Partial Public Class Service
         _cleanupTimer = NewTimer(14500, AddressOf OnPerformanceTimerElapsed, AddressOf CleanRecentTask, AddressOf CleanRecentNoExe)
         _retryTimer = NewTimer(5000, AddressOf DetectNewTask)
         _heartbeatTimer = NewTimer(5000, AddressOf OnFirstTimerElapsed)
-        _heartbeatTimer2 = NewTimer(3600000, AddressOf OnSecondTimerElapsed)
-        _licenseTimer = NewTimer(3600000, AddressOf OnScanTimerElapsed)
+        ' OnScanTimerElapsed stops, resets and restarts _heartbeatTimer2, so that timer is its own.
+        _heartbeatTimer2 = NewTimer(3600000, AddressOf OnScanTimerElapsed)
+        _licenseTimer = NewTimer(3600000, AddressOf OnSecondTimerElapsed)
         GlobalVariables.LogApp.Log(Logger.TipoMensaje.Informacion, "Timers started", GlobalVariables.LogDebug)
 
         GlobalVariables.SetupCompleted = True
