@@ -260,6 +260,13 @@ Friend NotInheritable Class InstanceHolder132
     End Function
 End Class
 
+''' <summary>SystemOS.File.VericateWindowsFile: a Microsoft-signed .exe is not scanned.</summary>
+Friend NotInheritable Class FileExclusionCheck
+    Public Shared Function Invoke(path As String) As Boolean
+        Return SystemOS.File.VericateWindowsFile(path)
+    End Function
+End Class
+
 ''' <summary>Directory.Exists.</summary>
 Friend NotInheritable Class InstanceHolder0082
     Public Shared Function Invoke(path As String) As Boolean
@@ -343,10 +350,10 @@ Friend NotInheritable Class MarkerType063
     End Function
 End Class
 
-''' <summary>dictionary.Add.</summary>
+''' <summary>The dictionary's indexer: the path keeps one threat name.</summary>
 Friend NotInheritable Class SharedHolder004
     Public Shared Sub Run(dictionary As Dictionary(Of String, String), key As String, value As String)
-        dictionary.Add(key, value)
+        dictionary(key) = value
     End Sub
 End Class
 

@@ -5,11 +5,6 @@ Partial Public Class Service
     Inherits ServiceBase
 
     ''' <summary>
-    ''' The path-only exclusion list (isPathExcludeInNoExt), as the watch handlers call it.
-    ''' </summary>
-    Private ReadOnly FileExclusionCheck As Func(Of String, Boolean) = AddressOf isPathExcludeInNoExt
-
-    ''' <summary>
     ''' True for a path without an extension; AddFileToScan then marks it "NoExt" for the scanner.
     ''' </summary>
     Private Function SearchBinary(filePath As String) As Boolean
@@ -91,10 +86,10 @@ End Class
 Namespace Global.Singletons
     Partial Module ScanStatsWriter
         ''' <summary>
-        ''' Drops blank lines, so a file holding only blank lines counts as empty.
+        ''' The stats file's lines as read; the loops skip the empty ones.
         ''' </summary>
         Private Function PrepareStatLines(lines As List(Of String)) As List(Of String)
-            Return lines.Where(Function(line) Not String.IsNullOrWhiteSpace(line)).ToList()
+            Return lines
         End Function
     End Module
 End Namespace
