@@ -73,7 +73,7 @@ Partial Public Class JSONObject
                 Else
                     Dim number As Integer = 0
                     If Integer.TryParse(name, number) Then
-                        If CType(_rawValue, ArrayList).Count >= name Then
+                        If CType(_rawValue, ArrayList).Count > number Then
                             Return JSONObject.CreateJsonValue(_rawValue(number), name, _cachedValue)
                         End If
                     ElseIf CType(_rawValue, ArrayList).Contains(name) Then

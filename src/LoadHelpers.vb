@@ -46,7 +46,7 @@ Public Class cStrings
     ''' The exception's type, message, inner exceptions and stack trace.
     ''' </summary>
     Public Shared Function ConstructErrorMessage(ex As Exception) As String
-        Return ex.ToString()
+        Return LogUtils.GetExceptionData(ex)
     End Function
 
 End Class
@@ -54,7 +54,7 @@ End Class
 Public Class cCommon
 
     Public Shared Function FileExists(path As String) As Boolean
-        Return IO.File.Exists(path)
+        Return Funciones.FileExists(path)
     End Function
 
     ''' <summary>

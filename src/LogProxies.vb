@@ -39,7 +39,7 @@ End Class
 ''' </summary>
 Public Class InstanceHolder1392
     Public Shared Function Run(ex As Exception) As String
-        Return ex.Message
+        Return Logger.GetMessage(ex)
     End Function
 
     Public Shared Function Execute(ex As Exception) As String

@@ -93,7 +93,7 @@ Partial Public Class Logger
     ''' Logs the whole exception (type, message and stack trace) on the application log.
     ''' </summary>
     Public Shared Sub LogError(ex As Exception)
-        GlobalVariables.LogApp.Reg(TipoMensaje.ERROR, ex.ToString())
+        GlobalVariables.LogApp.Reg(TipoMensaje.ERROR, LogUtils.GetExceptionData(ex))
     End Sub
 
 End Class

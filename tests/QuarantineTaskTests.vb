@@ -1,5 +1,3 @@
-Imports System.Reflection
-
 Public Class QuarantineTaskTests
 
     ''' <summary>
@@ -10,13 +8,7 @@ Public Class QuarantineTaskTests
         Dim svc As New Service(New String() {})
         Dim retry As New Timers.Timer(60000)
         LoadTaskLog.SetField(svc, "_retryTimer", retry)
-        Dim flags As BindingFlags = BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.Static
-        Dim field As FieldInfo = GetType(Service).GetField("quarantine_folder", flags)
-        If field IsNot Nothing Then
-            field.SetValue(svc, folder)
-        Else
-            GetType(Service).GetProperty("quarantine_folder", flags).SetValue(svc, folder)
-        End If
+        svc.quarantine_folder = folder
         Try
             Dim text As String = LoadTaskLog.Capture(Sub() svc.DetectNewTask(Nothing, Nothing))
             timerRestarted = retry.Enabled
