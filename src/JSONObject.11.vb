@@ -113,7 +113,7 @@ Partial Public Class JSONObject
         Public Function ItemExists(ByVal itemame As String) As Boolean
             If Not IsNothing(_rawValue) Then
                 If Type2 = JSONType.Arrayj Then
-                    If _rawValue.Item(itemame) Then
+                    If _rawValue.ContainsKey(itemame) Then
                         Return True
                     Else
                         Return False
@@ -121,7 +121,7 @@ Partial Public Class JSONObject
                 Else
                     Dim number As Integer = 0
                     If Integer.TryParse(itemame, number) Then
-                        If CType(_rawValue, ArrayList).Count >= itemame Then
+                        If CType(_rawValue, ArrayList).Count > number Then
                             Return True
                         Else
                             Return False
