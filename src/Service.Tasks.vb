@@ -11,12 +11,13 @@ Partial Public Class Service
     End Function
 
     ''' <summary>
-    ''' Builds the mail a task stands for: the task's text under the task's name without ".na". The
-    ''' mail is recorded in RecentTaskList, so the file watchers hold it until CleanRecentTask drops it.
+    ''' Builds the mail a task stands for: the task's text under the task's name without ".na", only
+    ''' where no file of that name exists; a mail already there is left as it is. The mail is recorded
+    ''' in RecentTaskList, so the file watchers hold it until CleanRecentTask drops it.
     ''' </summary>
     Private Sub CreateMail(taskPath As String)
         Dim mailPath As String = IO.Path.ChangeExtension(taskPath, Nothing)
-        IO.File.Copy(taskPath, mailPath, True)
+        If Not IO.File.Exists(mailPath) Then IO.File.Copy(taskPath, mailPath)
         GlobalVariables.RecentTaskList(mailPath) = DateTime.Now
     End Sub
 

@@ -44,6 +44,21 @@ Public Class QuarantineTaskTests
     End Sub
 
     <Fact>
+    Public Sub AMailBesideItsTaskIsLeftAsItIs()
+        Dim folder As String = NewFolder()
+        Dim mail As String = Path.Combine(folder, "m5.eml")
+        Dim bytes As Byte() = Text.Encoding.ASCII.GetBytes("From: alice" & vbCrLf & vbCrLf & "quarantined")
+        File.WriteAllBytes(mail, bytes)
+        File.WriteAllText(mail & ".na", "20240105|17|m5.eml")
+        Dim restarted As Boolean
+        RunTasks(folder, restarted)
+        Assert.False(File.Exists(mail & ".na"))
+        Assert.Equal(bytes, File.ReadAllBytes(mail))
+        Assert.True(GlobalVariables.RecentTaskList.ContainsKey(mail))
+        GlobalVariables.RecentTaskList.Remove(mail)
+    End Sub
+
+    <Fact>
     Public Sub AFiveFieldTaskWithAnAddressNamesItsReceiverAndSender()
         Dim folder As String = NewFolder()
         Dim task As String = Path.Combine(folder, "mail5.na")
