@@ -14,7 +14,7 @@ Partial Public Class Service
             Try
                 ' Cast or scan failures are logged and swallowed here, so the end message below is
                 ' still written.
-                ScanFiles(CStr(ev("Name")), CInt(ev("Drive")), CStr(ev("Path")))
+                ScanFiles(CStr(ev("Name")), CStr(ev("Drive")), CStr(ev("Path")))
             Catch ex As Exception
                 GlobalVariables.LogApp.Write(Logger.TipoMensaje.Informacion, Texts.LoadConfigFilesError & LogUtils.GetExceptionData(ex), {Texts.StoppingServices}, GlobalVariables.LogDebug)
             Finally

@@ -44,14 +44,7 @@ Partial Public Class Service
         Directory.CreateDirectory(quarantine_folder)
         GlobalVariables.LogApp.Log(Logger.TipoMensaje.Informacion, "Folders: ClamAV " & AppSettings.ServerName & ", quarantine " & quarantine_folder, GlobalVariables.LogDebug)
 
-        ' The settings files (their names are plain ones); a rule line is a path, then after "|"
-        ' its extensions separated by ",".
-        LoadSettingRules(_ignoredPathsByRoot, "ExcludeRules")
-        LoadSettingRules(currentRules, "IncludeRules")
-        excludedPaths.AddRange(GetSettingFile("ExcludeNoExt"))
-        _changedFiles.AddRange(GetSettingFile("ExcludeFolders"))
-        _pendingFiles.AddRange(GetSettingFile("ExcludeExtensions"))
-        _failedFiles.AddRange(GetSettingFile("IncludeExtensions"))
+        ScanFiles(Nothing, Nothing, Nothing)
         ' The include, exclude and scan logs are written when debug logging is on, as in Main.
         _includeEnabled = AppSettings.DebugEnabled OrElse GlobalVariables.LogDebug
         _excludeEnabled = _includeEnabled
@@ -144,6 +137,7 @@ Partial Public Class Service
     End Function
 
     Private Sub LoadSettingRules(rules As Dictionary(Of String, List(Of String)), filesetting As String)
+        rules.Clear()
         For Each line As String In GetSettingFile(filesetting)
             Dim parts As String() = line.Split("|"c)
             rules(parts(0)) = If(parts.Length > 1, parts(1).Split({","c}, StringSplitOptions.RemoveEmptyEntries).ToList(), New List(Of String))
@@ -191,11 +185,23 @@ Partial Public Class Service
     End Sub
 
     ''' <summary>
-    ''' A file the WMI watch reports: Name is CIM_DataFile's whole path, which the drive and path
-    ''' are parts of.
+    ''' Loads the configuration files, each list emptied first: OnStart calls it, and the WMI watch
+    ''' again for a file created in the configuration folder (Name is CIM_DataFile's whole path, which
+    ''' the drive and path are parts of).
     ''' </summary>
-    Private Sub ScanFiles(ByVal name As String, ByVal drive As Integer, ByVal path As String)
-        AddFileToScan(name)
+    Private Sub ScanFiles(ByVal name As String, ByVal drive As String, ByVal path As String)
+        ' The settings files (their names are plain ones); a rule line is a path, then after "|"
+        ' its extensions separated by ",".
+        LoadSettingRules(_ignoredPathsByRoot, "ExcludeRules")
+        LoadSettingRules(currentRules, "IncludeRules")
+        excludedPaths.Clear()
+        excludedPaths.AddRange(GetSettingFile("ExcludeNoExt"))
+        _changedFiles.Clear()
+        _changedFiles.AddRange(GetSettingFile("ExcludeFolders"))
+        _pendingFiles.Clear()
+        _pendingFiles.AddRange(GetSettingFile("ExcludeExtensions"))
+        _failedFiles.Clear()
+        _failedFiles.AddRange(GetSettingFile("IncludeExtensions"))
     End Sub
 
 End Class

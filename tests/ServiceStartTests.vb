@@ -37,4 +37,28 @@ Public Class ServiceStartTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The WMI watch's reload, ScanFiles(name, drive, path), on a Service whose lists hold entries.
+    ''' </summary>
+    <Fact>
+    Public Sub ANewConfigurationFileLoadsTheListsAgain()
+        Dim flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
+        Dim svc As New Service(New String() {})
+        Dim rules As New Dictionary(Of String, List(Of String)) From {{"C:\old", New List(Of String)}}
+        LoadTaskLog.SetField(svc, "_ignoredPathsByRoot", rules)
+        Dim lists As New List(Of List(Of String))
+        For Each name As String In {"excludedPaths", "_changedFiles", "_pendingFiles", "_failedFiles"}
+            Dim list As New List(Of String) From {"old"}
+            LoadTaskLog.SetField(svc, name, list)
+            lists.Add(list)
+        Next
+        GetType(Service).GetMethod("ScanFiles", flags, Nothing, {GetType(String), GetType(String), GetType(String)}, Nothing).Invoke(svc, {"c:\conf
+ew.cfg", "c:", "\conf"})
+        ' The setting files cannot be read here (their extension and ReadFileandClose's file mode
+        ' are hidden values), so the reload shows as lists emptied of what they held.
+        Assert.Empty(rules)
+        Assert.All(lists, Sub(list) Assert.Empty(list))
+        svc.Dispose()
+    End Sub
+
 End Class
