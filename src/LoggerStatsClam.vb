@@ -22,10 +22,10 @@ Public Class LoggerStatsClam
     Sub PolicyWarningFound()
         normalChecks += 1
     End Sub
-    Sub SpywareFound()
+    Sub VirusFound()
         virusChecks += 1
     End Sub
-    Sub VirusFound()
+    Sub SpywareFound()
         totalError += 1
     End Sub
 

@@ -36,10 +36,10 @@ Partial Public Class Service
     End Sub
 
     ''' <summary>
-    ''' Not recoverable from these sources: nothing shows which pattern or MIME types it matches.
+    ''' True when the file's MIME type, as MimeMapping gives it, matches "sql", ignoring case.
     ''' </summary>
     Private Function RexSQLMatchMimeType(fileName As String) As Boolean
-        Throw New NotImplementedException()
+        Return System.Text.RegularExpressions.Regex.IsMatch(System.Web.MimeMapping.GetMimeMapping(fileName), "sql", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
     End Function
 
     ''' <summary>

@@ -65,4 +65,22 @@ Public Class ScanTests
         Assert.True(svc.isPathExclude("/mnt/data/a.log"))
     End Sub
 
+    <Fact>
+    Public Sub APlainFileIsNoSQLMimeType()
+        ' This runtime maps no extension to a MIME type holding "sql", so only the plain case is tried.
+        Dim svc As Service = ServiceWithIgnored(New Dictionary(Of String, List(Of String)))
+        Assert.False(CBool(GetType(Service).GetMethod("RexSQLMatchMimeType", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(svc, {"/srv/a.txt"})))
+    End Sub
+
+    <Fact>
+    Public Sub VirusFoundIsReadAsTheVirusCount()
+        ' UpdateScanStats's type names are hidden values (all ""), so its first branch takes every
+        ' call and never reaches VirusFound; the counters are tried on LoggerStatsClam itself.
+        Dim stats As New LoggerStatsClam
+        stats.VirusFound()
+        stats.VirusFound()
+        Assert.Equal(2.0, stats.ScanStatsVirus)
+        Assert.Equal(0.0, stats.ScanStatsDeleted)
+    End Sub
+
 End Class
