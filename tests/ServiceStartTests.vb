@@ -52,8 +52,7 @@ Public Class ServiceStartTests
             LoadTaskLog.SetField(svc, name, list)
             lists.Add(list)
         Next
-        GetType(Service).GetMethod("ScanFiles", flags, Nothing, {GetType(String), GetType(String), GetType(String)}, Nothing).Invoke(svc, {"c:\conf
-ew.cfg", "c:", "\conf"})
+        GetType(Service).GetMethod("ScanFiles", flags, Nothing, {GetType(String), GetType(String), GetType(String)}, Nothing).Invoke(svc, {"c:\conf\new.cfg", "c:", "\conf\"})
         ' The setting files cannot be read here (their extension and ReadFileandClose's file mode
         ' are hidden values), so the reload shows as lists emptied of what they held.
         Assert.Empty(rules)
