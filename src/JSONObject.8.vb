@@ -28,7 +28,7 @@ Partial Public Class JSONObject
                     If Integer.TryParse(name, 0) Then
                         _cachedValue = propertiesObj(CInt(name))
                     Else
-                        If propertiesObj.Add(name) Then
+                        If propertiesObj.Contains(name) Then
                             ' The position comes from IndexOf on propertiesObj cast to ArrayList,
                             ' so this branch needs propertiesObj to be an ArrayList.
                             _cachedValue = propertiesObj(CType(propertiesObj, ArrayList).IndexOf(name))
@@ -72,13 +72,13 @@ Partial Public Class JSONObject
         End Property
         Public Sub AddCollection(name As String)
             If Type2 = JSONType.Dictionary Then
-                If _cachedValue.Add(name) Then
+                If _cachedValue.ContainsKey(name) Then
                     _cachedValue(name) = New Dictionary(Of String, Object)()
                 Else
                     _cachedValue.Add(name, New Dictionary(Of String, Object)())
                 End If
             Else
-                If _cachedValue.Add(name) Then
+                If _cachedValue.Contains(name) Then
                     _cachedValue(name) = New Dictionary(Of String, Object)()
                 Else
                     ' Here name is not stored; the new dictionary is only appended.
@@ -87,9 +87,9 @@ Partial Public Class JSONObject
             End If
         End Sub
         Public Sub AddList(name As String)
-            ' Members resolve at run time, and the result of Add decides which form of Add
+            ' Members resolve at run time, and the result of ContainsKey decides which form of Add
             ' follows.
-            If _cachedValue.Add(name) Then
+            If _cachedValue.ContainsKey(name) Then
                 _cachedValue(name) = New ArrayList()
             Else
                 _cachedValue.Add(name, New ArrayList())

@@ -49,6 +49,16 @@ Public Class JSONObjectTests
     End Sub
 
     <Fact>
+    Public Sub ANodeAddsAnEmptyCollectionAndList()
+        Dim json As New JSONObject("")
+        json.Parse(Sample)
+        Dim node = json.Item("a")
+        node.AddCollection("x")
+        node.AddList("y")
+        Assert.Contains("""a"":{""b"":""x"",""c"":3,""x"":{},""y"":[]}", json.StringJSonLine())
+    End Sub
+
+    <Fact>
     Public Sub IsJsonRules()
         Dim json As New JSONObject("")
         Assert.True(json.isJson("{ ""a"" : [ 1 ] }"))
