@@ -16,9 +16,8 @@ Partial Public Class SystemOS
         Public Shared Function GetPath(ByVal servicename As String, Optional ByVal withExe As Boolean = False) As String
             Try
                 Dim Path As String = String.Empty
-                ' The key is opened writable, so without administrative rights this throws and the
-                ' caller gets an empty string.
-                Dim k As Microsoft.Win32.RegistryKey = Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\" & servicename, True)
+                ' The key is only read, so no administrative rights are needed.
+                Dim k As Microsoft.Win32.RegistryKey = Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\" & servicename, False)
                 If k IsNot Nothing Then
                     Dim value As Object = k.GetValue("ImagePath")
                     Path = value
@@ -39,12 +38,9 @@ Partial Public Class SystemOS
                     k.Flush()
                     k.Close()
                     If Not String.IsNullOrEmpty(Path) AndAlso Not withExe Then
-                        ' The backslash is added only when the directory contains a dot: C:\App.v2
-                        ' becomes C:\App.v2\, but C:\Program Files\App is left as it is.
-                        If Path.Contains(".") Then
-                            If Not Path.EndsWith("\") Then
-                                Path = Path & "\"
-                            End If
+                        ' C:\Program Files\App becomes C:\Program Files\App\.
+                        If Not Path.EndsWith("\") Then
+                            Path = Path & "\"
                         End If
                     End If
                 End If

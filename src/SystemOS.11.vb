@@ -164,7 +164,7 @@ Partial Public Class SystemOS
         ''' <returns></returns>
         Private Shared Function ReadClockSpeed() As Object
 
-            Dim Frecuencia As RegistryKey = Registry.LocalMachine.OpenSubKey("HARDWARE\DESCRIPTION\System\CentralProcessor\0", True)
+            Dim Frecuencia As RegistryKey = Registry.LocalMachine.OpenSubKey("HARDWARE\DESCRIPTION\System\CentralProcessor\0", False)
             Dim Mhz As Integer = CInt(Frecuencia.GetValue("~MHz", 0))
 
             Frecuencia.Close()

@@ -76,7 +76,7 @@ Partial Public Class SystemOS
         ''' To set the maximum and minimum working set size values for a computer's physical RAM memory, use the Performance Monitor Working Set object. For more information, see Memory Object.
         ''' </remarks>
         <DllImport("kernel32.dll", SetLastError:=True, CharSet:=CharSet.Auto)> _
-        Private Shared Function SetProcessWorkingSetSize(ByVal proc As IntPtr, ByVal minimumWorkingSetSize As Int32, ByVal maximumWorkingSetSize As Int32) As Boolean
+        Private Shared Function SetProcessWorkingSetSize(ByVal proc As IntPtr, ByVal minimumWorkingSetSize As IntPtr, ByVal maximumWorkingSetSize As IntPtr) As Boolean
         End Function
         ''' <summary>
         ''' Retrieves the full name of the executable image for the specified process.
@@ -166,24 +166,24 @@ Partial Public Class SystemOS
                             Dim jobBackground As Integer = GetPidFromNameExe("FlexClam.exe")
                             Dim jobBackgroundMainManager As Integer = GetPidFromNameExe("FlexClamManager.exe")
 
-                            ' Or evaluates both sides. The trim is skipped only when pid is the
-                            ' FlexClam.exe pid and FlexClamManager.exe resolves to that same pid.
-                            ' When skipped, execution leaves the Using block and the function
-                            ' returns False.
-                            If pid <> jobBackground Or jobBackgroundMainManager <> jobBackground Then
+                            ' The trim is skipped when pid is the FlexClam.exe or the
+                            ' FlexClamManager.exe pid. When skipped, execution leaves the Using
+                            ' block and the function returns False.
+                            If pid <> jobBackground AndAlso pid <> jobBackgroundMainManager Then
 
                                 Dim NameProduct As String = Trim(GetPathFromProcess(Process.GetProcessById(pid))).ToLower
                                 Dim ExcludeProccess As String = GetFactoryString("ExcludeProcess")
 
-                                If NameProduct > ExcludeProccess.ToLower OrElse NameProduct < ExcludeProccess.ToLower _
-                            OrElse NameProduct.Contains(ExcludeProccess.ToLower) = 0 Then
+                                ' A process whose path holds the configured exclude text is not
+                                ' trimmed; with no exclude text set, every process is.
+                                If ExcludeProccess = String.Empty OrElse NameProduct.Contains(ExcludeProccess.ToLower) = 0 Then
 
                                     ' GetProcessById throws if the process has exited, and Handle
                                     ' throws if the process cannot be opened. Both land in the
                                     ' Catch and yield False. Trimmed pages stay in memory or the
                                     ' page file and fault back in when touched, so usage can rise
                                     ' again.
-                                    Dim ptrOpenThread As Boolean = SetProcessWorkingSetSize(Process.GetProcessById(pid).Handle, -1, -1)
+                                    Dim ptrOpenThread As Boolean = SetProcessWorkingSetSize(Process.GetProcessById(pid).Handle, New IntPtr(-1), New IntPtr(-1))
                                     Return ptrOpenThread
                                 Else
                                     Return 0
@@ -249,13 +249,16 @@ Partial Public Class SystemOS
             ' GetProcessesByName wants the name without extension, so ".exe" is stripped for the
             ' lookup but kept for the module match.
             For Each proc As Process In Process.GetProcessesByName(Path.GetFileNameWithoutExtension(name))
-                ' MainModule throws for processes this one cannot inspect, and the exception is
-                ' not caught here. The match is a case-insensitive substring test on the module
-                ' name, and the first match wins.
-                If InStr(1, proc.MainModule.ModuleName.ToLower, name.ToLower) > 0 Then
-                    pid = proc.Id
-                    Exit For
-                End If
+                ' MainModule throws for processes this one cannot inspect (another user's or a
+                ' system process); those are skipped. The match is a case-insensitive substring
+                ' test on the module name, and the first match wins.
+                Try
+                    If InStr(1, proc.MainModule.ModuleName.ToLower, name.ToLower) > 0 Then
+                        pid = proc.Id
+                        Exit For
+                    End If
+                Catch ex As Exception
+                End Try
             Next
             Return pid
         End Function

@@ -15,18 +15,22 @@ Partial Public Class SystemOS
                 pExe.StartInfo.FileName = pathExe
                 pExe.StartInfo.Arguments = arguments
                 pExe.Start()
+                ' Both streams are read while the program runs, so a full pipe cannot stop it.
+                Dim errorText = pExe.StandardError.ReadToEndAsync()
+                Dim outputText = pExe.StandardOutput.ReadToEndAsync()
 
                 ' An empty string equals Nothing here, so the default waits with no limit;
                 ' otherwise the text is converted to milliseconds, and a non-numeric value throws
-                ' into the Catch below.
+                ' into the Catch below. A program still running at the limit is ended, so its
+                ' streams close and the text written so far comes back.
                 If WaitForExit = Nothing Then
                     pExe.WaitForExit()
-                Else
-                    pExe.WaitForExit(WaitForExit)
+                ElseIf Not pExe.WaitForExit(WaitForExit) Then
+                    pExe.Kill()
                 End If
 
                 ' Error text comes first, then standard output, joined and trimmed.
-                Return Trim(pExe.StandardError.ReadToEnd() & pExe.StandardOutput.ReadToEnd())
+                Return Trim(errorText.Result & outputText.Result)
             End Using
         Catch ex As Exception
             ' Failures come back as text in the return value instead of an exception.

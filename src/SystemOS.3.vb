@@ -92,7 +92,8 @@ Partial Public Class SystemOS
 
             Dim swStKey As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\RunServices", False)
             Dim ssr As String
-            For Each ssr In swStKey.GetSubKeyNames
+            ' Current systems have no RunServices key; then only the Run keys above count.
+            For Each ssr In If(swStKey Is Nothing, New String() {}, swStKey.GetSubKeyNames)
                 Dim swSubKey As RegistryKey = swStKey.OpenSubKey(ssr)
                 Dim kkk As Object = swSubKey.GetValue(Singletons.StringConstants.GetString(17613), Nothing)
                 If Not kkk Is Nothing Then
@@ -148,7 +149,7 @@ Partial Public Class SystemOS
                     End If
                 End If
             Next
-            swStKey.Close()
+            If swStKey IsNot Nothing Then swStKey.Close()
             If swRegKey IsNot Nothing Then
                 swRegKey.Dispose()
             End If

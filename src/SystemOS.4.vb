@@ -20,10 +20,10 @@ Partial Public Class SystemOS
                 End If
 
                 ' The v4 key above only decides whether to go on. Release is read from the
-                ' v4.5 key, or the v4.5.1 key if v4.5 is absent.
-                key = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\NET Framework Setup\NDP\v4.5\", False)
+                ' v4 Full key, where .NET 4.5 and later write it, or the v4 Client key.
+                key = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\NET Framework Setup\NDP\v4\Full\", False)
                 If (key Is Nothing) Then
-                    key = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\NET Framework Setup\NDP\v4.5.1\", False)
+                    key = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\NET Framework Setup\NDP\v4\Client\", False)
                 End If
                 If (key Is Nothing) Then
                     Return False
@@ -56,9 +56,9 @@ Partial Public Class SystemOS
                     Return String.Empty
                 End If
 
-                key = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\NET Framework Setup\NDP\v4.5\", False)
+                key = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\NET Framework Setup\NDP\v4\Full\", False)
                 If (key Is Nothing) Then
-                    key = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\NET Framework Setup\NDP\v4.5.1\", False)
+                    key = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\NET Framework Setup\NDP\v4\Client\", False)
                 End If
                 If (key Is Nothing) Then
                     Return String.Empty
@@ -144,10 +144,11 @@ Partial Public Class SystemOS
 
         Private Shared Function GetServerVersion() As TypeWindowsServerVersion
             Dim key = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Windows NT\CurrentVersion")
-            ' The CurrentVersion key must exist, or this throws. Missing number values convert
-            ' to 0, which ends as Unknown.
-            Dim major As Integer = CInt(key.GetValue("CurrentMajorVersionNumber"))
-            Dim minor As Integer = CInt(key.GetValue("CurrentMinorVersionNumber"))
+            ' The CurrentVersion key must exist, or this throws. Windows before 10 has no number
+            ' values, only the CurrentVersion text ("6.1"); without that too, 0 ends as Unknown.
+            Dim version() As String = Split(CStr(key.GetValue("CurrentVersion", "0.0")), ".")
+            Dim major As Integer = CInt(key.GetValue("CurrentMajorVersionNumber", version(0)))
+            Dim minor As Integer = CInt(key.GetValue("CurrentMinorVersionNumber", version(1)))
             Dim build As Long = CLng((key.GetValue("CurrentBuildNumber")))
             key.Dispose()
             Select Case major
@@ -170,9 +171,14 @@ Partial Public Class SystemOS
                         Return TypeWindowsServerVersion.Windows2012R2
                     End If
                 Case 10
-                    ' Major 10 is split by build: 17763 and above is Windows2019, 14393 to
-                    ' 17762 is Windows2016, and lower builds fall through to Unknown.
-                    If (build >= 17763) Then
+                    ' Major 10 is split by build: 26100 and above is Windows2025, 20348 is
+                    ' Windows2022, 17763 is Windows2019, 14393 to 17762 is Windows2016, and lower
+                    ' builds fall through to Unknown.
+                    If (build >= 26100) Then
+                        Return TypeWindowsServerVersion.Windows2025
+                    ElseIf (build >= 20348) Then
+                        Return TypeWindowsServerVersion.Windows2022
+                    ElseIf (build >= 17763) Then
                         Return TypeWindowsServerVersion.Windows2019
                     ElseIf (build >= 14393) Then
                         Return TypeWindowsServerVersion.Windows2016
@@ -183,10 +189,11 @@ Partial Public Class SystemOS
 
         Private Shared Function GetDesktopVersion() As TypeWindowsDesktopVersion
             Dim key = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Windows NT\CurrentVersion")
-            ' Same registry reads as GetServerVersion. The key must exist, and missing values
-            ' become 0, giving Unknown.
-            Dim major As Integer = CInt(key.GetValue("CurrentMajorVersionNumber"))
-            Dim minor As Integer = CInt(key.GetValue("CurrentMinorVersionNumber"))
+            ' Same registry reads as GetServerVersion. The key must exist; before Windows 10 the
+            ' CurrentVersion text gives the numbers, and missing values become 0, giving Unknown.
+            Dim version() As String = Split(CStr(key.GetValue("CurrentVersion", "0.0")), ".")
+            Dim major As Integer = CInt(key.GetValue("CurrentMajorVersionNumber", version(0)))
+            Dim minor As Integer = CInt(key.GetValue("CurrentMinorVersionNumber", version(1)))
             Dim build As Long = CLng((key.GetValue("CurrentBuildNumber")))
             key.Dispose()
             Select Case major
@@ -207,8 +214,10 @@ Partial Public Class SystemOS
                         Return TypeWindowsDesktopVersion.Windows81
                     End If
                 Case 10
-                    ' Every build with major 10 is reported as Windows10, whatever its build
-                    ' number.
+                    ' Windows 11 also reports major 10; its builds start at 22000.
+                    If (build >= 22000) Then
+                        Return TypeWindowsDesktopVersion.Windows11
+                    End If
                     Return TypeWindowsDesktopVersion.Windows10
                 Case 11
                     Return TypeWindowsDesktopVersion.Windows11

@@ -81,7 +81,7 @@ Partial Public Class SystemOS
                     Dim subject As String() = Split(.Subject, PONTOVIRGULA)
 
                     For Each Prop As String In subject
-                        Dim items As String() = Split(Prop.Trim, ">")
+                        Dim items As String() = Split(Prop.Trim, "=")
                         If items(0).ToUpper = Item.ToUpper Then
                             .Dispose()
                             Return items(1)

@@ -106,7 +106,7 @@ Partial Public Class SystemOS
             Return Environment.GetFolderPath(Environment.SpecialFolder.SystemX86)
         End Function
         Public Shared Function SystemPath64() As String
-            Return Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86)
+            Return Environment.GetFolderPath(Environment.SpecialFolder.System)
         End Function
         Public Shared Function ProfileCurrentPath() As String
             Return Environment.GetFolderPath(Environment.SpecialFolder.UserProfile)
@@ -117,7 +117,8 @@ Partial Public Class SystemOS
         End Function
         Public Shared Sub SetFullControl(dirpath As String)
             Dim dirInfo As DirectoryInfo = New DirectoryInfo(dirpath)
-            Dim dirAC As DirectorySecurity = New DirectorySecurity()
+            ' The rule is added to the folder's own access list, so its other rules stay.
+            Dim dirAC As DirectorySecurity = dirInfo.GetAccessControl()
             ' NoPropagateInherit passes the rule to direct child folders and files only, not to
             ' their descendants.
             dirAC.AddAccessRule(New FileSystemAccessRule((GetCurrentUser()), FileSystemRights.FullControl, (InheritanceFlags.ContainerInherit Or InheritanceFlags.ObjectInherit), PropagationFlags.NoPropagateInherit, AccessControlType.Allow))

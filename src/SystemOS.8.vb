@@ -21,8 +21,8 @@ Partial Public Class SystemOS
             Dim lstAllow As List(Of String) = New List(Of String)()
             Dim pathCfg As String = My.Computer.FileSystem.SpecialDirectories.Temp & "\rdp_logon_rights.inf"
             ' Exports the whole local security policy to a temporary INF file. That file is read
-            ' and then deleted.
-            Dim output As String = RunProcess("secedit", "/export /cfg " & pathCfg, Encoding.GetEncoding(850))
+            ' and then deleted. The path is quoted, as the temp folder can hold spaces.
+            Dim output As String = RunProcess("secedit", "/export /cfg """ & pathCfg & """", Encoding.GetEncoding(850))
             Dim content As String = ReadTextFile(pathCfg, Nothing)
             IO.File.Delete(pathCfg)
 

@@ -32,9 +32,9 @@ Partial Public Class SystemOS
                     ' the prefix match case-insensitive.
                     If NameofUser.Substring(0, 13) = "WinNT://S-1-5" Then
                         ' Relative ID 500 marks the built-in administrator account, even if it
-                        ' has been renamed.
+                        ' has been renamed. The SID is the path without its "WinNT://" prefix.
                         If NameofUser.Substring(NameofUser.Length - 4, 4) = "-500" Then
-                            Return NameofUser
+                            Return NameofUser.Substring(8)
                         End If
                     End If
                 Next
@@ -59,7 +59,7 @@ Partial Public Class SystemOS
                     End If
                     Accounts.Add(Prop.PropertyName, New SecurityIdentifier(CType(Prop.Value, Byte()), 0).ToString)
                 Else
-                    If Prop.PropertyName = "PasswordLastChanged" Then
+                    If Prop.PropertyName = "PasswordAge" Then
                         ' The value is read as elapsed seconds and only whole days are
                         ' subtracted from today, with the time dropped. For example, 200000
                         ' seconds is 2 days, giving today's date minus 2.
@@ -108,10 +108,10 @@ Partial Public Class SystemOS
             ' UserFlags must be among the account's properties, or this lookup throws.
             Dim AccountValue As String = Accounts("UserFlags")
             For n As Long = 0 To Flags.Count - 1
-                ' 32 entries cover bits 0 to 31. At n = 31 the mask is Integer.MinValue, which
-                ' still isolates the top bit.
-                Dim tmpFlag As Integer = 1 << CInt(n)
-                If (CInt(AccountValue) And tmpFlag) <> 0 Then
+                ' 33 entries cover bits 0 to 32. The mask is a Long and the value is kept to its
+                ' 32 bits, so bit 32, which a 32-bit value lacks, always reads False.
+                Dim tmpFlag As Long = 1L << CInt(n)
+                If (CLng(AccountValue) And &HFFFFFFFFL And tmpFlag) <> 0 Then
                     ' The Boolean is stored as its string form, "True" or "False", since the
                     ' dictionary holds strings.
                     Accounts.Add(Flags(CInt(n)), True)

@@ -46,7 +46,10 @@ Partial Public Class SystemOS
     Partial Public Class [File]
         Public Const EXE As String = ".exe"
         Public Const DLL As String = ".dll"
-        Public Const PONTOVIRGULA As String = ";"
+        ''' <summary>
+        ''' Separator of the parts of a certificate subject ("CN=..., O=...").
+        ''' </summary>
+        Public Const PONTOVIRGULA As String = ","
         ''' <summary>
         ''' Parts of the subject of Microsoft's signing certificates
         ''' ("CN=..., O=Microsoft Corporation, L=Redmond, S=Washington, C=US").

@@ -1,3 +1,4 @@
+Imports System.Reflection
 Imports Microsoft.Win32
 
 Public Class SystemOSTests
@@ -12,6 +13,14 @@ Public Class SystemOSTests
         If Registry.LocalMachine.OpenSubKey(path) Is Nothing Then createdKeys.Add(path)
         Return Registry.LocalMachine.CreateSubKey(path)
     End Function
+
+    ''' <summary>
+    ''' SystemOS.Windows reads these keys when first used.
+    ''' </summary>
+    Private Sub WindowsKeys()
+        MachineKey("SOFTWARE\Microsoft\Windows NT\CurrentVersion").Dispose()
+        MachineKey("SYSTEM\CurrentControlSet\Control\ProductOptions").Dispose()
+    End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         For Each path As String In createdKeys
@@ -35,7 +44,7 @@ Public Class SystemOSTests
     End Sub
 
     <Fact>
-    Public Sub ServicePathDropsQuotesArgumentsAndTheNTPrefix()
+    Public Sub ServicePathDropsQuotesArgumentsAndTheNTPrefixAndEndsItsFolderWithABackslash()
         Const name As String = "ElriZoTestService"
         ' GetPath closes the key, and Mono shares one handle a key path, so each value is
         ' written through a key opened afresh.
@@ -49,6 +58,9 @@ Public Class SystemOSTests
         Assert.Equal("C:\App\svc.exe -k net", imagePath("C:\App\svc.exe -k net"))
         Assert.Equal("C:\Drivers\x.sys", imagePath("\??\C:\Drivers\x.sys"))
         Assert.Equal(String.Empty, SystemOS.Services.GetPath(name & "Missing", True))
+        ' The folder ends with a backslash also when its name holds no dot.
+        imagePath("""C:\Program Files\App\svc.exe"" -run")
+        Assert.EndsWith("App\", SystemOS.Services.GetPath(name))
     End Sub
 
     <Fact>
@@ -75,14 +87,66 @@ Public Class SystemOSTests
     <InlineData(378389, "4.5")>
     <InlineData(378388, "")>
     Public Sub NetFrameVersionMapsReleaseThresholds(release As Integer, expected As String)
-        ' SystemOS.Windows reads these keys when first used.
-        MachineKey("SOFTWARE\Microsoft\Windows NT\CurrentVersion").Dispose()
-        MachineKey("SYSTEM\CurrentControlSet\Control\ProductOptions").Dispose()
-        MachineKey("SOFTWARE\Microsoft\NET Framework Setup\NDP\v4\Full").Dispose()
-        Using k As RegistryKey = MachineKey("SOFTWARE\Microsoft\NET Framework Setup\NDP\v4.5")
+        WindowsKeys()
+        ' .NET 4.5 and later write Release under v4\Full; there is no v4.5 key.
+        Using k As RegistryKey = MachineKey("SOFTWARE\Microsoft\NET Framework Setup\NDP\v4\Full")
             k.SetValue("Release", release)
         End Using
         Assert.Equal(expected, SystemOS.Windows.NetFrameVersion())
+        Assert.Equal(expected <> "", SystemOS.Windows.NetFrameIsLastInstalled())
+    End Sub
+
+    <Theory>
+    <InlineData(10, "6.3", "17763", SystemOS.Windows.TypeWindowsDesktopVersion.Windows10, SystemOS.Windows.TypeWindowsServerVersion.Windows2019)>
+    <InlineData(10, "6.3", "20348", SystemOS.Windows.TypeWindowsDesktopVersion.Windows10, SystemOS.Windows.TypeWindowsServerVersion.Windows2022)>
+    <InlineData(10, "6.3", "26100", SystemOS.Windows.TypeWindowsDesktopVersion.Windows11, SystemOS.Windows.TypeWindowsServerVersion.Windows2025)>
+    <InlineData(0, "6.1", "7601", SystemOS.Windows.TypeWindowsDesktopVersion.Windows7, SystemOS.Windows.TypeWindowsServerVersion.Windows2008R2)>
+    Public Sub WindowsVersionFollowsTheVersionNumbersOrTextAndTheBuild(major As Integer, currentVersion As String, build As String,
+                                                                      desktop As SystemOS.Windows.TypeWindowsDesktopVersion,
+                                                                      server As SystemOS.Windows.TypeWindowsServerVersion)
+        WindowsKeys()
+        ' Windows before 10 writes no number values, only the CurrentVersion text.
+        Using k As RegistryKey = MachineKey("SOFTWARE\Microsoft\Windows NT\CurrentVersion")
+            k.SetValue("CurrentVersion", currentVersion)
+            k.SetValue("CurrentBuildNumber", build)
+            If major = 0 Then
+                k.DeleteValue("CurrentMajorVersionNumber", False)
+                k.DeleteValue("CurrentMinorVersionNumber", False)
+            Else
+                k.SetValue("CurrentMajorVersionNumber", major)
+                k.SetValue("CurrentMinorVersionNumber", 0)
+            End If
+        End Using
+        Dim version = Function(name As String) GetType(SystemOS.Windows).GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, Nothing)
+        Assert.Equal(desktop, version("GetDesktopVersion"))
+        Assert.Equal(server, version("GetServerVersion"))
+    End Sub
+
+    <Fact>
+    Public Sub StartupListNeedsNoRunServicesKey()
+        WindowsKeys()
+        Assert.Null(Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\RunServices"))
+        Assert.Empty(SystemOS.Windows.RunAppOnSartupList())
+    End Sub
+
+    <Fact>
+    Public Sub CertificateFieldIsReadFromTheSignersSubject()
+        ' A reference assembly that the build fetched, signed by Microsoft.
+        Dim signed As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), ".nuget", "packages",
+                                            "microsoft.netframework.referenceassemblies.net48", "1.0.3", "build", ".NETFramework", "v4.8", "System.dll")
+        Assert.Equal("Microsoft Corporation", SystemOS.File.GetCertificateFile(signed, "o"))
+        Assert.Equal("US", SystemOS.File.GetCertificateFile(signed, "C"))
+    End Sub
+
+    <Fact>
+    Public Sub ExeOutputIsReadWhileItRunsAndItsLimitEndsTheCall()
+        ' More output than a pipe holds: the program ends only if it is read meanwhile.
+        Dim run = Threading.Tasks.Task.Run(Function() SystemOS.CallExeAndWaitExit("seq", "100000"))
+        Assert.True(run.Wait(30000))
+        Assert.EndsWith(vbLf & "100000" & vbLf, run.Result)
+        Dim watch = Diagnostics.Stopwatch.StartNew()
+        SystemOS.CallExeAndWaitExit("sleep", "20", "500")
+        Assert.True(watch.Elapsed < TimeSpan.FromSeconds(10))
     End Sub
 
     <Fact>
