@@ -229,32 +229,35 @@ Public Class HttpManager
             End If
 
             Dim boundary As String = "---------------------------" & DateTime.Now.Ticks.ToString("x")
+            ' This request's content type; the one the caller set stays for the next Send.
+            Dim requestContentType As String = _ContentType
 
             ' >>> format content type for files
-            If _TypeBinaryResponse Then
-                If String.Compare(_ContentType, "application/x-www-form-urlencoded", True) = 0 Then
-                    _ContentType = "multipart/form-data"
+            If _TypeBinaryResponse AndAlso _Files.Count > 0 Then
+                If String.Compare(requestContentType, "application/x-www-form-urlencoded", True) = 0 Then
+                    requestContentType = "multipart/form-data"
                 End If
             End If
 
             ' >>> and content type
             If _Files.Count > 0 Then
-                If String.Compare(_ContentType, "application/x-www-form-urlencoded", True) = 0 Then
-                    _ContentType = "multipart/form-data"
+                If String.Compare(requestContentType, "application/x-www-form-urlencoded", True) = 0 Then
+                    requestContentType = "multipart/form-data"
                 End If
             End If
 
             ' >>> build stream
             If _Files.Count > 0 Then
 
-                ' Whenever files are attached, this overwrites any content type the caller set,
-                ' because the boundary must match the body.
-                _ContentType = "multipart/form-data; boundary=" & boundary
+                ' Whenever files are attached, this request is sent with this content type
+                ' instead of the one the caller set, because the boundary must match the body.
+                requestContentType = "multipart/form-data; boundary=" & boundary
 
                 Dim boundarybytes As Object = System.Text.ASCIIEncoding.ASCII.GetBytes("--" & boundary & vbCrLf)
                 Dim trailer As Object = System.Text.ASCIIEncoding.ASCII.GetBytes("--" & boundary & "--" & vbCrLf)
+                Dim lineBreak As Object = System.Text.ASCIIEncoding.ASCII.GetBytes(vbCrLf)
                 ' Each text field carries its own leading boundary line. File parts get theirs
-                ' written separately before each header.
+                ' written separately before each header, and a line break after their content.
                 Dim formDataTemplate As String = "--" & boundary & vbCrLf & "Content-Disposition: form-data; name=""{0}""" & vbCrLf & vbCrLf & "{1}" & vbCrLf
 
                 ' >>> add in the text parameters
@@ -262,8 +265,9 @@ Public Class HttpManager
                     Dim parameters As List(Of String) = New List(Of String)()
                     Dim pairs As String() = Split(postData, "&")
                     For Each pair As String In pairs
-                        Dim nameval As String() = Split(pair, "=")
-                        Dim formData As String = String.Format(formDataTemplate, nameval(0), nameval(1))
+                        ' The post data is url-encoded; each part carries its name and value as text.
+                        Dim nameval As String() = Split(pair, "=", 2)
+                        Dim formData As String = String.Format(formDataTemplate, WebUtility.UrlDecode(nameval(0)), If(nameval.Length > 1, WebUtility.UrlDecode(nameval(1)), ""))
                         Dim formDataBytes As Byte() = Encoding.UTF8.GetBytes(formData)
                         Call requestUploadStream.Write(formDataBytes, 0, formDataBytes.Length)
                     Next pair
@@ -290,6 +294,7 @@ Public Class HttpManager
                             bytesRead = fileStream.Read(buffer, 0, buffer.Length)
                         End While
                     End Using
+                    Call requestUploadStream.Write(lineBreak, 0, lineBreak.Length)
                 Next I
 
                 Call requestUploadStream.Write(trailer, 0, trailer.Length)
@@ -297,8 +302,8 @@ Public Class HttpManager
                 httpRequest.ContentLength = requestUploadStream.Length
             End If
 
-            If Not String.IsNullOrEmpty(_ContentType) Then
-                httpRequest.ContentType = _ContentType
+            If Not String.IsNullOrEmpty(requestContentType) Then
+                httpRequest.ContentType = requestContentType
             End If
             If Not String.IsNullOrEmpty(_Method) Then
                 httpRequest.Method = _Method
@@ -318,7 +323,7 @@ Public Class HttpManager
             If Me._debugmode Then
                 Debug.Print("http method: " & _Method)
                 Debug.Print("http header Accept: " & _Accept)
-                Debug.Print("http header Content-Type: " & _ContentType)
+                Debug.Print("http header Content-Type: " & requestContentType)
                 Debug.Print("http timeout: " & _Timeout)
                 Debug.Print("http header User-Agent: " & _UserAgent)
                 Debug.Print("http header Referer: " & _Referer)

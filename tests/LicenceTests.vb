@@ -6,13 +6,14 @@ Imports System.Threading
 
 ''' <summary>
 ''' A licence server for these tests on 127.0.0.1: every request gets the same refusing answer,
-''' and its request line is kept.
+''' and its request line is kept, and its headers and body as sent.
 ''' </summary>
 Friend Class RefusingServer
     Implements IDisposable
 
     Private ReadOnly _listener As New TcpListener(IPAddress.Loopback, 0)
     Friend ReadOnly Requests As New List(Of String)
+    Friend ReadOnly Messages As New List(Of String)
 
     Friend Sub New(status As String, text As String)
         _listener.Start()
@@ -26,8 +27,22 @@ Friend Class RefusingServer
                                                  SyncLock Requests
                                                      Requests.Add(reader.ReadLine())
                                                  End SyncLock
-                                                 Do While Not String.IsNullOrEmpty(reader.ReadLine())
+                                                 Dim message As New StringBuilder()
+                                                 Dim line As String = reader.ReadLine()
+                                                 Dim length As Integer = 0
+                                                 Do While Not String.IsNullOrEmpty(line)
+                                                     message.Append(line & vbCrLf)
+                                                     If line.StartsWith("Content-Length:", StringComparison.OrdinalIgnoreCase) Then length = CInt(line.Substring(15))
+                                                     line = reader.ReadLine()
                                                  Loop
+                                                 Dim body(length - 1) As Char
+                                                 Dim read As Integer = 0
+                                                 Do While read < length
+                                                     read += reader.Read(body, read, length - read)
+                                                 Loop
+                                                 SyncLock Messages
+                                                     Messages.Add(message.Append(vbCrLf).Append(body).ToString())
+                                                 End SyncLock
                                                  client.GetStream().Write(answer, 0, answer.Length)
                                              End Using
                                          Loop
@@ -120,6 +135,47 @@ Public Class LicenceTests
             Assert.StartsWith("POST /service/license/activate/?status=PROMO-1&", server.Requests.Single())
         End Using
         Assert.Equal(New DateTime(2001, 2, 3, 23, 59, 59), GlobalVariables.PromocionalCodeExpiredDate)
+    End Sub
+
+    <Fact>
+    Public Sub AnUploadSendsEachFieldDecodedAndEachFileEndedByALineBreak()
+        Dim file As String = Path.GetTempFileName()
+        IO.File.WriteAllText(file, "report")
+        Using server As New RefusingServer("200 OK", "ok")
+            Using http As New HttpManager("POST", server.Address & "/upload")
+                http.AddFile(file)
+                http.Send("a=1%2B1&b=x=y&c")
+                Assert.Equal(200, http.Status)
+            End Using
+            Dim message As String = server.Messages.Single()
+            Dim boundary As String = RegularExpressions.Regex.Match(message, "boundary=(\S+)").Groups(1).Value
+            Assert.Contains("name=""a""" & vbCrLf & vbCrLf & "1+1" & vbCrLf, message)
+            Assert.Contains("name=""b""" & vbCrLf & vbCrLf & "x=y" & vbCrLf, message)
+            Assert.Contains("name=""c""" & vbCrLf & vbCrLf & vbCrLf, message)
+            Assert.EndsWith(vbCrLf & vbCrLf & "report" & vbCrLf & "--" & boundary & "--" & vbCrLf, message)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub APlainPostIsSentUrlEncodedAfterAnUploadAndForABinaryAnswer()
+        Dim file As String = Path.GetTempFileName()
+        IO.File.WriteAllText(file, "report")
+        Using server As New RefusingServer("200 OK", "ok")
+            Using http As New HttpManager("POST", server.Address)
+                http.AddFile(file)
+                http.Send("a=1")
+                http.GetFile().Clear()
+                http.Send("a=2")
+                http.TypeBinaryResponse = True
+                http.Send("a=3")
+                Assert.Equal("ok", Encoding.ASCII.GetString(http.ResponseBinary))
+            End Using
+            Assert.Contains("multipart/form-data; boundary=", server.Messages(0))
+            For Each message As String In server.Messages.Skip(1)
+                Assert.Contains("Content-Type: application/x-www-form-urlencoded" & vbCrLf, message)
+            Next
+            Assert.Equal(3, server.Messages.Count)
+        End Using
     End Sub
 
 End Class
