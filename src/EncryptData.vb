@@ -171,7 +171,8 @@ Public Class EncryptData
         Public Function CreateDecryptor(Optional mode As CipherMode = CipherMode.CBC) As ICryptoTransform
             Try
                 Using AES As Object = New AesCryptoServiceProvider()
-                    AES.BlockSize = EncryptData.Size
+                    ' AES has one block size, 128 bits; Size is the key's (128, 192 or 256).
+                    AES.BlockSize = 128
                     AES.KeySize = EncryptData.Size
                     AES.IV = EncryptData.iv
                     AES.Key = EncryptData.key
