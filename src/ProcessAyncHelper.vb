@@ -94,6 +94,9 @@ Public NotInheritable Class ProcessAyncHelper
                         Await waitTask
                         _completionSource.TrySetResult(New ResultsProcessAsync(_process.ExitCode, _outputBuilder.ToString(), _errorBuilder.ToString(), AddParam))
                     End If
+                Else
+                    ' Start returned False without throwing: no process ran.
+                    _completionSource.TrySetException(New InvalidOperationException("Process not started: " & startInfoProcess.FileName))
                 End If
             End Using
         Else
