@@ -48,7 +48,7 @@ Partial Public Module Funciones
                 registrokey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\Plesk Mail Service\Parameters", False)
             End If
             If registrokey Is Nothing Then
-                Return False
+                Return String.Empty
             End If
             ' An empty value name reads the key's default value.
             If IsNothing(registrokey.GetValue("")) = True Then

@@ -77,7 +77,8 @@ Partial Public Module Funciones
         ' A missing or empty file returns an empty string, which is the same result as a setting
         ' that is not found.
         If IsEmpty(ClamdConf) Then Return GetConfClam
-        For Each linea As String In ClamdConf.Split(ControlChars.Lf)
+        ' Lines may end with a carriage return and line feed; the empty parts between are skipped.
+        For Each linea As String In ClamdConf.Split(ControlChars.Cr, ControlChars.Lf)
             If Not IsEmpty(linea) Then
                 If Mid(Trim(linea), 1, 1) <> ConfigClamConstants.Comment Then
                     ' Splits on single spaces, so only the text up to the next space is returned

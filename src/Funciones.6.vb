@@ -89,6 +89,8 @@ Partial Public Module Funciones
                 End Using
 
             Catch ex As Exception
+                ' The old library is deleted by now, so the scanner has none until a later check writes it.
+                GlobalVariables.LogApp.Log(Logger.TipoMensaje.Error, "ClamAV library not written: " & ex.Message, True)
             End Try
         End If
     End Sub
