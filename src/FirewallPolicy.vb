@@ -81,8 +81,8 @@ End Interface
 
 ''' <summary>
 ''' For an imported interface, the order of members sets the vtable slot each early-bound call uses,
-''' and DispId sets the id of late-bound calls. The ids run 1, 2, 3, 8, 12, 13, 9, 10, 11, 15, so
-''' neither the order nor the numbers should be changed to tidy the list.
+''' and DispId sets the id of late-bound calls. Members and ids follow netfw.idl, ids 1 to 15 in
+''' order, so none may be left out or moved.
 ''' </summary>
 <ComImport(),
  TypeLibType(TypeLibTypeFlags.FDual Or TypeLibTypeFlags.FDispatchable),
@@ -106,18 +106,26 @@ Public Interface INetFwPolicy2
 
     '/* [helpstring][id][propget] */ HRESULT get_BlockAllInboundTraffic([in] NET_FW_PROFILE_TYPE2_ profileType, [out, retval] VARIANT_BOOL* block) = 0;
     '/* [helpstring][id][propput] */ HRESULT put_BlockAllInboundTraffic([in] NET_FW_PROFILE_TYPE2_ profileType, [in] VARIANT_BOOL block) = 0;
-    <DispId(8)>
+    <DispId(4)>
     Property BlockAllInboundTraffic(profileType As NET_FW_PROFILE_TYPE2_) As Boolean
 
     '/* [helpstring][id][propget] */ HRESULT get_NotificationsDisabled([in] NET_FW_PROFILE_TYPE2_ profileType, [out, retval] VARIANT_BOOL* disable) = 0;
     '/* [helpstring][id][propput] */ HRESULT put_NotificationsDisabled([in] NET_FW_PROFILE_TYPE2_ profileType, [in] VARIANT_BOOL disable) = 0;
-    <DispId(12)>
+    <DispId(5)>
     Property NotificationsDisabled(profileType As NET_FW_PROFILE_TYPE2_) As Boolean
 
     '/* [helpstring][id][propget] */ HRESULT get_UnicastResponsesToMulticastBroadcastDisabled([in] NET_FW_PROFILE_TYPE2_ profileType, [out, retval] VARIANT_BOOL* disable) = 0;
     '/* [helpstring][id][propput] */ HRESULT put_UnicastResponsesToMulticastBroadcastDisabled([in] NET_FW_PROFILE_TYPE2_ profileType, [in] VARIANT_BOOL disable) = 0;
-    <DispId(13)>
+    <DispId(6)>
     Property UnicastResponsesToMulticastBroadcastDisabled(profileType As NET_FW_PROFILE_TYPE2_) As Boolean
+
+    '/* [helpstring][id][propget] */ HRESULT get_Rules([out, retval] INetFwRules** rules) = 0;
+    <DispId(7)>
+    ReadOnly Property Rules As <MarshalAs(UnmanagedType.Interface)> Object
+
+    '/* [helpstring][id][propget] */ HRESULT get_ServiceRestriction([out, retval] INetFwServiceRestriction** ServiceRestriction) = 0;
+    <DispId(8)>
+    ReadOnly Property ServiceRestriction As <MarshalAs(UnmanagedType.Interface)> Object
 
     '/* [helpstring][id] */ HRESULT EnableRuleGroup([in] long profileTypesBitmask, [in] BSTR group, [in] VARIANT_BOOL enable) = 0;
     <DispId(9)>
@@ -135,7 +143,18 @@ Public Interface INetFwPolicy2
     <DispId(11)>
     Sub RestoreLocalFirewallDefaults()
 
+    '/* [helpstring][id][propget] */ HRESULT get_DefaultInboundAction([in] NET_FW_PROFILE_TYPE2_ profileType, [out, retval] NET_FW_ACTION_* action) = 0;
+    '/* [helpstring][id][propput] */ HRESULT put_DefaultInboundAction([in] NET_FW_PROFILE_TYPE2_ profileType, [in] NET_FW_ACTION_ action) = 0;
+    <DispId(12)>
+    Property DefaultInboundAction(profileType As NET_FW_PROFILE_TYPE2_) As Integer
+
+    '/* [helpstring][id][propget] */ HRESULT get_DefaultOutboundAction([in] NET_FW_PROFILE_TYPE2_ profileType, [out, retval] NET_FW_ACTION_* action) = 0;
+    '/* [helpstring][id][propput] */ HRESULT put_DefaultOutboundAction([in] NET_FW_PROFILE_TYPE2_ profileType, [in] NET_FW_ACTION_ action) = 0;
+    <DispId(13)>
+    Property DefaultOutboundAction(profileType As NET_FW_PROFILE_TYPE2_) As Integer
+
     '/* [helpstring][id][propget] */ HRESULT get_IsRuleGroupCurrentlyEnabled([in] BSTR group, [out, retval] VARIANT_BOOL* enabled) = 0;
+    <DispId(14)>
     ReadOnly Property IsRuleGroupCurrentlyEnabled(group As String) As Boolean
 
     <DispId(15)>

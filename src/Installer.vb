@@ -9,13 +9,13 @@ Imports System.ServiceProcess
 ''' </summary>
 <StructLayout(LayoutKind.Sequential)>
 Public Structure ServiceStatus
-    Public dwServiceType As Long
+    Public dwServiceType As Integer
     Public dwCurrentState As ServiceState
-    Public dwControlsAccepted As Long
-    Public dwWin32ExitCode As Long
-    Public dwServiceSpecificExitCode As Long
-    Public dwCheckPoint As Long
-    Public dwWaitHint As Long
+    Public dwControlsAccepted As Integer
+    Public dwWin32ExitCode As Integer
+    Public dwServiceSpecificExitCode As Integer
+    Public dwCheckPoint As Integer
+    Public dwWaitHint As Integer
 End Structure
 
 ''' <summary>
