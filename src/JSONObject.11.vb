@@ -139,7 +139,8 @@ Partial Public Class JSONObject
         Public Function StringJSonLine() As String
             Select Case Type2
                 Case JSONType.Strings, JSONType.Numbers, JSONType.Booleans, JSONType.Nulls
-                    Return """" & JSONObject.Serialize(_rawValue, Type2)
+                    ' A one-entry dictionary without brackets gives "key":value, for example "id":5.
+                    Return JSONObject.Serialize(New Dictionary(Of String, Object) From {{_key, _rawValue}})
                 ' An undefined entry is always written as its key with a null value, for example
                 ' "id":null.
                 Case JSONType.UndefinedO
@@ -148,10 +149,10 @@ Partial Public Class JSONObject
                     Else
                         Return """" & _key & """:" & "null"
                     End If
-                Case JSONType.Arrayj, JSONType.Objectv
-                    Return CStr("""" & _key & """:" & "[ " & _rawValue & "]")
+                Case JSONType.Objectv
+                    Return CStr("""" & _key & """:" & JSONObject.Serialize(_rawValue, JSONType.array))
                 Case Else
-                    Return CStr("""" & _key & """:" & "{ " & _rawValue & "}")
+                    Return CStr("""" & _key & """:" & JSONObject.Serialize(_rawValue, JSONType.anObject))
             End Select
         End Function
 

@@ -19,7 +19,7 @@ Partial Public Class JSONObject
                         Return "<" & _key & " type=""bool"">false</" & _key & ">"
                     End If
                 Case JSONType.[string]
-                    Return "<" & _key & " type=""string"">" & _rawValue & "</" & _key & ">"
+                    Return "<" & _key & " type=""string"">" & Security.SecurityElement.Escape(CStr(_rawValue)) & "</" & _key & ">"
                 Case JSONType.[int], JSONType.[double]
                     ' CStr follows the current culture, so a comma decimal mark becomes a dot; for
                     ' example 3,25 is written as 3.25.
@@ -30,6 +30,8 @@ Partial Public Class JSONObject
             End Select
         End Function
         Public Function StringXmlFormat() As String
+            ' A scalar has no lines to break, so it is written as StringXmlLine writes it.
+            If Type2 <> JSONType.collection AndAlso Type2 <> JSONType.list Then Return StringXmlLine()
             ' Same call as StringXmlLine except the last argument, 1 instead of 0.
             Dim strObj As String = JSONObject.SerializeValue(_key, _rawValue, Type2, 1)
             If _rawValue.Count > 0 Then

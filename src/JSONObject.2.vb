@@ -9,27 +9,28 @@ Partial Public Class JSONObject : Implements IDisposable
     Dim ty = o.GetType.GetInterface("IEnumerable")
     If ty IsNot Nothing AndAlso ty.Equals(GetType(Collections.IEnumerable)) Then
       For Each item As Object In o
-        If TypeOf item Is ValueType OrElse TypeOf item Is String Then
+        If item Is Nothing OrElse TypeOf item Is ValueType OrElse TypeOf item Is String Then
           json.Add(item)
         ElseIf TypeOf item Is Collections.IEnumerable Then
-          ' Items of a nested collection go into this same JSON list, so that nesting is
-          ' flattened.
-          SerializeValue(json, item)
+          ' A nested collection becomes a JSON list of its own inside this one.
+          obj = New ArrayList
+          SerializeValue(obj, item)
+          json.Add(obj)
         Else
-          obj = json.NewObject()
-          If obj.CopyObject Then SerializeValue(obj, item)
-          json.Add(obj.Value)
+          obj = New Dictionary(Of String, Object)
+          SerializeValue(obj, item)
+          json.Add(obj)
         End If
       Next item
     Else
       ' Only public fields are written; properties are skipped.
       For Each fld As FieldInfo In o.GetType.GetFields
-        If TypeOf fld.GetValue(o) Is ValueType OrElse TypeOf fld.GetValue(o) Is String Then
-          json.AddItem(fld.Name, fld.GetValue(o))
+        If fld.GetValue(o) Is Nothing OrElse TypeOf fld.GetValue(o) Is ValueType OrElse TypeOf fld.GetValue(o) Is String Then
+          json.Add(fld.Name, fld.GetValue(o))
         Else
-          obj = json.NewObject(fld.Name)
-          If obj.CopyObject Then SerializeValue(obj, fld.GetValue(o))
-          json.AddObject(fld.Name, obj.Value)
+          obj = If(TypeOf fld.GetValue(o) Is Collections.IEnumerable, CObj(New ArrayList), New Dictionary(Of String, Object))
+          SerializeValue(obj, fld.GetValue(o))
+          json.Add(fld.Name, obj)
         End If
       Next fld
 

@@ -21,10 +21,10 @@ Partial Public Class JSONObject
                             Case Singletons.StringConstants.GetString(14331)
                                 .Add(CallByName(ows, Singletons.StringConstants.GetString(14355), CallType.Get), Singletons.StringConstants.GetString(14382))
                             Case Else
-                                .Add(CallByName(ows, Singletons.StringConstants.GetString(14355), CallType.Get), New Dictionary(Of String, Object))
-                                ' The empty dictionary is stored first and then fetched back
-                                ' by key, so SerializeValue gets the same instance that sits
-                                ' in the tree.
+                                .Add(CallByName(ows, Singletons.StringConstants.GetString(14355), CallType.Get), If(TypeOf CallByName(ows, Singletons.StringConstants.GetString(14362), CallType.Get) Is IEnumerable, CObj(New ArrayList), New Dictionary(Of String, Object)))
+                                ' The empty list (for a collection) or dictionary is stored
+                                ' first and then fetched back by key, so SerializeValue gets
+                                ' the same instance that sits in the tree.
                                 SerializeValue(.Item(CallByName(ows, Singletons.StringConstants.GetString(14355), CallType.Get)), CallByName(ows, Singletons.StringConstants.GetString(14362), CallType.Get))
                         End Select
                     End If
@@ -46,7 +46,7 @@ Partial Public Class JSONObject
                             Case Singletons.StringConstants.GetString(14331)
                                 .Add(fields.Name, Singletons.StringConstants.GetString(14382))
                             Case Else
-                                .Add(fields.Name, New Dictionary(Of String, Object))
+                                .Add(fields.Name, If(TypeOf obj.GetType().GetField(fields.Name).GetValue(obj) Is IEnumerable, CObj(New ArrayList), New Dictionary(Of String, Object)))
                                 SerializeValue(.Item(fields.Name), obj.GetType().GetField(fields.Name).GetValue(obj))
                         End Select
                     End If

@@ -48,7 +48,7 @@ Partial Public Class JSONObject
         If _values.Count = 0 Then
             Return "<Collection value=""JSonObject"">" & Value
         Else
-            Return "<JSonObject>" & Value & "</JsonObject>"
+            Return "<JsonObject>" & Value & "</JsonObject>"
         End If
     End Function
 #End Region
@@ -118,7 +118,7 @@ Partial Public Class JSONObject
                     Else
                         _values.Add(name, value)
                     End If
-                ElseIf value = "null" Then
+                ElseIf CStr(value) = "null" Then
                     If _values.ContainsKey(name) Then
                         _values(name) = "null"
                     Else

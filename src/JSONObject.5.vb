@@ -143,7 +143,7 @@ Partial Public Class JSONObject
 
                 ' Under Option Compare Text, "null", "NULL" and "null" wrapped in quotes are all
                 ' written as JSON null, not as a string.
-                If value.Replace("""", "") = "null" Then
+                If CStr(value).Replace("""", "") = "null" Then
 
                     Serialize = Serialize & "null"
 

@@ -53,19 +53,24 @@ Partial Public Class JSONObject
                 ElseIf GetType(ArrayList) = strResult.GetType() Then
                     If h > 0 Then
                         If h > 0 Then intTabs += 1
-                        ' The first element's type decides how the whole list is written.
-                        If GetType(Dictionary(Of String, Object)) = strResult(0).GetType() Then
+                        ' The first element's type decides how the whole list is written; an
+                        ' empty list is written as values.
+                        If strResult.Count > 0 AndAlso GetType(Dictionary(Of String, Object)) = strResult(0).GetType() Then
                             strResultList = strResultList & """" & strKey & """"
-                            ' When indenting, the whole list goes to one call at the next
+                            ' When indenting, each dictionary element is serialized at the next
                             ' depth.
-                            strResultList &= SerializeValue(strKey, strResult, JSONType.list, intTabs)
+                            For Each item As Object In CType(strResult, IEnumerable)
+                                strResultList = strResultList & """" & strKey & """"
+                                strResultList &= SerializeValue(strKey, item, JSONType.undefined, intTabs)
+                                strResultList = strResultList & """" & strKey & """"
+                            Next
                             strResultList = strResultList & """" & strKey & """"
                         Else
                             strResultList &= SerializeValue(strKey, strResult, JSONType.value, intTabs)
                         End If
                         If h > 0 Then intTabs -= 1
                     Else
-                        If GetType(Dictionary(Of String, Object)) = strResult(0).GetType() Then
+                        If strResult.Count > 0 AndAlso GetType(Dictionary(Of String, Object)) = strResult(0).GetType() Then
                             strResultList = strResultList & """" & strKey & """"
                             ' Without indentation, each dictionary element is serialized on
                             ' its own.
@@ -84,7 +89,7 @@ Partial Public Class JSONObject
                 ElseIf String.Compare(strResult.GetType().ToString(), "System.Int32", True) = 0 OrElse String.Compare(strResult.GetType().ToString(), "System.Double", True) = 0 Then
                     strResultList = CStr(strResultList & ("""" & strKey & """:") & strResult & """" & strKey & """")
                 ElseIf String.Compare(strResult.GetType().ToString(), "System.String", True) = 0 OrElse String.Compare(strResult.GetType().ToString(), "System.Decimal", True) = 0 Then
-                    strResultList = strResultList & """" & strKey & """:""" & CStr(strResult).Replace("""", """") & """" & strKey & """"
+                    strResultList = strResultList & """" & strKey & """:""" & Security.SecurityElement.Escape(CStr(strResult)) & """" & strKey & """"
                 ElseIf String.Compare(strResult.GetType().ToString(), "System.Boolean", True) = 0 Then
                     If CBool(strResult) Then
                         strResultList = strResultList & """" & strKey & """:true""" & strKey & """"
@@ -93,7 +98,7 @@ Partial Public Class JSONObject
                     End If
                 Else
                     ' A value that is empty once spaces are removed is written as null.
-                    If strResult.Replace(" ", "") = "" Then
+                    If CStr(strResult).Replace(" ", "") = "" Then
                         strResultList = strResultList & """" & strKey & """:null"
                     Else
                         strResultList = CStr(strResultList & ("""" & strKey & """:") & strResult & """" & strKey & """")

@@ -127,18 +127,18 @@ Partial Public Class JSONObject
     Private Class DictionaryEnumerator
         Implements System.Collections.IEnumerator
 
-        Private _entries As Dictionary(Of String, JSONObject.JSONValue)
+        Private _entries As Dictionary(Of String, Object)
         Private _position As Integer = -1
 
-        Sub New(ByVal values_ As Dictionary(Of String, JSONObject.JSONValue))
+        Sub New(ByVal values_ As Dictionary(Of String, Object))
             _entries = values_
         End Sub
 
         Public ReadOnly Property Current() As Object Implements System.Collections.IEnumerator.Current
             Get
                 Try
-                    Return _entries(_position)
-                Catch ex As IndexOutOfRangeException
+                    Return _entries.ElementAt(_position)
+                Catch ex As ArgumentOutOfRangeException
                     Throw New InvalidOperationException
                 End Try
             End Get
@@ -173,7 +173,7 @@ Partial Public Class JSONObject
             Get
                 Try
                     Return _items(_position)
-                Catch ex As IndexOutOfRangeException
+                Catch ex As ArgumentOutOfRangeException
                     Throw New InvalidOperationException
                 End Try
             End Get

@@ -48,7 +48,7 @@ Partial Public Class JSONObject
             If Type2 = JSONType.List Then
                 Return New ArrayEnumerator(CType(_rawValue, ArrayList))
             ElseIf Type2 = JSONType.Dictionary Then
-                Return New DictionaryEnumerator(CType(_rawValue, Dictionary(Of String, JSONValue)))
+                Return New DictionaryEnumerator(CType(_rawValue, Dictionary(Of String, Object)))
             Else
                 ' Only lists and dictionaries can be walked; scalars and nulls throw here.
                 Throw New Exception()
@@ -87,9 +87,12 @@ Partial Public Class JSONObject
             End If
         End Sub
         Public Sub AddList(name As String)
-            ' Members resolve at run time, and the result of ContainsKey decides which form of Add
+            ' Members resolve at run time; on a list, as in AddCollection, the new list is only
+            ' appended, and on a dictionary the result of ContainsKey decides which form of Add
             ' follows.
-            If _cachedValue.ContainsKey(name) Then
+            If Type2 <> JSONType.Dictionary Then
+                CType(_cachedValue, ArrayList).Add(New ArrayList())
+            ElseIf _cachedValue.ContainsKey(name) Then
                 _cachedValue(name) = New ArrayList()
             Else
                 _cachedValue.Add(name, New ArrayList())

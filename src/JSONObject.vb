@@ -80,15 +80,6 @@ Partial Public Class JSONObject
         End If
         ' Strip out carrage return line feeds
         newjson = json.Replace(vbCr, "").Replace(vbLf, "")
-        ' Double quote escape unescaped quotes in string type values
-        newjson = newjson.Replace(Chr(61) & Chr(34), Chr(61) & Chr(34) & Chr(34))
-        newjson = newjson.Replace(Chr(34) & Chr(61), Chr(34) & Chr(34) & Chr(61))
-        newjson = newjson.Replace(Chr(34) & Chr(58) & Chr(34), Chr(34) & Chr(34) & Chr(58) & Chr(34) & Chr(34))
-        newjson = newjson.Replace(Chr(34) & Chr(44) & Chr(34), Chr(34) & Chr(34) & Chr(44) & Chr(34) & Chr(34))
-        newjson = newjson.Replace(Chr(34) & Chr(93), Chr(34) & Chr(34) & Chr(93))
-        newjson = newjson.Replace(Chr(91) & Chr(34), Chr(91) & Chr(34) & Chr(34))
-        newjson = newjson.Replace(Chr(123) & Chr(34), Chr(123) & Chr(34) & Chr(34))
-        newjson = newjson.Replace(Chr(34) & Chr(125), Chr(34) & Chr(34) & Chr(125))
         Try
             Dim js As JavaScriptSerializer = New JavaScriptSerializer()
             js.MaxJsonLength = Int32.MaxValue

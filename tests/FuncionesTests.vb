@@ -36,7 +36,6 @@ Public Class FuncionesTests
     Public Sub PleskExtSettingWritesThenReadsAValue()
         Dim root As String = NewFolder()
         Directory.CreateDirectory(root & "Dbase/Global/Backend")
-        ' The spaced form is the one JSONObject's reader takes (see its LoadJson).
         File.WriteAllText(root & "Dbase/Global/Backend/DataMail.xml", "{ ""SurgeMail_Host"" : ""old"", ""Mail"" : { ""Port"" : ""25"" }, ""Domains"" : [ ] }")
         GlobalVariables.SurgemailRoot = root.TrimEnd(Path.DirectorySeparatorChar)
 

@@ -1,8 +1,6 @@
 Public Class JSONObjectTests
 
-    ' LoadJson takes text holding a "[" and doubles the quotes in {" ":" "," and the like,
-    ' so the text is spaced out.
-    Private Const Sample As String = "{ ""a"" : { ""b"" : ""x"", ""c"" : 3 }, ""l"" : [ 1, 2, 3 ] }"
+    Private Const Sample As String = "{""a"":{""b"":""x"",""c"":3},""l"":[1,2,3]}"
 
     <Fact>
     Public Sub ParseReadsNestedItemsAndAList()
@@ -20,6 +18,12 @@ Public Class JSONObjectTests
             seen.Add(value)
         Next
         Assert.Equal(New Object() {1, 2, 3}, seen.ToArray())
+        ' An object node gives its entries in order.
+        Dim keys As New List(Of String)
+        For Each entry In json.Item("a")
+            keys.Add(entry.Key)
+        Next
+        Assert.Equal(New String() {"b", "c"}, keys.ToArray())
     End Sub
 
     <Fact>
@@ -31,9 +35,21 @@ Public Class JSONObjectTests
         json.AddList("l")
         CType(json.Items()("l"), ArrayList).Add("y")
         json.AddCollection("c")
+        json("b") = True
+        json("s") = CShort(7)
         ' StringJSonLine wraps this in two hidden strings, so only the body is checked.
-        Assert.Contains("""name"":""x"",""n"":5,""d"":""1.5"",""l"":[""y""],""c"":{}", json.StringJSonLine())
-        Assert.Equal("<JsonObject>""name"":""x""name""""n"":5""n""""d"":""1.5""d""""l""y""l""""c"":""c""</JsonObject>", json.StringXmlLine())
+        Assert.Contains("""name"":""x"",""n"":5,""d"":""1.5"",""l"":[""y""],""c"":{},""b"":true,""s"":""7""", json.StringJSonLine())
+        Assert.Equal("<JsonObject>""name"":""x""name""""n"":5""n""""d"":""1.5""d""""l""y""l""""c"":""c""""b"":true""b""""s"":7""s""</JsonObject>", json.StringXmlLine())
+    End Sub
+
+    <Fact>
+    Public Sub XmlFormsWriteListsOfObjectsEmptyListsAndEscapedText()
+        Dim json As New JSONObject("{""o"":[{""k"":1},{""k"":2}],""e"":[],""q"":""a\""<b""}")
+        ' The empty list "e" has no values, so it writes nothing.
+        Assert.Equal("<JsonObject>""o""""o""""k"":1""k""""o""""o""""k"":2""k""""o""""o""""q"":""a&quot;&lt;b""q""</JsonObject>", json.StringXmlLine())
+        Dim lines As String = json.StringXmlFormat()
+        Assert.StartsWith("<JsonObject>" & vbTab & """o""""o""" & vbTab & vbTab & """k"":1""k""" & vbCr, lines)
+        Assert.EndsWith("""q"":""a&quot;&lt;b""q""" & vbCr & "</JsonObject>", lines)
     End Sub
 
     <Fact>
@@ -55,7 +71,20 @@ Public Class JSONObjectTests
         Dim node = json.Item("a")
         node.AddCollection("x")
         node.AddList("y")
-        Assert.Contains("""a"":{""b"":""x"",""c"":3,""x"":{},""y"":[]}", json.StringJSonLine())
+        json.Item("l").AddList("z")
+        Assert.Contains("""a"":{""b"":""x"",""c"":3,""x"":{},""y"":[]},""l"":[1,2,3,[]]", json.StringJSonLine())
+    End Sub
+
+    <Fact>
+    Public Sub NodesWriteTheirJsonLineAndXml()
+        Dim json As New JSONObject(Sample)
+        json("s") = "<a&b>"
+        Assert.Equal("""b"":""x""", json.Item("a").Item("b").StringJSonLine())
+        Assert.Equal("""c"":3", json.Item("a").Item("c").StringJSonLine())
+        Assert.Equal("""a"":{""b"":""x"",""c"":3}", json.Item("a").StringJSonLine())
+        Assert.Equal("""l"":[1,2,3]", json.Item("l").StringJSonLine())
+        Assert.Equal("<c type=""number"">3</c>", json.Item("a").Item("c").StringXmlFormat())
+        Assert.Equal("<s type=""string"">&lt;a&amp;b&gt;</s>", json.Item("s").StringXmlLine())
     End Sub
 
     <Fact>
