@@ -52,7 +52,7 @@ Partial Public Class Service
                         ' readable task passes through them.
                         DeleteNA(Nombre)
 
-                        If name.Length > 3 Then
+                        If name.Length > 4 Then
 
                             Dim sender_name As String = RegEx(name(4))
                             Dim receiver_name As String = RegEx(name(3))
@@ -107,6 +107,7 @@ Partial Public Class Service
         Catch ex As Exception
             Logger.WriteLog(LogApp, Logger.TipoMensaje.Error, $"Monitoring Error: {ex.Message}", Msg, LogDebug)
             Logger.LogError(ex)
+            StartTimer(_retryTimer)
         End Try
 
         Logger.WriteLog(LogApp, Logger.TipoMensaje.Informacion, $"Monitor Tick End", LogDebug)

@@ -26,11 +26,14 @@ Public Class QuarantineTaskTests
     End Function
 
     <Fact>
-    Public Sub AThreeFieldTaskInASubfolderBecomesItsMailWithoutAScan()
+    Public Sub AThreeOrFourFieldTaskInASubfolderBecomesItsMailWithoutAScan()
         Dim folder As String = NewFolder()
         Directory.CreateDirectory(Path.Combine(folder, "example.com"))
         Dim task As String = Path.Combine(folder, "example.com", "mail3.na")
         File.WriteAllText(task, "20240101|7|mail3")
+        ' Four fields hold a receiver but no sender, which the scan reads.
+        Dim task4 As String = Path.Combine(folder, "example.com", "mail4.na")
+        File.WriteAllText(task4, "20240101|11|mail4|bob@example.com")
         Dim restarted As Boolean
         Dim text As String = RunTasks(folder, restarted)
         Dim mail As String = Path.Combine(folder, "example.com", "mail3")
@@ -38,9 +41,13 @@ Public Class QuarantineTaskTests
         Assert.Equal("20240101|7|mail3", File.ReadAllText(mail))
         Assert.True(GlobalVariables.RecentTaskList.ContainsKey(mail))
         Assert.Contains("Check Recent Task Name: mail3", text)
+        Assert.False(File.Exists(task4))
+        Assert.Contains("Check Recent Task Name: mail4", text)
+        Assert.DoesNotContain("Recent Task Error", text)
         Assert.DoesNotContain("Receiver Name", text)
         Assert.True(restarted)
         GlobalVariables.RecentTaskList.Remove(mail)
+        GlobalVariables.RecentTaskList.Remove(Path.Combine(folder, "example.com", "mail4"))
     End Sub
 
     <Fact>
@@ -98,6 +105,14 @@ Public Class QuarantineTaskTests
         Assert.DoesNotContain("Monitoring Error", text)
         Assert.True(restarted)
         GlobalVariables.RecentTaskList.Remove(Path.Combine(folder, "next"))
+    End Sub
+
+    <Fact>
+    Public Sub AMissingQuarantineFolderIsReportedAndTheMonitorStartsAgain()
+        Dim restarted As Boolean
+        Dim text As String = RunTasks(Path.Combine(Path.GetTempPath(), "quarantine-" & Guid.NewGuid().ToString("N")), restarted)
+        Assert.Contains("Monitoring Error", text)
+        Assert.True(restarted)
     End Sub
 
     <Fact>
