@@ -96,15 +96,16 @@ Partial Public Class Service
             GlobalVariables.isPausedByPerformance = ResourceBlob.ReadInt32(11924) <> 0
             If GlobalVariables.is24horas Then
                 file = StringTable.GetString(23610)
-                ' Failures are caught inside the loop, so one failed attempt does not end the
-                ' tick. The condition is checked again after each attempt, and the loop leaves
-                ' only when it turns false.
+                ' Failures are caught inside the loop, so a failed attempt does not end the
+                ' tick: it is logged and leaves the loop, and the folder is emptied on a later day.
                 Do While InstanceHolder0082.Invoke(AppSettings.ServerUser)
                     Try
                         StateSetter.Invoke(AppSettings.ServerUser, ResourceBlob.ReadInt32(11928) <> 0)
                     Catch ex As Exception
                         file = SingletonHolder021.Invoke(StringTable.GetString(23649), InstanceHolder1392.Run(ex))
+                        GlobalVariables.LogApp.Log(Logger.TipoMensaje.Error, file, GlobalVariables.LogDebug)
                         InstanceHolder045.Invoke(ResourceBlob.ReadInt32(11932))
+                        Exit Do
                     End Try
                 Loop
                 file = StringTable.GetString(23688)

@@ -60,4 +60,43 @@ Public Class ServiceStartTests
         svc.Dispose()
     End Sub
 
+    ''' <summary>
+    ''' The daily step of the scan timer's tick (OnScanTimerElapsed) empties the ServerUser folder;
+    ''' here the folder holds a file, so its delete (not recursive here) fails each time.
+    ''' </summary>
+    <Fact>
+    Public Sub ADailyFolderThatCannotBeDeletedIsReportedAndTheTickEnds()
+        Dim flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
+        Dim svc As New Service(New String() {})
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "user-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        File.WriteAllText(Path.Combine(folder, "kept.txt"), "x")
+        Dim userBefore As String = Global.Singletons.AppSettings.ServerUser
+        Dim dailyBefore As Boolean = GlobalVariables.is24horas
+        Dim closed As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        closed.Start()
+        ParametrosSistema.Item("ServidorLicencias") = "http://127.0.0.1:" & CType(closed.LocalEndpoint, Net.IPEndPoint).Port
+        closed.Stop()
+        Global.Singletons.AppSettings.ServerUser = folder
+        GlobalVariables.is24horas = True
+        Dim tick As New Threading.Thread(Sub() GetType(Service).GetMethod("OnScanTimerElapsed", flags).Invoke(svc, New Object() {Nothing, Nothing}))
+        Dim ended As Boolean
+        Try
+            Dim text As String = LoadTaskLog.Capture(
+                Sub()
+                    tick.Start()
+                    ended = tick.Join(30000)
+                End Sub)
+            Assert.True(ended)
+            Assert.Contains("Directory not empty", text)
+        Finally
+            ' Lets a tick still trying to delete the folder end.
+            File.Delete(Path.Combine(folder, "kept.txt"))
+            tick.Join()
+            Global.Singletons.AppSettings.ServerUser = userBefore
+            GlobalVariables.is24horas = dailyBefore
+            svc.Dispose()
+        End Try
+    End Sub
+
 End Class
