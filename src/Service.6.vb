@@ -87,6 +87,7 @@ Partial Public Class Service
                                     If GlobalVariables.ClamRefused = A.IntConstants.ReadInt32(11712) Then
                                         Task.Dispose()
                                         Task = Nothing
+                                        GlobalVariables.ScanTaskList.RemoveAt(idx)
                                         CheckFaultScan(A.IntConstants.ReadInt32(11716))
                                         ' Ends this pass early; tasks not yet visited are handled
                                         ' on a later call.
@@ -95,6 +96,7 @@ Partial Public Class Service
                                     If GlobalVariables.ClamRefused > A.IntConstants.ReadInt32(11720) Then
                                         Task.Dispose()
                                         Task = Nothing
+                                        GlobalVariables.ScanTaskList.RemoveAt(idx)
                                         ' The pause flag is set before the administrator notice
                                         ' and fault check and set again after them, so the pause
                                         ' spans both calls.
