@@ -433,7 +433,6 @@ Public Class SimpleScan
                         Case StringTable.GetString(35877)
                             Console.Write(StringTable.GetString(49546) & virusName & StringTable.GetString(49571) & parts(ResourceBlob.ReadInt32(19912)).Trim() & StringTable.GetString(48949))
                     End Select
-                    Console.WriteLine(virusName & StringTable.GetString(1647) & parts(ResourceBlob.ReadInt32(19920)).Trim())
                 Else
                     ' The list text is rebuilt only in log-file mode, so in console mode
                     ' _VirusFoundCommand keeps its earlier value.
@@ -485,7 +484,7 @@ Public Class SimpleScan
             End If
         Next
         If text.EndsWith(StringTable.GetString(14645)) Then
-            text.Substring(ResourceBlob.ReadInt32(20220), text.Length - ResourceBlob.ReadInt32(20224))
+            text = text.Substring(ResourceBlob.ReadInt32(20220), text.Length - ResourceBlob.ReadInt32(20224))
         End If
         Return text
     End Function
