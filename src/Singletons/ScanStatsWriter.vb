@@ -66,7 +66,7 @@ Namespace Global.Singletons
                 Dim DatosRead As Double = ResourceBlob.ReadDouble(7556)
 
                 ' With an empty file, one line is built, either from the oldest pending hour
-                ' (which is then removed) or for the current hour with the starting values.
+                ' (removed below once written) or for the current hour with the starting values.
                 If scanStats.Count = 0 Then
                     If ScanStatsHour.Count > ResourceBlob.ReadInt32(7564) Then
                         Virus = ScanStatsHour(ScanStatsHour.First.Key).ScanStatsVirus
@@ -80,9 +80,6 @@ Namespace Global.Singletons
                                      VirusBorrados.ToString & StringTable.GetString(1647) &
                                      DatoScanneado.ToString & StringTable.GetString(1647) &
                                      DatosRead.ToString)
-                        ' The entry is removed once its line is built, so the removal at the end
-                        ' does not need to drop it.
-                        ScanStatsHour.Remove(ScanStatsHour.First.Key)
                     Else
                         newStats.Add(Now.ToString(StringTable.GetString(15200)) & StringTable.GetString(1647) &
                                      Virus.ToString & StringTable.GetString(1647) &
@@ -155,17 +152,19 @@ Namespace Global.Singletons
                     Next
                 End If
 
+                Dim written As Boolean
                 If newStats.Count > ResourceBlob.ReadInt32(7840) Then
                     ' Lines are joined with the same separator the file is read with, so the next
                     ' run can split them again.
-                    If Not WriteFileandClose(StringTable.GetString(15318), Join(newStats.ToArray, StringTable.GetString(8907)), ResourceBlob.ReadInt32(7844) <> 0) Then
+                    written = WriteFileandClose(StringTable.GetString(15318), Join(newStats.ToArray, StringTable.GetString(8907)), ResourceBlob.ReadInt32(7844) <> 0)
+                    If Not written Then
                         LogApp.WriteLog(Logger.TipoMensaje.Info, StringTable.GetString(15337))
                     End If
                 End If
 
-                ' This removal runs whether or not the write succeeded, and it drops the oldest
-                ' entry, which is the one just merged when a merge took place.
-                If ScanStatsHour.Count > ResourceBlob.ReadInt32(7852) Then
+                ' This removal runs only after a successful write, and it drops the oldest entry,
+                ' which is the one just written or merged; an unwritten hour stays for the next run.
+                If written AndAlso ScanStatsHour.Count > ResourceBlob.ReadInt32(7852) Then
                     ScanStatsHour.Remove(ScanStatsHour.FirstOrDefault.Key)
                 End If
 
@@ -257,7 +256,7 @@ Namespace Global.Singletons
                                         VirusBorrados = ScanStatsDay(fechaLinea.ToString(StringTable.GetString(15179))).ScanStatsDeleted
                                         DatoScanneado = ScanStatsDay(fechaLinea.ToString(StringTable.GetString(15179))).ScanStatsScanned
                                         DatoRead = ScanStatsDay(fechaLinea.ToString(StringTable.GetString(15179))).ScanStatsRead
-                                        ScanStatsDay(ScanStatsDay.First.Key).Reset()
+                                        ScanStatsDay(fechaLinea.ToString(StringTable.GetString(15179))).Reset()
                                     End If
                                     Virus += Val(partes(ResourceBlob.ReadInt32(8048)))
                                     ficherosEscaneados += Val(partes(ResourceBlob.ReadInt32(8052)))
@@ -289,7 +288,7 @@ Namespace Global.Singletons
                                             VirusBorrados = ScanStatsDay(compararFecha.ToString(StringTable.GetString(15179))).ScanStatsDeleted
                                             DatoScanneado = ScanStatsDay(compararFecha.ToString(StringTable.GetString(15179))).ScanStatsScanned
                                             DatoRead = ScanStatsDay(compararFecha.ToString(StringTable.GetString(15179))).ScanStatsRead
-                                            ScanStatsDay(ScanStatsDay.First.Key).Reset()
+                                            ScanStatsDay(compararFecha.ToString(StringTable.GetString(15179))).Reset()
                                         End If
                                         newStats.Add(compararFecha.ToString(StringTable.GetString(15179)) & StringTable.GetString(1647) &
                                                      Virus.ToString & StringTable.GetString(1647) &
