@@ -4,9 +4,9 @@ Public Class Performance
     Implements IDisposable
 
     ''' <summary>
-    ''' Shared by all instances. Each Init replaces it, and any instance's Dispose disposes it.
+    ''' Each instance's own. Each Init disposes the one it replaces, and Dispose disposes it.
     ''' </summary>
-    Private Shared _cpuCounter As Diagnostics.PerformanceCounter
+    Private _cpuCounter As Diagnostics.PerformanceCounter
     Private _cpuPercent As Integer = 0
     Private _ramPercent As Integer = 0
     Private _availableRAM As Long = 0
@@ -46,6 +46,7 @@ Public Class Performance
             End If
 
             If _enableCPU Then
+                If Not IsNothing(_cpuCounter) Then _cpuCounter.Dispose()
                 _cpuCounter = New Diagnostics.PerformanceCounter("Processor Information", "% Processor Time", "_Total")
                 _cpuPercent = CInt(_cpuCounter.NextValue)
                 ' The first NextValue of a rate counter such as % Processor Time usually returns

@@ -12,16 +12,16 @@ Partial Public Class Service
             GlobalVariables.LogApp.Write(Logger.TipoMensaje.Informacion, Texts.StartLoadingNewConfigFiles, GlobalVariables.LogDebug)
             Dim ev As ManagementBaseObject = DirectCast(f.NewEvent(Texts.Target), ManagementBaseObject)
             Try
-                ' Cast or scan failures are logged and swallowed here, so the end message below is
-                ' still written.
+                ' Cast or scan failures are logged as errors and swallowed here, and the end message
+                ' is written only after a scan that succeeded.
                 ScanFiles(CStr(ev("Name")), CStr(ev("Drive")), CStr(ev("Path")))
+                GlobalVariables.LogApp.Write(Logger.TipoMensaje.Informacion, Texts.LoadedConfigFiles, GlobalVariables.LogDebug)
             Catch ex As Exception
-                GlobalVariables.LogApp.Write(Logger.TipoMensaje.Informacion, Texts.LoadConfigFilesError & LogUtils.GetExceptionData(ex), {Texts.StoppingServices}, GlobalVariables.LogDebug)
+                GlobalVariables.LogApp.Write(Logger.TipoMensaje.Error, Texts.LoadConfigFilesError & LogUtils.GetExceptionData(ex), {Texts.StoppingServices}, GlobalVariables.LogDebug)
             Finally
                 ' Disposed whether or not the scan succeeded.
                 If ev IsNot Nothing Then ev.Dispose()
             End Try
-            GlobalVariables.LogApp.Write(Logger.TipoMensaje.Informacion, Texts.LoadedConfigFiles, GlobalVariables.LogDebug)
         End If
     End Sub
     Private Shared Sub OnWatcherError(e As Object, f As ErrorEventArgs)

@@ -56,10 +56,11 @@ Partial Public Class Service
                     cFunctions.Logger(GlobalVariables.ServerPerformance)
                     LogManager(GlobalVariables.LogApp, Logger.TipoMensaje.Informacion, "SERVER PERFORMANCE: CPU: " & cFunctions.GetCPUPerformance(GlobalVariables.ServerPerformance) & " - RAM: " & Trim(cFunctions.GetRAMPerformance(GlobalVariables.ServerPerformance)) & ".", GlobalVariables.LogDebug)
                 Case = 5 'Diag.
-                    ' Whenever the marker file exists, this resets _lastErrorCode to 480.
+                    ' Whenever the marker file exists and is at most eight hours old, this resets
+                    ' _lastErrorCode to 480.
                     ' Diagnostic mode then adds one per tick, so reaching 1041 takes 561 ticks
                     ' without this reset.
-                    If cCommon.FileExists("C:\Servidor\Diag.SVD") Then
+                    If cCommon.FileExists("C:\Servidor\Diag.SVD") AndAlso Not cCommon.IsFileOlderThan("C:\Servidor\Diag.SVD", New TimeSpan(0, 8, 0, 0)) Then
                         _lastErrorCode = 480
                         AppSettings.PortNumber = 480
                     End If
@@ -112,12 +113,12 @@ Partial Public Class Service
             End If
 
             dbgemsg = "@ T6"
-            ' Phases 0 and 2 turn on diagnostic mode from the marker file. Phases 1 and 3 flush
-            ' the daily stats.
+            ' Phases 0 and 2 turn on diagnostic mode from a marker file at most eight hours old,
+            ' the age at which the mode ends below. Phases 1 and 3 flush the daily stats.
             Select Case (AppSettings.RetryCount)
                 Case = 0
                     If AppSettings.PortNumber <> 480 Then
-                        If cCommon.FileExists("C:\Servidor\Diag.SVD") Then
+                        If cCommon.FileExists("C:\Servidor\Diag.SVD") AndAlso Not cCommon.IsFileOlderThan("C:\Servidor\Diag.SVD", New TimeSpan(0, 8, 0, 0)) Then
                             AppSettings.PortNumber = 480
                         End If
                     End If
@@ -125,7 +126,7 @@ Partial Public Class Service
                     ScanStatsWriter.FlushDailyStats()
                 Case = 2
                     If AppSettings.PortNumber <> 480 Then
-                        If cCommon.FileExists("C:\Servidor\Diag.SVD") Then
+                        If cCommon.FileExists("C:\Servidor\Diag.SVD") AndAlso Not cCommon.IsFileOlderThan("C:\Servidor\Diag.SVD", New TimeSpan(0, 8, 0, 0)) Then
                             AppSettings.PortNumber = 480
                         End If
                     End If
