@@ -30,9 +30,10 @@ Partial Public Module Funciones
         If Not IsMEInstalled(ResourceBlob.ReadInt32(1728) <> 0) Then
             Return ResourceBlob.ReadInt32(1732) <> 0
         End If
+        Dim key As RegistryKey = Nothing
         With Registry.LocalMachine
             Try
-                Dim key As RegistryKey = .OpenSubKey(StringTable.GetString(8119), ResourceBlob.ReadInt32(1736) <> 0)
+                key = .OpenSubKey(StringTable.GetString(8119), ResourceBlob.ReadInt32(1736) <> 0)
                 If IsNothing(key) Then
                     key = .OpenSubKey(StringTable.GetString(8246), ResourceBlob.ReadInt32(1740) <> 0)
                 End If
@@ -43,6 +44,7 @@ Partial Public Module Funciones
                 End If
                 ' The per-filter key is the base path with CheckFilter appended, using the same
                 ' two-path fallback as above.
+                key.Close()
                 key = .OpenSubKey(StringTable.GetString(8349) & CheckFilter, ResourceBlob.ReadInt32(1756) <> 0)
                 If IsNothing(key) Then
                     key = .OpenSubKey(StringTable.GetString(8479) & CheckFilter, ResourceBlob.ReadInt32(1760) <> 0)
@@ -53,6 +55,8 @@ Partial Public Module Funciones
                 Return ResourceBlob.ReadInt32(1776) <> 0
             Catch ex As Exception
                 Return ResourceBlob.ReadInt32(1780) <> 0
+            Finally
+                If key IsNot Nothing Then key.Close()
             End Try
         End With
     End Function
