@@ -66,31 +66,31 @@ Partial Public Module Funciones
                 errormsg = errormsg & StringTable.GetString(1476)
             ElseIf InStr(ResourceBlob.ReadInt32(684), pass, StringTable.GetString(1495)) > ResourceBlob.ReadInt32(692) Then
                 errormsg = errormsg & StringTable.GetString(1476)
-            ElseIf InStr(ResourceBlob.ReadInt32(696), InstanceHolder124.Invoke(pass), StringTable.GetString(1504)) > ResourceBlob.ReadInt32(704) Then
+            ElseIf InStr(ResourceBlob.ReadInt32(696), LCase(pass), StringTable.GetString(1504)) > ResourceBlob.ReadInt32(704) Then
                 errormsg = errormsg & StringTable.GetString(1476)
-            ElseIf InStr(ResourceBlob.ReadInt32(708), InstanceHolder124.Invoke(pass), StringTable.GetString(1513)) > ResourceBlob.ReadInt32(716) Then
+            ElseIf InStr(ResourceBlob.ReadInt32(708), LCase(pass), StringTable.GetString(1513)) > ResourceBlob.ReadInt32(716) Then
                 errormsg = errormsg & StringTable.GetString(1476)
-            ElseIf InStr(ResourceBlob.ReadInt32(720), InstanceHolder124.Invoke(pass), StringTable.GetString(1522)) > ResourceBlob.ReadInt32(728) Then
+            ElseIf InStr(ResourceBlob.ReadInt32(720), LCase(pass), StringTable.GetString(1522)) > ResourceBlob.ReadInt32(728) Then
                 errormsg = errormsg & StringTable.GetString(1476)
-            ElseIf InStr(ResourceBlob.ReadInt32(732), InstanceHolder124.Invoke(pass), StringTable.GetString(1531)) > ResourceBlob.ReadInt32(740) Then
+            ElseIf InStr(ResourceBlob.ReadInt32(732), LCase(pass), StringTable.GetString(1531)) > ResourceBlob.ReadInt32(740) Then
                 errormsg = errormsg & StringTable.GetString(1476)
-            ElseIf InStr(ResourceBlob.ReadInt32(744), InstanceHolder124.Invoke(pass), StringTable.GetString(1540)) > ResourceBlob.ReadInt32(752) Then
+            ElseIf InStr(ResourceBlob.ReadInt32(744), LCase(pass), StringTable.GetString(1540)) > ResourceBlob.ReadInt32(752) Then
                 errormsg = errormsg & StringTable.GetString(1476)
-            ElseIf InStr(ResourceBlob.ReadInt32(756), InstanceHolder124.Invoke(pass), StringTable.GetString(1549)) > ResourceBlob.ReadInt32(764) Then
+            ElseIf InStr(ResourceBlob.ReadInt32(756), LCase(pass), StringTable.GetString(1549)) > ResourceBlob.ReadInt32(764) Then
                 errormsg = errormsg & StringTable.GetString(1476)
-            ElseIf InStr(ResourceBlob.ReadInt32(768), InstanceHolder124.Invoke(pass), StringTable.GetString(1560)) > ResourceBlob.ReadInt32(776) Then
+            ElseIf InStr(ResourceBlob.ReadInt32(768), LCase(pass), StringTable.GetString(1560)) > ResourceBlob.ReadInt32(776) Then
                 errormsg = errormsg & StringTable.GetString(1476)
-            ElseIf InStr(ResourceBlob.ReadInt32(780), InstanceHolder124.Invoke(pass), StringTable.GetString(1573)) > ResourceBlob.ReadInt32(788) Then
+            ElseIf InStr(ResourceBlob.ReadInt32(780), LCase(pass), StringTable.GetString(1573)) > ResourceBlob.ReadInt32(788) Then
                 errormsg = errormsg & StringTable.GetString(1476)
-            ElseIf InStr(ResourceBlob.ReadInt32(792), InstanceHolder124.Invoke(pass), StringTable.GetString(1582)) > ResourceBlob.ReadInt32(800) Then
+            ElseIf InStr(ResourceBlob.ReadInt32(792), LCase(pass), StringTable.GetString(1582)) > ResourceBlob.ReadInt32(800) Then
                 errormsg = errormsg & StringTable.GetString(1476)
-            ElseIf InStr(ResourceBlob.ReadInt32(804), InstanceHolder124.Invoke(pass), StringTable.GetString(1589)) > ResourceBlob.ReadInt32(812) Then
+            ElseIf InStr(ResourceBlob.ReadInt32(804), LCase(pass), StringTable.GetString(1589)) > ResourceBlob.ReadInt32(812) Then
                 errormsg = errormsg & StringTable.GetString(1476)
-            ElseIf InStr(ResourceBlob.ReadInt32(816), InstanceHolder124.Invoke(pass), StringTable.GetString(1596)) > ResourceBlob.ReadInt32(824) Then
+            ElseIf InStr(ResourceBlob.ReadInt32(816), LCase(pass), StringTable.GetString(1596)) > ResourceBlob.ReadInt32(824) Then
                 errormsg = errormsg & StringTable.GetString(1476)
             End If
             ' This runs last, so it sees the text from every earlier check.
-            If InstanceHolder44.Invoke(errormsg) Then errormsg = StringTable.GetString(1603)
+            If String.IsNullOrEmpty(errormsg) Then errormsg = StringTable.GetString(1603)
         End If
 
         Return errormsg

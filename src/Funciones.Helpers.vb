@@ -11,6 +11,14 @@ Partial Public Module Funciones
         Return Singletons.AppSettings.ApplicationPath
     End Function
 
+    ''' <summary>
+    ''' The program file itself when withExe is True, otherwise its folder with a trailing
+    ''' separator (as SystemOS.Services.GetPath does for a service).
+    ''' </summary>
+    Function GetProgramPath(pathfile As String, withExe As Boolean) As String
+        Return If(withExe, pathfile, Path.GetDirectoryName(pathfile) & Path.DirectorySeparatorChar)
+    End Function
+
     Function GetConfigFolder() As String
         Return GetAppPath()
     End Function
@@ -135,22 +143,3 @@ Partial Public Module Funciones
     End Function
 
 End Module
-
-''' <summary>
-''' Call proxy: the running program's file.
-''' </summary>
-Friend Class SingletonHolder037
-    Shared Function Invoke() As String
-        Return Reflection.Assembly.GetExecutingAssembly().Location
-    End Function
-End Class
-
-''' <summary>
-''' Call proxy: the program file itself when withExe is True, otherwise its folder with a
-''' trailing separator (as SystemOS.Services.GetPath does for a service).
-''' </summary>
-Friend Class SingletonHolder056
-    Shared Function Invoke(pathfile As String, withExe As Boolean) As String
-        Return If(withExe, pathfile, Path.GetDirectoryName(pathfile) & Path.DirectorySeparatorChar)
-    End Function
-End Class

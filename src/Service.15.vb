@@ -12,7 +12,7 @@ Partial Public Class Service
         End If
 
         If AppSettings.DebugEnabled OrElse GlobalVariables.LogDebug Then
-            Logger.Debug(AppSettings.Log, StringTable.GetString(17337), StringTable.GetString(29806) & StringConverter.Invoke(InstanceHolder075.Invoke(args, CharConverter.Invoke(ResourceBlob.ReadInt32(14628)))), Nothing)
+            Logger.Debug(AppSettings.Log, StringTable.GetString(17337), StringTable.GetString(29806) & String.Join(ChrW(ResourceBlob.ReadInt32(14628)), args), Nothing)
         End If
 
         Dim ServicesToRun() As System.ServiceProcess.ServiceBase

@@ -24,7 +24,7 @@ Partial Public Class Service
 
         Try
 
-            If InstanceHolder0232.Run(e) <> ResourceBlob.ReadInt32(10756) Then
+            If e.ChangeType <> ResourceBlob.ReadInt32(10756) Then
                 Return
             End If
 
@@ -38,7 +38,7 @@ Partial Public Class Service
                 Return
             End If
 
-            If SingletonHolder001.Invoke(ResourceBlob.ReadInt32(10760), EventArgsReader.Run(e), StringTable.GetString(20388), CType(ResourceBlob.ReadInt32(10764), CompareMethod)) > ResourceBlob.ReadInt32(10768) Then
+            If InStr(ResourceBlob.ReadInt32(10760), e.FullPath, StringTable.GetString(20388), CType(ResourceBlob.ReadInt32(10764), CompareMethod)) > ResourceBlob.ReadInt32(10768) Then
 
                 Exit Sub
 
@@ -46,19 +46,19 @@ Partial Public Class Service
 
             CurrentTAsk = StringTable.GetString(20407)
 
-            Dim pExtension As String = InstanceHolder124.Run(ExtensionExtractor.Invoke(EventArgsReader.Run(e)))
+            Dim pExtension As String = LCase(Path.GetExtension(e.FullPath))
 
             ' A match against any one of these extensions ends the handler before any path or date
             ' checks run.
-            If MarkerType117.Invoke(pExtension, StringTable.GetString(18682), ResourceBlob.ReadInt32(10772) <> 0) = 0 OrElse
-               MarkerType117.Invoke(pExtension, StringTable.GetString(15026), ResourceBlob.ReadInt32(10776) <> 0) = 0 OrElse
-               MarkerType117.Invoke(pExtension, StringTable.GetString(18620), ResourceBlob.ReadInt32(10780) <> 0) = 0 OrElse
-               MarkerType117.Invoke(pExtension, StringTable.GetString(8898), ResourceBlob.ReadInt32(10784) <> 0) = 0 OrElse
-               MarkerType117.Invoke(pExtension, StringTable.GetString(20414), ResourceBlob.ReadInt32(10788) <> 0) = 0 OrElse
-               MarkerType117.Invoke(pExtension, StringTable.GetString(18715), ResourceBlob.ReadInt32(10792) <> 0) = 0 OrElse
-               MarkerType117.Invoke(pExtension, StringTable.GetString(18704), ResourceBlob.ReadInt32(10796) <> 0) = 0 OrElse
-               MarkerType117.Invoke(pExtension, StringTable.GetString(20423), ResourceBlob.ReadInt32(10800) <> 0) = 0 OrElse
-               MarkerType117.Invoke(pExtension, StringTable.GetString(20432), ResourceBlob.ReadInt32(10804) <> 0) = 0 Then
+            If String.Compare(pExtension, StringTable.GetString(18682), ResourceBlob.ReadInt32(10772) <> 0) = 0 OrElse
+               String.Compare(pExtension, StringTable.GetString(15026), ResourceBlob.ReadInt32(10776) <> 0) = 0 OrElse
+               String.Compare(pExtension, StringTable.GetString(18620), ResourceBlob.ReadInt32(10780) <> 0) = 0 OrElse
+               String.Compare(pExtension, StringTable.GetString(8898), ResourceBlob.ReadInt32(10784) <> 0) = 0 OrElse
+               String.Compare(pExtension, StringTable.GetString(20414), ResourceBlob.ReadInt32(10788) <> 0) = 0 OrElse
+               String.Compare(pExtension, StringTable.GetString(18715), ResourceBlob.ReadInt32(10792) <> 0) = 0 OrElse
+               String.Compare(pExtension, StringTable.GetString(18704), ResourceBlob.ReadInt32(10796) <> 0) = 0 OrElse
+               String.Compare(pExtension, StringTable.GetString(20423), ResourceBlob.ReadInt32(10800) <> 0) = 0 OrElse
+               String.Compare(pExtension, StringTable.GetString(20432), ResourceBlob.ReadInt32(10804) <> 0) = 0 Then
 
                 Exit Sub
 
@@ -66,7 +66,7 @@ Partial Public Class Service
 
             CurrentTAsk = StringTable.GetString(20439)
 
-            If InstanceHolder1452.Invoke(EventArgsReader.Run(e)) Then
+            If SystemOS.File.IsBlocked(e.FullPath) Then
 
                 Return
 
@@ -75,68 +75,68 @@ Partial Public Class Service
 
             ' Both values start at the clock. If reading the modified time throws, DateModified
             ' keeps its clock reading and the handler still continues.
-            Dim DateCreated As DateTime = ClockNow.Invoke()
-            Dim DateModified As DateTime = ClockNow.Invoke()
+            Dim DateCreated As DateTime = DateTime.Now
+            Dim DateModified As DateTime = DateTime.Now
 
             Try
 
-                DateModified = InstanceHolder5.Invoke(EventArgsReader.Run(e))
+                DateModified = File.GetLastWriteTime(e.FullPath)
 
             Catch ex As Exception
             End Try
 
-            ' The handler goes on only when DateComparer returns 0 for the two values.
-            If DateComparer.Invoke(DateCreated, DateModified) <> 0 Then
+            ' The handler goes on only when Date.Compare returns 0 for the two values.
+            If Date.Compare(DateCreated, DateModified) <> 0 Then
 
                 Return
             End If
 
             ' While paused for performance, a file already in _fileList is not handled again.
             If GlobalVariables.isPausedByPerformance Then
-                If ListContains.Run(_fileList, EventArgsReader.Run(e)) Then
+                If _fileList.Contains(e.FullPath) Then
                     Exit Sub
                 End If
 
             End If
 
-            InstanceHolder045.Invoke(ResourceBlob.ReadInt32(10808))
+            Threading.Thread.Sleep(ResourceBlob.ReadInt32(10808))
 
-            Dim pPath As String = InstanceHolder124.Run(SingletonHolder002.Invoke(EventArgsReader.Run(e)))
+            Dim pPath As String = LCase(Path.GetDirectoryName(e.FullPath))
 
 
-            Dim pChildPath As String = InstanceHolder124.Run(MarkerType007.Invoke(EventArgsReader.Run(e)))
+            Dim pChildPath As String = LCase(Path.GetFileName(e.FullPath))
 
             CurrentTAsk = StringTable.GetString(20450)
 
             ' The first entry of _changedFiles that passes the test against pPath ends the
             ' handler.
             For Each watchedPath As String In _changedFiles
-                If SingletonHolder001.Invoke(ResourceBlob.ReadInt32(10812), pPath, InstanceHolder124.Run(watchedPath), CType(ResourceBlob.ReadInt32(10816), CompareMethod)) > ResourceBlob.ReadInt32(10820) Then
+                If InStr(ResourceBlob.ReadInt32(10812), pPath, LCase(watchedPath), CType(ResourceBlob.ReadInt32(10816), CompareMethod)) > ResourceBlob.ReadInt32(10820) Then
                     Return
                 End If
             Next
 
             CurrentTAsk = StringTable.GetString(20471)
 
-            Dim destination As String = DestinationResolver.Invoke(Me, EventArgsReader.Run(e), pExtension)
+            Dim destination As String = isPathInclude(e.FullPath, pExtension)
 
             ' Every outcome of this branch returns, so no later stage sees such a destination.
-            If MarkerType117.Invoke(destination, StringTable.GetString(20498), ResourceBlob.ReadInt32(10824) <> 0) <> 0 Then
+            If String.Compare(destination, StringTable.GetString(20498), ResourceBlob.ReadInt32(10824) <> 0) <> 0 Then
 
-                If MarkerType117.Invoke(destination, StringTable.GetString(20515), ResourceBlob.ReadInt32(10828) <> 0) = 0 Then
-                    MarkerType077.Invoke(Me, StringTable.GetString(20530), EventArgsReader.Run(e), Nothing)
+                If String.Compare(destination, StringTable.GetString(20515), ResourceBlob.ReadInt32(10828) <> 0) = 0 Then
+                    WriteExclude(StringTable.GetString(20530), e.FullPath, Nothing)
                     Return
                 End If
 
-                InstanceHolder022.Invoke(Me, StringTable.GetString(20559), EventArgsReader.Run(e), Nothing)
-                MarkerType067.Invoke(Me, EventArgsReader.Run(e))
+                WriteScan(StringTable.GetString(20559), e.FullPath, Nothing)
+                AddFileToScan(e.FullPath)
                 Return
 
             End If
 
             ' Also ends the handler before the statistics update, so these files are never
             ' counted.
-            If SingletonHolder081.Invoke(EventArgsReader.Run(e)) < ResourceBlob.ReadInt32(10832) Then
+            If SystemOS.File.Size(e.FullPath) < ResourceBlob.ReadInt32(10832) Then
 
                 Exit Sub
 
@@ -146,12 +146,12 @@ Partial Public Class Service
 
             ' This block applies only when MailScan is on, MailServer equals this stage's label
             ' text, and MailFilter is set.
-            If GlobalVariables.MailScan AndAlso MarkerType117.Invoke(GlobalVariables.MailServer, StringTable.GetString(15913), ResourceBlob.ReadInt32(10836) <> 0) = 0 AndAlso GlobalVariables.MailFilter Then
+            If GlobalVariables.MailScan AndAlso String.Compare(GlobalVariables.MailServer, StringTable.GetString(15913), ResourceBlob.ReadInt32(10836) <> 0) = 0 AndAlso GlobalVariables.MailFilter Then
 
                 ' The mail-path test applies only to extensions listed in _pendingFiles.
-                If ListContains.Run(_pendingFiles, pExtension) Then
+                If _pendingFiles.Contains(pExtension) Then
 
-                    If SingletonHolder001.Invoke(ResourceBlob.ReadInt32(10840), pPath, InstanceHolder124.Run(GlobalVariables.MailPath), CType(ResourceBlob.ReadInt32(10844), CompareMethod)) > ResourceBlob.ReadInt32(10848) Then
+                    If InStr(ResourceBlob.ReadInt32(10840), pPath, LCase(GlobalVariables.MailPath), CType(ResourceBlob.ReadInt32(10844), CompareMethod)) > ResourceBlob.ReadInt32(10848) Then
 
                         Exit Sub
 
@@ -159,9 +159,9 @@ Partial Public Class Service
 
                 End If
 
-                If MarkerType117.Invoke(pExtension, StringTable.GetString(20596), ResourceBlob.ReadInt32(10852) <> 0) = 0 OrElse MarkerType117.Invoke(pExtension, StringTable.GetString(20605), ResourceBlob.ReadInt32(10856) <> 0) = 0 Then
+                If String.Compare(pExtension, StringTable.GetString(20596), ResourceBlob.ReadInt32(10852) <> 0) = 0 OrElse String.Compare(pExtension, StringTable.GetString(20605), ResourceBlob.ReadInt32(10856) <> 0) = 0 Then
 
-                    If SingletonHolder001.Invoke(ResourceBlob.ReadInt32(10860), pPath, InstanceHolder124.Run(GlobalVariables.MailTemp), CType(ResourceBlob.ReadInt32(10864), CompareMethod)) > ResourceBlob.ReadInt32(10868) Then
+                    If InStr(ResourceBlob.ReadInt32(10860), pPath, LCase(GlobalVariables.MailTemp), CType(ResourceBlob.ReadInt32(10864), CompareMethod)) > ResourceBlob.ReadInt32(10868) Then
 
                         Exit Sub
 
@@ -177,25 +177,25 @@ Partial Public Class Service
             ' are repeated inside it.
             If GlobalVariables.MailScan Then
 
-                If MarkerType117.Invoke(GlobalVariables.MailServer, StringTable.GetString(15934), ResourceBlob.ReadInt32(10872) <> 0) = 0 AndAlso GlobalVariables.MailFilter Then
+                If String.Compare(GlobalVariables.MailServer, StringTable.GetString(15934), ResourceBlob.ReadInt32(10872) <> 0) = 0 AndAlso GlobalVariables.MailFilter Then
 
-                    Dim position As Integer = SingletonHolder001.Invoke(ResourceBlob.ReadInt32(10876), pPath, SingletonHolder021.Invoke(SingletonHolder002.Invoke(GlobalVariables.MailPathData), StringTable.GetString(20614)), CType(ResourceBlob.ReadInt32(10880), CompareMethod))
+                    Dim position As Integer = InStr(ResourceBlob.ReadInt32(10876), pPath, String.Concat(Path.GetDirectoryName(GlobalVariables.MailPathData), StringTable.GetString(20614)), CType(ResourceBlob.ReadInt32(10880), CompareMethod))
 
-                    If InstanceHolder1062.Invoke(InstanceHolder124.Run(IntFormatter.Invoke(position))) > ResourceBlob.ReadDouble(10884) Then
+                    If Val(LCase(CStr(position))) > ResourceBlob.ReadDouble(10884) Then
 
                         Return
 
                     End If
 
-                    If MarkerType117.Invoke(pExtension, StringTable.GetString(18704), ResourceBlob.ReadInt32(10892) <> 0) = 0 OrElse MarkerType117.Invoke(pExtension, StringTable.GetString(20629), ResourceBlob.ReadInt32(10896) <> 0) = 0 OrElse MarkerType117.Invoke(pExtension, StringTable.GetString(8898), ResourceBlob.ReadInt32(10900) <> 0) = 0 Then
+                    If String.Compare(pExtension, StringTable.GetString(18704), ResourceBlob.ReadInt32(10892) <> 0) = 0 OrElse String.Compare(pExtension, StringTable.GetString(20629), ResourceBlob.ReadInt32(10896) <> 0) = 0 OrElse String.Compare(pExtension, StringTable.GetString(8898), ResourceBlob.ReadInt32(10900) <> 0) = 0 Then
 
-                        If SingletonHolder001.Invoke(ResourceBlob.ReadInt32(10904), pPath, InstanceHolder124.Run(GlobalVariables.MailPathData), CType(ResourceBlob.ReadInt32(10908), CompareMethod)) > ResourceBlob.ReadInt32(10912) Then
+                        If InStr(ResourceBlob.ReadInt32(10904), pPath, LCase(GlobalVariables.MailPathData), CType(ResourceBlob.ReadInt32(10908), CompareMethod)) > ResourceBlob.ReadInt32(10912) Then
 
                             Exit Sub
 
                         End If
 
-                        If SingletonHolder001.Invoke(ResourceBlob.ReadInt32(10916), pPath, InstanceHolder124.Run(GlobalVariables.MailTemp), CType(ResourceBlob.ReadInt32(10920), CompareMethod)) > ResourceBlob.ReadInt32(10924) Then
+                        If InStr(ResourceBlob.ReadInt32(10916), pPath, LCase(GlobalVariables.MailTemp), CType(ResourceBlob.ReadInt32(10920), CompareMethod)) > ResourceBlob.ReadInt32(10924) Then
 
                             Exit Sub
 
@@ -213,10 +213,10 @@ Partial Public Class Service
             ' whether or not it was added.
             If AppSettings.PortNumber > ResourceBlob.ReadInt32(10928) Then
 
-                If Not ListContains.Run(_fileList, EventArgsReader.Run(e)) Then
+                If Not _fileList.Contains(e.FullPath) Then
 
-                    InstanceHolder022.Invoke(Me, StringTable.GetString(20659), EventArgsReader.Run(e), Nothing)
-                    SharedHolder99.Run(_fileList, EventArgsReader.Run(e))
+                    WriteScan(StringTable.GetString(20659), e.FullPath, Nothing)
+                    _fileList.Add(e.FullPath)
 
                 End If
 
@@ -227,11 +227,11 @@ Partial Public Class Service
             CurrentTAsk = StringTable.GetString(1077)
 
             ' The three tests are nested, so the handler returns only when all of them pass.
-            If SingletonHolder001.Invoke(ResourceBlob.ReadInt32(10932), pPath, StringTable.GetString(20714), CType(ResourceBlob.ReadInt32(10936), CompareMethod)) > ResourceBlob.ReadInt32(10940) Then
+            If InStr(ResourceBlob.ReadInt32(10932), pPath, StringTable.GetString(20714), CType(ResourceBlob.ReadInt32(10936), CompareMethod)) > ResourceBlob.ReadInt32(10940) Then
 
-                If SingletonHolder001.Invoke(ResourceBlob.ReadInt32(10944), pPath, StringTable.GetString(20729), CType(ResourceBlob.ReadInt32(10948), CompareMethod)) > ResourceBlob.ReadInt32(10952) Then
+                If InStr(ResourceBlob.ReadInt32(10944), pPath, StringTable.GetString(20729), CType(ResourceBlob.ReadInt32(10948), CompareMethod)) > ResourceBlob.ReadInt32(10952) Then
 
-                    If SingletonHolder001.Invoke(ResourceBlob.ReadInt32(10956), pPath, MarkerType005.Invoke(StringTable.GetString(75), SingletonHolder066.Invoke(MarkerType042.Invoke(InstanceHolder048.Invoke())), StringTable.GetString(75)), CType(ResourceBlob.ReadInt32(10960), CompareMethod)) > ResourceBlob.ReadInt32(10964) Then
+                    If InStr(ResourceBlob.ReadInt32(10956), pPath, String.Concat(StringTable.GetString(75), Convert.ToString(Year(DateTime.Now)), StringTable.GetString(75)), CType(ResourceBlob.ReadInt32(10960), CompareMethod)) > ResourceBlob.ReadInt32(10964) Then
 
                         Return
 
@@ -242,9 +242,9 @@ Partial Public Class Service
             End If
 
             ' Returns only when both nested tests pass.
-            If SingletonHolder001.Invoke(ResourceBlob.ReadInt32(10968), pPath, StringTable.GetString(20714), CType(ResourceBlob.ReadInt32(10972), CompareMethod)) > ResourceBlob.ReadInt32(10976) Then
+            If InStr(ResourceBlob.ReadInt32(10968), pPath, StringTable.GetString(20714), CType(ResourceBlob.ReadInt32(10972), CompareMethod)) > ResourceBlob.ReadInt32(10976) Then
 
-                If SingletonHolder001.Invoke(ResourceBlob.ReadInt32(10980), pPath, SingletonHolder021.Invoke(StringTable.GetString(20729), StringReplacer.Run(InstanceHolder124.Run(StringConverter.Run(StringTable.GetString(18569))), CharConverter.Invoke(ResourceBlob.ReadInt32(10984)), StringTable.GetString(75))), CType(ResourceBlob.ReadInt32(10988), CompareMethod)) > ResourceBlob.ReadInt32(10992) Then
+                If InStr(ResourceBlob.ReadInt32(10980), pPath, String.Concat(StringTable.GetString(20729), LCase(StringTable.GetString(18569)).Replace(ChrW(ResourceBlob.ReadInt32(10984)), StringTable.GetString(75))), CType(ResourceBlob.ReadInt32(10988), CompareMethod)) > ResourceBlob.ReadInt32(10992) Then
 
                     Return
 
@@ -252,7 +252,7 @@ Partial Public Class Service
 
             End If
 
-            If SingletonHolder001.Invoke(ResourceBlob.ReadInt32(10996), pPath, StringTable.GetString(20748), CType(ResourceBlob.ReadInt32(11000), CompareMethod)) > ResourceBlob.ReadInt32(11004) Then
+            If InStr(ResourceBlob.ReadInt32(10996), pPath, StringTable.GetString(20748), CType(ResourceBlob.ReadInt32(11000), CompareMethod)) > ResourceBlob.ReadInt32(11004) Then
 
                 Return
 
@@ -262,12 +262,12 @@ Partial Public Class Service
 
             ' Files found in RecentTaskList are queued and returned before the statistics update,
             ' so they are not counted.
-            If InstanceHolder1262.Run(GlobalVariables.RecentTaskList, EventArgsReader.Run(e)) Then
+            If GlobalVariables.RecentTaskList.ContainsKey(e.FullPath) Then
 
-                If Not ListContains.Run(_fileList, EventArgsReader.Run(e)) Then
+                If Not _fileList.Contains(e.FullPath) Then
 
-                    InstanceHolder022.Invoke(Me, StringTable.GetString(20844), EventArgsReader.Run(e), Nothing)
-                    SharedHolder99.Run(_fileList, EventArgsReader.Run(e))
+                    WriteScan(StringTable.GetString(20844), e.FullPath, Nothing)
+                    _fileList.Add(e.FullPath)
 
                 End If
 
@@ -283,21 +283,21 @@ Partial Public Class Service
 
             CurrentTAsk = StringTable.GetString(20909)
 
-            ' If either check passes, a file is queued here only when both SenderAllowCheck and
-            ' ServiceBusyCheck return False. A file already in _fileList falls through to the
+            ' If either check passes, a file is queued here only when both isPathExclude and
+            ' isPathExcludeInNoExt return False. A file already in _fileList falls through to the
             ' stages below.
-            If InstanceHolder44.Invoke(pExtension) OrElse ListContains.Run(_failedFiles, pExtension) Then
+            If String.IsNullOrEmpty(pExtension) OrElse _failedFiles.Contains(pExtension) Then
 
-                If SenderAllowCheck.Invoke(Me, EventArgsReader.Run(e)) OrElse ServiceBusyCheck.Invoke(Me, EventArgsReader.Run(e)) Then
+                If isPathExclude(e.FullPath) OrElse isPathExcludeInNoExt(e.FullPath) Then
 
                     Return
 
                 End If
 
-                If Not ListContains.Run(_fileList, EventArgsReader.Run(e)) Then
+                If Not _fileList.Contains(e.FullPath) Then
 
-                    InstanceHolder022.Invoke(Me, StringTable.GetString(20928), EventArgsReader.Run(e), Nothing)
-                    SharedHolder99.Run(_fileList, EventArgsReader.Run(e))
+                    WriteScan(StringTable.GetString(20928), e.FullPath, Nothing)
+                    _fileList.Add(e.FullPath)
                     Return
 
                 End If
@@ -307,20 +307,20 @@ Partial Public Class Service
             CurrentTAsk = StringTable.GetString(20981)
 
             ' Extensions in _pendingFiles are never queued by the final step.
-            If ListContains.Run(_pendingFiles, pExtension) Then
+            If _pendingFiles.Contains(pExtension) Then
 
                 Return
 
             End If
 
-            ' The final queueing happens only when the file is not yet listed and SenderAllowCheck
+            ' The final queueing happens only when the file is not yet listed and isPathExclude
             ' returns False.
-            If Not ListContains.Run(_fileList, EventArgsReader.Run(e)) Then
+            If Not _fileList.Contains(e.FullPath) Then
 
-                If Not SenderAllowCheck.Invoke(Me, EventArgsReader.Run(e)) Then
+                If Not isPathExclude(e.FullPath) Then
 
-                    InstanceHolder022.Invoke(Me, StringTable.GetString(21014), EventArgsReader.Run(e), Nothing)
-                    SharedHolder99.Run(_fileList, EventArgsReader.Run(e))
+                    WriteScan(StringTable.GetString(21014), e.FullPath, Nothing)
+                    _fileList.Add(e.FullPath)
 
                 End If
 
@@ -330,16 +330,16 @@ Partial Public Class Service
 
             Dim logApp As Logger = GlobalVariables.LogApp
             Dim messageType As Integer = ResourceBlob.ReadInt32(11008)
-            Dim message As String = SingletonHolder021.Invoke(StringTable.GetString(21061), InstanceHolder1392.Run(eg))
+            Dim message As String = String.Concat(StringTable.GetString(21061), Logger.GetMessage(eg))
             ' The array length and every index come from stored values. They must stay consistent,
             ' or filling the details throws inside the catch block.
             Dim details As String() = New String(ResourceBlob.ReadInt32(11012) - 1) {}
             details(ResourceBlob.ReadInt32(11016)) = StringTable.GetString(17337)
             details(ResourceBlob.ReadInt32(11020)) = StringTable.GetString(21108)
-            details(ResourceBlob.ReadInt32(11024)) = SingletonHolder066.Invoke(SharedHolder120.Run(eg))
+            details(ResourceBlob.ReadInt32(11024)) = Convert.ToString(eg.StackTrace)
             ' Records the stage label that was current when the exception occurred.
             details(ResourceBlob.ReadInt32(11028)) = CurrentTAsk
-            Dim logResult As String = DetailLogWriter.Run(logApp, CType(messageType, Logger.TipoMensaje), message, SingletonHolder087.Invoke(details), ResourceBlob.ReadInt32(11032) <> 0)
+            Dim logResult As String = logApp.Reg(CType(messageType, Logger.TipoMensaje), message, details.ToList(), ResourceBlob.ReadInt32(11032) <> 0)
 
         End Try
 

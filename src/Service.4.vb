@@ -19,20 +19,20 @@ Partial Public Class Service
             ' finished.
             If Not AppSettings.IsVerboseLogging OrElse Not GlobalVariables.SetupCompleted Then Return
 
-            If SingletonHolder001.Invoke(ResourceBlob.ReadInt32(11036), EventArgsReader.Execute(f), StringTable.GetString(20388), CType(ResourceBlob.ReadInt32(11040), CompareMethod)) > ResourceBlob.ReadInt32(11044) Then Return
+            If InStr(ResourceBlob.ReadInt32(11036), f.FullPath, StringTable.GetString(20388), CType(ResourceBlob.ReadInt32(11040), CompareMethod)) > ResourceBlob.ReadInt32(11044) Then Return
 
-            directorioOperacion = InstanceHolder124.Execute(SingletonHolder002.Invoke(EventArgsReader.Execute(f)))
-            nombreArchivo = InstanceHolder124.Execute(MarkerType007.Invoke(EventArgsReader.Execute(f)))
+            directorioOperacion = LCase(Path.GetDirectoryName(f.FullPath))
+            nombreArchivo = LCase(Path.GetFileName(f.FullPath))
 
             step_progress = StringTable.GetString(21182)
 
             ' The first matching entry ends handling. The debug log is optional, but the
             ' Return runs either way.
             For Each rutaLista As String In _changedFiles
-                If SingletonHolder001.Invoke(ResourceBlob.ReadInt32(11048), directorioOperacion, InstanceHolder124.Execute(rutaLista), CType(ResourceBlob.ReadInt32(11052), CompareMethod)) > ResourceBlob.ReadInt32(11056) Then
+                If InStr(ResourceBlob.ReadInt32(11048), directorioOperacion, LCase(rutaLista), CType(ResourceBlob.ReadInt32(11052), CompareMethod)) > ResourceBlob.ReadInt32(11056) Then
                     If AppSettings.DebugEnabled Then
-                        If MarkerType117.Invoke(nombreArchivo, SingletonHolder021.Invoke(InstanceHolder124.Execute(StringReplacer.Invoke(StringTable.GetString(18569), CharConverter.Invoke(ResourceBlob.ReadInt32(11060)), String.Empty)), StringTable.GetString(15026)), ResourceBlob.ReadInt32(11064) <> 0) <> 0 Then
-                            SharedHolder044.Execute(AppSettings.Log, StringTable.GetString(21211), MarkerType005.Invoke(rutaLista, StringTable.GetString(21256), EventArgsReader.Execute(f)), Nothing)
+                        If String.Compare(nombreArchivo, String.Concat(LCase(StringTable.GetString(18569).Replace(ChrW(ResourceBlob.ReadInt32(11060)), String.Empty)), StringTable.GetString(15026)), ResourceBlob.ReadInt32(11064) <> 0) <> 0 Then
+                            AppSettings.Log.Debug(StringTable.GetString(21211), String.Concat(rutaLista, StringTable.GetString(21256), f.FullPath), Nothing)
                         End If
                     End If
                     Return
@@ -40,8 +40,8 @@ Partial Public Class Service
             Next
 
             If AppSettings.DebugEnabled Then
-                If MarkerType117.Invoke(nombreArchivo, SingletonHolder021.Invoke(InstanceHolder124.Execute(StringReplacer.Invoke(StringTable.GetString(18569), CharConverter.Invoke(ResourceBlob.ReadInt32(11068)), String.Empty)), StringTable.GetString(15026)), ResourceBlob.ReadInt32(11072) <> 0) <> 0 Then
-                    SharedHolder044.Execute(AppSettings.Log, StringTable.GetString(21265), EventArgsReader.Execute(f), Nothing)
+                If String.Compare(nombreArchivo, String.Concat(LCase(StringTable.GetString(18569).Replace(ChrW(ResourceBlob.ReadInt32(11068)), String.Empty)), StringTable.GetString(15026)), ResourceBlob.ReadInt32(11072) <> 0) <> 0 Then
+                    AppSettings.Log.Debug(StringTable.GetString(21265), f.FullPath, Nothing)
                 End If
             End If
 
@@ -52,33 +52,33 @@ Partial Public Class Service
             If AppSettings.PortNumber > ResourceBlob.ReadInt32(11076) Then
                 ' A path already in _fileList is not queued again, so repeated renames of one
                 ' file queue it once. The branch returns whether or not it added anything.
-                If Not ListContains.Execute(_fileList, EventArgsReader.Execute(f)) Then
-                    InstanceHolder022.Invoke(Me, StringTable.GetString(20659), EventArgsReader.Execute(f), Nothing)
-                    SharedHolder99.Execute(_fileList, EventArgsReader.Execute(f))
+                If Not _fileList.Contains(f.FullPath) Then
+                    WriteScan(StringTable.GetString(20659), f.FullPath, Nothing)
+                    _fileList.Add(f.FullPath)
                 End If
                 Return
             End If
 
             If GlobalVariables.isPausedByPerformance Then
-                If Not ListContains.Execute(_fileList, EventArgsReader.Execute(f)) Then
-                    InstanceHolder022.Invoke(Me, StringTable.GetString(21280), EventArgsReader.Execute(f), Nothing)
-                    SharedHolder99.Execute(_fileList, EventArgsReader.Execute(f))
+                If Not _fileList.Contains(f.FullPath) Then
+                    WriteScan(StringTable.GetString(21280), f.FullPath, Nothing)
+                    _fileList.Add(f.FullPath)
                 End If
                 Return
             End If
 
             ' Renames under the running assembly's location are dropped before any task or
             ' scan logic runs.
-            If SingletonHolder001.Invoke(ResourceBlob.ReadInt32(11080), directorioOperacion, InstanceHolder124.Execute(StringConverter.Execute(LocationReader.Execute(InstanceHolder0122.Execute(AppAssembly.Value)))), CType(ResourceBlob.ReadInt32(11084), CompareMethod)) > ResourceBlob.ReadInt32(11088) Then Return
+            If InStr(ResourceBlob.ReadInt32(11080), directorioOperacion, LCase(My.Application.Info.DirectoryPath), CType(ResourceBlob.ReadInt32(11084), CompareMethod)) > ResourceBlob.ReadInt32(11088) Then Return
 
             step_progress = StringTable.GetString(20815)
 
             ' Paths found in GlobalVariables.RecentTaskList are queued in the same way rather
             ' than scanned again.
-            If InstanceHolder1262.Execute(GlobalVariables.RecentTaskList, EventArgsReader.Execute(f)) Then
-                If Not ListContains.Execute(_fileList, EventArgsReader.Execute(f)) Then
-                    InstanceHolder022.Invoke(Me, StringTable.GetString(21357), EventArgsReader.Execute(f), Nothing)
-                    SharedHolder99.Execute(_fileList, EventArgsReader.Execute(f))
+            If GlobalVariables.RecentTaskList.ContainsKey(f.FullPath) Then
+                If Not _fileList.Contains(f.FullPath) Then
+                    WriteScan(StringTable.GetString(21357), f.FullPath, Nothing)
+                    _fileList.Add(f.FullPath)
                 End If
                 Return
             End If
@@ -89,56 +89,56 @@ Partial Public Class Service
             ScanStatsWriter.UpdateScanStats(StringTable.GetString(20898))
 
             ' Either directory match sends the file to scan without looking at extensions.
-            If SingletonHolder001.Invoke(ResourceBlob.ReadInt32(11092), directorioOperacion, StringTable.GetString(21420), CType(ResourceBlob.ReadInt32(11096), CompareMethod)) > ResourceBlob.ReadInt32(11100) OrElse SingletonHolder001.Invoke(ResourceBlob.ReadInt32(11104), directorioOperacion, StringTable.GetString(21443), CType(ResourceBlob.ReadInt32(11108), CompareMethod)) > ResourceBlob.ReadInt32(11112) Then
-                InstanceHolder022.Invoke(Me, StringTable.GetString(21466), MarkerType005.Invoke(SharedHolder061.Execute(f), StringTable.GetString(21493), EventArgsReader.Execute(f)), Nothing)
-                MarkerType067.Invoke(Me, EventArgsReader.Execute(f))
+            If InStr(ResourceBlob.ReadInt32(11092), directorioOperacion, StringTable.GetString(21420), CType(ResourceBlob.ReadInt32(11096), CompareMethod)) > ResourceBlob.ReadInt32(11100) OrElse InStr(ResourceBlob.ReadInt32(11104), directorioOperacion, StringTable.GetString(21443), CType(ResourceBlob.ReadInt32(11108), CompareMethod)) > ResourceBlob.ReadInt32(11112) Then
+                WriteScan(StringTable.GetString(21466), String.Concat(f.OldFullPath, StringTable.GetString(21493), f.FullPath), Nothing)
+                AddFileToScan(f.FullPath)
                 Return
             End If
 
             step_progress = StringTable.GetString(21500)
             ' Each extension lookup has its own phase label, so a failure shows which path
             ' caused it.
-            extAnterior = InstanceHolder124.Execute(ExtensionExtractor.Invoke(SharedHolder061.Execute(f)))
+            extAnterior = LCase(Path.GetExtension(f.OldFullPath))
             step_progress = StringTable.GetString(21513)
-            extFile = InstanceHolder124.Execute(ExtensionExtractor.Invoke(EventArgsReader.Execute(f)))
+            extFile = LCase(Path.GetExtension(f.FullPath))
 
             ' The extension checks are ordered and each one returns. Moving one can change the
             ' outcome of later ones, since those assume the earlier ones did not match.
-            If InstanceHolder44.Invoke(extAnterior) Then
-                If InstanceHolder44.Invoke(extFile) Then
+            If String.IsNullOrEmpty(extAnterior) Then
+                If String.IsNullOrEmpty(extFile) Then
                     ScanStatsWriter.UpdateScanStats(StringTable.GetString(15242))
                     Return
                 End If
             End If
 
-            If InstanceHolder44.Invoke(extAnterior) Then
-                If InstanceHolder132.Execute(SharedHolder061.Execute(f)) < ResourceBlob.ReadInt32(11116) Then
-                    If ListContains.Execute(_pendingFiles, extFile) Then
+            If String.IsNullOrEmpty(extAnterior) Then
+                If SystemOS.File.Size(f.OldFullPath) < ResourceBlob.ReadInt32(11116) Then
+                    If _pendingFiles.Contains(extFile) Then
                         ScanStatsWriter.UpdateScanStats(StringTable.GetString(15242))
                         Return
                     End If
                 End If
             End If
 
-            If MarkerType117.Invoke(extFile, StringTable.GetString(18551), ResourceBlob.ReadInt32(11120) <> 0) = 0 Then
-                If FileExclusionCheck.Invoke(EventArgsReader.Execute(f)) Then
+            If String.Compare(extFile, StringTable.GetString(18551), ResourceBlob.ReadInt32(11120) <> 0) = 0 Then
+                If SystemOS.File.VericateWindowsFile(f.FullPath) Then
                     ScanStatsWriter.UpdateScanStats(StringTable.GetString(15242))
                     Return
                 End If
             End If
 
-            ' Reached only when the earlier InstanceHolder44 checks did not return. Here a new
+            ' Reached only when the earlier String.IsNullOrEmpty checks did not return. Here a new
             ' extension that is in _failedFiles, or not in _pendingFiles, is sent to scan.
-            If InstanceHolder44.Invoke(extAnterior) Then
-                If ListContains.Execute(_failedFiles, extFile) OrElse Not ListContains.Execute(_pendingFiles, extFile) Then
-                    InstanceHolder022.Invoke(Me, StringTable.GetString(21466), MarkerType005.Invoke(SharedHolder061.Execute(f), StringTable.GetString(21493), EventArgsReader.Execute(f)), Nothing)
-                    MarkerType067.Invoke(Me, EventArgsReader.Execute(f))
+            If String.IsNullOrEmpty(extAnterior) Then
+                If _failedFiles.Contains(extFile) OrElse Not _pendingFiles.Contains(extFile) Then
+                    WriteScan(StringTable.GetString(21466), String.Concat(f.OldFullPath, StringTable.GetString(21493), f.FullPath), Nothing)
+                    AddFileToScan(f.FullPath)
                     Return
                 End If
             End If
 
-            If InstanceHolder44.Invoke(extFile) Then
-                If Not ListContains.Execute(_failedFiles, extAnterior) Then
+            If String.IsNullOrEmpty(extFile) Then
+                If Not _failedFiles.Contains(extAnterior) Then
                     ScanStatsWriter.UpdateScanStats(StringTable.GetString(15242))
                     Return
                 End If
@@ -147,44 +147,44 @@ Partial Public Class Service
             step_progress = StringTable.GetString(20909)
 
             ' A new extension listed in _failedFiles always triggers a scan from here on.
-            If ListContains.Execute(_failedFiles, extFile) Then
-                InstanceHolder022.Invoke(Me, StringTable.GetString(21466), MarkerType005.Invoke(SharedHolder061.Execute(f), StringTable.GetString(21493), EventArgsReader.Execute(f)), Nothing)
-                MarkerType067.Invoke(Me, EventArgsReader.Execute(f))
+            If _failedFiles.Contains(extFile) Then
+                WriteScan(StringTable.GetString(21466), String.Concat(f.OldFullPath, StringTable.GetString(21493), f.FullPath), Nothing)
+                AddFileToScan(f.FullPath)
                 Return
             End If
 
-            ' `AndAlso` binds tighter than `OrElse`. This reads as "MarkerType117 returns 0,
+            ' `AndAlso` binds tighter than `OrElse`. This reads as "String.Compare returns 0,
             ' or both extensions are in _pendingFiles".
-            If MarkerType117.Invoke(extAnterior, extFile, ResourceBlob.ReadInt32(11124) <> 0) = 0 OrElse ListContains.Execute(_pendingFiles, extAnterior) AndAlso ListContains.Execute(_pendingFiles, extFile) Then
+            If String.Compare(extAnterior, extFile, ResourceBlob.ReadInt32(11124) <> 0) = 0 OrElse _pendingFiles.Contains(extAnterior) AndAlso _pendingFiles.Contains(extFile) Then
                 ScanStatsWriter.UpdateScanStats(StringTable.GetString(15242))
                 Return
             End If
 
             step_progress = StringTable.GetString(21526)
 
-            ' `And` does not short-circuit, so SenderAllowCheck runs for both paths even when
+            ' `And` does not short-circuit, so isPathExclude runs for both paths even when
             ' the first call returns False.
-            If SenderAllowCheck.Invoke(Me, SharedHolder061.Execute(f)) And SenderAllowCheck.Invoke(Me, EventArgsReader.Execute(f)) Then
+            If isPathExclude(f.OldFullPath) And isPathExclude(f.FullPath) Then
                 ScanStatsWriter.UpdateScanStats(StringTable.GetString(15242))
                 Return
             End If
 
             ' A rename that no rule above has ignored, queued or scanned is logged and sent to
             ' scan.
-            InstanceHolder022.Invoke(Me, StringTable.GetString(21553), MarkerType005.Invoke(SharedHolder061.Execute(f), StringTable.GetString(21493), EventArgsReader.Execute(f)), Nothing)
-            MarkerType067.Invoke(Me, EventArgsReader.Execute(f))
+            WriteScan(StringTable.GetString(21553), String.Concat(f.OldFullPath, StringTable.GetString(21493), f.FullPath), Nothing)
+            AddFileToScan(f.FullPath)
 
         Catch ex As Exception
             Dim logApp As Logger = GlobalVariables.LogApp
             Dim tipo As Integer = ResourceBlob.ReadInt32(11128)
-            Dim mensaje As String = SingletonHolder021.Invoke(StringTable.GetString(21566), InstanceHolder1392.Execute(ex))
+            Dim mensaje As String = String.Concat(StringTable.GetString(21566), Logger.GetMessage(ex))
             Dim detalles(ResourceBlob.ReadInt32(11132) - 1) As String
             detalles(ResourceBlob.ReadInt32(11136)) = StringTable.GetString(17337)
             detalles(ResourceBlob.ReadInt32(11140)) = StringTable.GetString(21613)
-            detalles(ResourceBlob.ReadInt32(11144)) = SingletonHolder066.Invoke(SharedHolder120.Execute(ex))
+            detalles(ResourceBlob.ReadInt32(11144)) = Convert.ToString(ex.StackTrace)
             ' step_progress records the last phase reached before the failure.
             detalles(ResourceBlob.ReadInt32(11148)) = step_progress
-            DetailLogWriter.Execute(logApp, CType(tipo, Logger.TipoMensaje), mensaje, SingletonHolder087.Invoke(detalles), ResourceBlob.ReadInt32(11152) <> 0)
+            logApp.Reg(CType(tipo, Logger.TipoMensaje), mensaje, detalles.ToList(), ResourceBlob.ReadInt32(11152) <> 0)
         End Try
 
     End Sub

@@ -17,23 +17,23 @@ Partial Public Class Service
             ' completes are dropped rather than queued.
             If Not (AppSettings.IsVerboseLogging AndAlso GlobalVariables.SetupCompleted) Then Exit Sub
 
-            ' Each SingletonHolder001 call takes a start value, the text to search, the text
+            ' Each InStr call takes a start value, the text to search, the text
             ' sought and a CompareMethod. A result above the threshold ends handling for this
             ' event.
-            If SingletonHolder001.Invoke(ResourceBlob.ReadInt32(11156), EventArgsReader.Run(e), StringTable.GetString(20388), CType(ResourceBlob.ReadInt32(11160), CompareMethod)) > ResourceBlob.ReadInt32(11164) Then Exit Sub
+            If InStr(ResourceBlob.ReadInt32(11156), e.FullPath, StringTable.GetString(20388), CType(ResourceBlob.ReadInt32(11160), CompareMethod)) > ResourceBlob.ReadInt32(11164) Then Exit Sub
 
-            Dim pathFolder As String = InstanceHolder124.Run(SingletonHolder002.Invoke(EventArgsReader.Run(e)))
-            Dim SubFolder As String = InstanceHolder124.Run(MarkerType007.Invoke(EventArgsReader.Run(e)))
+            Dim pathFolder As String = LCase(Path.GetDirectoryName(e.FullPath))
+            Dim SubFolder As String = LCase(Path.GetFileName(e.FullPath))
             Dim fileLocked As Boolean
             Dim LocalFileInfo As String
 
             ' The first entry in _changedFiles that matches the changed path ends handling. The
             ' debug log below is written only for that first match.
             For Each CurrentPath As String In _changedFiles
-                If SingletonHolder001.Invoke(ResourceBlob.ReadInt32(11168), InstanceHolder124.Run(StringConverter.Run(SingletonHolder002.Invoke(EventArgsReader.Run(e)))), InstanceHolder124.Run(CurrentPath), CType(ResourceBlob.ReadInt32(11172), CompareMethod)) > ResourceBlob.ReadInt32(11176) Then
+                If InStr(ResourceBlob.ReadInt32(11168), LCase(Path.GetDirectoryName(e.FullPath)), LCase(CurrentPath), CType(ResourceBlob.ReadInt32(11172), CompareMethod)) > ResourceBlob.ReadInt32(11176) Then
                     If AppSettings.DebugEnabled Then
-                        If MarkerType117.Invoke(SubFolder, SingletonHolder021.Invoke(InstanceHolder124.Run(StringReplacer.Invoke(StringTable.GetString(18569), CharConverter.Invoke(ResourceBlob.ReadInt32(11180)), String.Empty)), StringTable.GetString(15026)), ResourceBlob.ReadInt32(11184) <> 0) <> 0 Then
-                            SharedHolder044.Run(AppSettings.Log, StringTable.GetString(21643), MarkerType005.Invoke(CurrentPath, StringTable.GetString(21256), EventArgsReader.Run(e)), Nothing)
+                        If String.Compare(SubFolder, String.Concat(LCase(StringTable.GetString(18569).Replace(ChrW(ResourceBlob.ReadInt32(11180)), String.Empty)), StringTable.GetString(15026)), ResourceBlob.ReadInt32(11184) <> 0) <> 0 Then
+                            AppSettings.Log.Debug(StringTable.GetString(21643), String.Concat(CurrentPath, StringTable.GetString(21256), e.FullPath), Nothing)
                         End If
                     End If
                     ' The event ends here even when debug logging is off, so a match is never
@@ -43,62 +43,62 @@ Partial Public Class Service
             Next
 
             If AppSettings.DebugEnabled Then
-                If MarkerType117.Invoke(SubFolder, SingletonHolder021.Invoke(InstanceHolder124.Run(StringReplacer.Invoke(StringTable.GetString(18569), CharConverter.Invoke(ResourceBlob.ReadInt32(11188)), String.Empty)), StringTable.GetString(15026)), ResourceBlob.ReadInt32(11192) <> 0) <> 0 Then
-                    SharedHolder044.Run(AppSettings.Log, StringTable.GetString(21688), EventArgsReader.Run(e), Nothing)
+                If String.Compare(SubFolder, String.Concat(LCase(StringTable.GetString(18569).Replace(ChrW(ResourceBlob.ReadInt32(11188)), String.Empty)), StringTable.GetString(15026)), ResourceBlob.ReadInt32(11192) <> 0) <> 0 Then
+                    AppSettings.Log.Debug(StringTable.GetString(21688), e.FullPath, Nothing)
                 End If
             End If
 
             ' The nested checks mean handling stops only when both conditions hold for pathFolder.
             ' Either one alone does not stop it.
-            If SingletonHolder001.Invoke(ResourceBlob.ReadInt32(11196), pathFolder, StringTable.GetString(21703), CType(ResourceBlob.ReadInt32(11200), CompareMethod)) > ResourceBlob.ReadInt32(11204) Then
-                If SingletonHolder001.Invoke(ResourceBlob.ReadInt32(11208), pathFolder, StringTable.GetString(21742), CType(ResourceBlob.ReadInt32(11212), CompareMethod)) > ResourceBlob.ReadInt32(11216) Then
+            If InStr(ResourceBlob.ReadInt32(11196), pathFolder, StringTable.GetString(21703), CType(ResourceBlob.ReadInt32(11200), CompareMethod)) > ResourceBlob.ReadInt32(11204) Then
+                If InStr(ResourceBlob.ReadInt32(11208), pathFolder, StringTable.GetString(21742), CType(ResourceBlob.ReadInt32(11212), CompareMethod)) > ResourceBlob.ReadInt32(11216) Then
                     Exit Sub
                 End If
             End If
 
-            If SingletonHolder001.Invoke(ResourceBlob.ReadInt32(11220), pathFolder, StringTable.GetString(18459), CType(ResourceBlob.ReadInt32(11224), CompareMethod)) > ResourceBlob.ReadInt32(11228) Then
+            If InStr(ResourceBlob.ReadInt32(11220), pathFolder, StringTable.GetString(18459), CType(ResourceBlob.ReadInt32(11224), CompareMethod)) > ResourceBlob.ReadInt32(11228) Then
                 Exit Sub
             End If
 
             NewID = StringTable.GetString(21751)
 
             ' Locked files leave here, before their extension or destination is read.
-            fileLocked = InstanceHolder1452.Invoke(EventArgsReader.Run(e))
+            fileLocked = SystemOS.File.IsBlocked(e.FullPath)
             If fileLocked Then Exit Sub
 
             NewID = StringTable.GetString(21766)
 
-            LocalFileInfo = InstanceHolder124.Run(ExtensionExtractor.Invoke(EventArgsReader.Run(e)))
+            LocalFileInfo = LCase(Path.GetExtension(e.FullPath))
 
             NewID = StringTable.GetString(21781)
 
             ' A result of 0 from any one of these seven comparisons sends the file to
-            ' MarkerType077 and stops. The OrElse chain stops at the first 0.
-            If MarkerType117.Invoke(LocalFileInfo, StringTable.GetString(18682), ResourceBlob.ReadInt32(11232) <> 0) = 0 OrElse MarkerType117.Invoke(LocalFileInfo, StringTable.GetString(15026), ResourceBlob.ReadInt32(11236) <> 0) = 0 OrElse MarkerType117.Invoke(LocalFileInfo, StringTable.GetString(18620), ResourceBlob.ReadInt32(11240) <> 0) = 0 OrElse MarkerType117.Invoke(LocalFileInfo, StringTable.GetString(8898), ResourceBlob.ReadInt32(11244) <> 0) = 0 OrElse MarkerType117.Invoke(LocalFileInfo, StringTable.GetString(20414), ResourceBlob.ReadInt32(11248) <> 0) = 0 OrElse MarkerType117.Invoke(LocalFileInfo, StringTable.GetString(18715), ResourceBlob.ReadInt32(11252) <> 0) = 0 OrElse MarkerType117.Invoke(LocalFileInfo, StringTable.GetString(18704), ResourceBlob.ReadInt32(11256) <> 0) = 0 Then
-                MarkerType077.Invoke(Me, StringTable.GetString(21800), EventArgsReader.Run(e), Nothing)
+            ' WriteExclude and stops. The OrElse chain stops at the first 0.
+            If String.Compare(LocalFileInfo, StringTable.GetString(18682), ResourceBlob.ReadInt32(11232) <> 0) = 0 OrElse String.Compare(LocalFileInfo, StringTable.GetString(15026), ResourceBlob.ReadInt32(11236) <> 0) = 0 OrElse String.Compare(LocalFileInfo, StringTable.GetString(18620), ResourceBlob.ReadInt32(11240) <> 0) = 0 OrElse String.Compare(LocalFileInfo, StringTable.GetString(8898), ResourceBlob.ReadInt32(11244) <> 0) = 0 OrElse String.Compare(LocalFileInfo, StringTable.GetString(20414), ResourceBlob.ReadInt32(11248) <> 0) = 0 OrElse String.Compare(LocalFileInfo, StringTable.GetString(18715), ResourceBlob.ReadInt32(11252) <> 0) = 0 OrElse String.Compare(LocalFileInfo, StringTable.GetString(18704), ResourceBlob.ReadInt32(11256) <> 0) = 0 Then
+                WriteExclude(StringTable.GetString(21800), e.FullPath, Nothing)
                 Exit Sub
             End If
 
             ' The exclusion check runs only for files that match this one extension.
-            If MarkerType117.Invoke(LocalFileInfo, StringTable.GetString(18551), ResourceBlob.ReadInt32(11260) <> 0) = 0 Then
-                If FileExclusionCheck.Invoke(EventArgsReader.Run(e)) Then
+            If String.Compare(LocalFileInfo, StringTable.GetString(18551), ResourceBlob.ReadInt32(11260) <> 0) = 0 Then
+                If SystemOS.File.VericateWindowsFile(e.FullPath) Then
                     Exit Sub
                 End If
             End If
 
             ' The resolved destination decides whether the file is handled here or goes through
             ' the later checks.
-            Dim RecordReadPosix As String = DestinationResolver.Invoke(Me, EventArgsReader.Run(e), LocalFileInfo)
+            Dim RecordReadPosix As String = isPathInclude(e.FullPath, LocalFileInfo)
 
-            If MarkerType117.Invoke(RecordReadPosix, StringTable.GetString(20498), ResourceBlob.ReadInt32(11264) <> 0) <> 0 Then
-                ' Inside the first branch, a further result of 0 goes to MarkerType077. Any other
-                ' value takes the MarkerType067/InstanceHolder022 path.
-                If MarkerType117.Invoke(RecordReadPosix, StringTable.GetString(20515), ResourceBlob.ReadInt32(11268) <> 0) = 0 Then
-                    MarkerType077.Invoke(Me, StringTable.GetString(21821), EventArgsReader.Run(e), Nothing)
+            If String.Compare(RecordReadPosix, StringTable.GetString(20498), ResourceBlob.ReadInt32(11264) <> 0) <> 0 Then
+                ' Inside the first branch, a further result of 0 goes to WriteExclude. Any other
+                ' value takes the AddFileToScan/WriteScan path.
+                If String.Compare(RecordReadPosix, StringTable.GetString(20515), ResourceBlob.ReadInt32(11268) <> 0) = 0 Then
+                    WriteExclude(StringTable.GetString(21821), e.FullPath, Nothing)
                     Exit Sub
                 End If
-                MarkerType067.Invoke(Me, EventArgsReader.Run(e))
-                InstanceHolder022.Invoke(Me, StringTable.GetString(21850), EventArgsReader.Run(e), Nothing)
+                AddFileToScan(e.FullPath)
+                WriteScan(StringTable.GetString(21850), e.FullPath, Nothing)
                 Exit Sub
             End If
 
@@ -107,16 +107,16 @@ Partial Public Class Service
             ' The mail-path checks apply only when MailScan and MailFilter are set and the server
             ' name compares to 0.
             If GlobalVariables.MailScan Then
-                If MarkerType117.Invoke(GlobalVariables.MailServer, StringTable.GetString(15913), ResourceBlob.ReadInt32(11272) <> 0) = 0 AndAlso GlobalVariables.MailFilter Then
+                If String.Compare(GlobalVariables.MailServer, StringTable.GetString(15913), ResourceBlob.ReadInt32(11272) <> 0) = 0 AndAlso GlobalVariables.MailFilter Then
                     ' A file already in _pendingFiles under MailPath is skipped, so it is not
                     ' handled twice.
-                    If ListContains.Run(_pendingFiles, LocalFileInfo) Then
-                        If SingletonHolder001.Invoke(ResourceBlob.ReadInt32(11276), pathFolder, InstanceHolder124.Run(GlobalVariables.MailPath), CType(ResourceBlob.ReadInt32(11280), CompareMethod)) > ResourceBlob.ReadInt32(11284) Then
+                    If _pendingFiles.Contains(LocalFileInfo) Then
+                        If InStr(ResourceBlob.ReadInt32(11276), pathFolder, LCase(GlobalVariables.MailPath), CType(ResourceBlob.ReadInt32(11280), CompareMethod)) > ResourceBlob.ReadInt32(11284) Then
                             Exit Sub
                         End If
                     End If
-                    If MarkerType117.Invoke(LocalFileInfo, StringTable.GetString(20596), ResourceBlob.ReadInt32(11288) <> 0) = 0 OrElse MarkerType117.Invoke(LocalFileInfo, StringTable.GetString(20605), ResourceBlob.ReadInt32(11292) <> 0) = 0 Then
-                        If SingletonHolder001.Invoke(ResourceBlob.ReadInt32(11296), pathFolder, InstanceHolder124.Run(GlobalVariables.MailTemp), CType(ResourceBlob.ReadInt32(11300), CompareMethod)) > ResourceBlob.ReadInt32(11304) Then
+                    If String.Compare(LocalFileInfo, StringTable.GetString(20596), ResourceBlob.ReadInt32(11288) <> 0) = 0 OrElse String.Compare(LocalFileInfo, StringTable.GetString(20605), ResourceBlob.ReadInt32(11292) <> 0) = 0 Then
+                        If InStr(ResourceBlob.ReadInt32(11296), pathFolder, LCase(GlobalVariables.MailTemp), CType(ResourceBlob.ReadInt32(11300), CompareMethod)) > ResourceBlob.ReadInt32(11304) Then
                             Exit Sub
                         End If
                     End If
@@ -124,46 +124,46 @@ Partial Public Class Service
             End If
 
             If GlobalVariables.MailScan Then
-                If MarkerType117.Invoke(GlobalVariables.MailServer, StringTable.GetString(15934), ResourceBlob.ReadInt32(11308) <> 0) = 0 AndAlso GlobalVariables.MailFilter Then
+                If String.Compare(GlobalVariables.MailServer, StringTable.GetString(15934), ResourceBlob.ReadInt32(11308) <> 0) = 0 AndAlso GlobalVariables.MailFilter Then
                     ' The match position is turned into text and then into a number so that it can
                     ' be compared with the double threshold.
-                    Dim matchPosition As Integer = SingletonHolder001.Invoke(ResourceBlob.ReadInt32(11312), pathFolder, SingletonHolder021.Invoke(SingletonHolder002.Invoke(GlobalVariables.MailPathData), StringTable.GetString(20614)), CType(ResourceBlob.ReadInt32(11316), CompareMethod))
-                    If InstanceHolder1062.Invoke(InstanceHolder124.Run(IntFormatter.Invoke(matchPosition))) > ResourceBlob.ReadDouble(11320) Then
+                    Dim matchPosition As Integer = InStr(ResourceBlob.ReadInt32(11312), pathFolder, String.Concat(Path.GetDirectoryName(GlobalVariables.MailPathData), StringTable.GetString(20614)), CType(ResourceBlob.ReadInt32(11316), CompareMethod))
+                    If Val(LCase(CStr(matchPosition))) > ResourceBlob.ReadDouble(11320) Then
                         Exit Sub
                     End If
-                    If MarkerType117.Invoke(LocalFileInfo, StringTable.GetString(18704), ResourceBlob.ReadInt32(11328) <> 0) = 0 OrElse MarkerType117.Invoke(LocalFileInfo, StringTable.GetString(20629), ResourceBlob.ReadInt32(11332) <> 0) = 0 OrElse MarkerType117.Invoke(LocalFileInfo, StringTable.GetString(8898), ResourceBlob.ReadInt32(11336) <> 0) = 0 Then
-                        If SingletonHolder001.Invoke(ResourceBlob.ReadInt32(11340), pathFolder, InstanceHolder124.Run(GlobalVariables.MailPathData), CType(ResourceBlob.ReadInt32(11344), CompareMethod)) > ResourceBlob.ReadInt32(11348) Then
+                    If String.Compare(LocalFileInfo, StringTable.GetString(18704), ResourceBlob.ReadInt32(11328) <> 0) = 0 OrElse String.Compare(LocalFileInfo, StringTable.GetString(20629), ResourceBlob.ReadInt32(11332) <> 0) = 0 OrElse String.Compare(LocalFileInfo, StringTable.GetString(8898), ResourceBlob.ReadInt32(11336) <> 0) = 0 Then
+                        If InStr(ResourceBlob.ReadInt32(11340), pathFolder, LCase(GlobalVariables.MailPathData), CType(ResourceBlob.ReadInt32(11344), CompareMethod)) > ResourceBlob.ReadInt32(11348) Then
                             Exit Sub
                         End If
-                        If SingletonHolder001.Invoke(ResourceBlob.ReadInt32(11352), pathFolder, InstanceHolder124.Run(GlobalVariables.MailTemp), CType(ResourceBlob.ReadInt32(11356), CompareMethod)) > ResourceBlob.ReadInt32(11360) Then
+                        If InStr(ResourceBlob.ReadInt32(11352), pathFolder, LCase(GlobalVariables.MailTemp), CType(ResourceBlob.ReadInt32(11356), CompareMethod)) > ResourceBlob.ReadInt32(11360) Then
                             Exit Sub
                         End If
                     End If
                 End If
             End If
 
-            If SingletonHolder001.Invoke(ResourceBlob.ReadInt32(11364), pathFolder, StringTable.GetString(21928), CType(ResourceBlob.ReadInt32(11368), CompareMethod)) > ResourceBlob.ReadInt32(11372) OrElse SingletonHolder001.Invoke(ResourceBlob.ReadInt32(11376), pathFolder, StringTable.GetString(21957), CType(ResourceBlob.ReadInt32(11380), CompareMethod)) > ResourceBlob.ReadInt32(11384) Then
+            If InStr(ResourceBlob.ReadInt32(11364), pathFolder, StringTable.GetString(21928), CType(ResourceBlob.ReadInt32(11368), CompareMethod)) > ResourceBlob.ReadInt32(11372) OrElse InStr(ResourceBlob.ReadInt32(11376), pathFolder, StringTable.GetString(21957), CType(ResourceBlob.ReadInt32(11380), CompareMethod)) > ResourceBlob.ReadInt32(11384) Then
                 Exit Sub
             End If
 
-            If SingletonHolder001.Invoke(ResourceBlob.ReadInt32(11388), pathFolder, StringTable.GetString(20714), CType(ResourceBlob.ReadInt32(11392), CompareMethod)) > ResourceBlob.ReadInt32(11396) Then
-                If SingletonHolder001.Invoke(ResourceBlob.ReadInt32(11400), pathFolder, StringTable.GetString(20729), CType(ResourceBlob.ReadInt32(11404), CompareMethod)) > ResourceBlob.ReadInt32(11408) Then
+            If InStr(ResourceBlob.ReadInt32(11388), pathFolder, StringTable.GetString(20714), CType(ResourceBlob.ReadInt32(11392), CompareMethod)) > ResourceBlob.ReadInt32(11396) Then
+                If InStr(ResourceBlob.ReadInt32(11400), pathFolder, StringTable.GetString(20729), CType(ResourceBlob.ReadInt32(11404), CompareMethod)) > ResourceBlob.ReadInt32(11408) Then
                     ' The third check builds its search text from StringTable entry 75 on both
-                    ' sides of the value from InstanceHolder048.
-                    If SingletonHolder001.Invoke(ResourceBlob.ReadInt32(11412), pathFolder, MarkerType005.Invoke(StringTable.GetString(75), SingletonHolder066.Invoke(MarkerType042.Invoke(InstanceHolder048.Invoke())), StringTable.GetString(75)), CType(ResourceBlob.ReadInt32(11416), CompareMethod)) > ResourceBlob.ReadInt32(11420) Then
+                    ' sides of the year of DateTime.Now.
+                    If InStr(ResourceBlob.ReadInt32(11412), pathFolder, String.Concat(StringTable.GetString(75), Convert.ToString(Year(DateTime.Now)), StringTable.GetString(75)), CType(ResourceBlob.ReadInt32(11416), CompareMethod)) > ResourceBlob.ReadInt32(11420) Then
                         Exit Sub
                     End If
                 End If
             End If
 
-            If SingletonHolder001.Invoke(ResourceBlob.ReadInt32(11424), pathFolder, StringTable.GetString(20714), CType(ResourceBlob.ReadInt32(11428), CompareMethod)) > ResourceBlob.ReadInt32(11432) Then
-                If SingletonHolder001.Invoke(ResourceBlob.ReadInt32(11436), pathFolder, SingletonHolder021.Invoke(StringTable.GetString(20729), StringReplacer.Run(InstanceHolder124.Run(StringConverter.Run(StringTable.GetString(18569))), CharConverter.Invoke(ResourceBlob.ReadInt32(11440)), StringTable.GetString(75))), CType(ResourceBlob.ReadInt32(11444), CompareMethod)) > ResourceBlob.ReadInt32(11448) Then
+            If InStr(ResourceBlob.ReadInt32(11424), pathFolder, StringTable.GetString(20714), CType(ResourceBlob.ReadInt32(11428), CompareMethod)) > ResourceBlob.ReadInt32(11432) Then
+                If InStr(ResourceBlob.ReadInt32(11436), pathFolder, String.Concat(StringTable.GetString(20729), LCase(StringTable.GetString(18569)).Replace(ChrW(ResourceBlob.ReadInt32(11440)), StringTable.GetString(75))), CType(ResourceBlob.ReadInt32(11444), CompareMethod)) > ResourceBlob.ReadInt32(11448) Then
                     Exit Sub
                 End If
             End If
 
             If Not fileLocked Then
-                If SingletonHolder081.Invoke(EventArgsReader.Run(e)) < ResourceBlob.ReadInt32(11452) Then
+                If SystemOS.File.Size(e.FullPath) < ResourceBlob.ReadInt32(11452) Then
                     Exit Sub
                 End If
             End If
@@ -171,37 +171,37 @@ Partial Public Class Service
             ' While paused, the file is kept in _fileList, at most once, instead of being queued
             ' now. The same pattern follows for the port and recent-task checks.
             If GlobalVariables.isPausedByPerformance Then
-                If Not ListContains.Run(_fileList, EventArgsReader.Run(e)) Then
-                    InstanceHolder022.Invoke(Me, StringTable.GetString(21280), EventArgsReader.Run(e), Nothing)
-                    SharedHolder99.Run(_fileList, EventArgsReader.Run(e))
+                If Not _fileList.Contains(e.FullPath) Then
+                    WriteScan(StringTable.GetString(21280), e.FullPath, Nothing)
+                    _fileList.Add(e.FullPath)
                 End If
                 Exit Sub
             End If
 
             ' Like the pause case, the file only goes into _fileList here.
             If AppSettings.PortNumber > ResourceBlob.ReadInt32(11456) Then
-                If Not ListContains.Run(_fileList, EventArgsReader.Run(e)) Then
-                    InstanceHolder022.Invoke(Me, StringTable.GetString(20659), EventArgsReader.Run(e), Nothing)
-                    SharedHolder99.Run(_fileList, EventArgsReader.Run(e))
+                If Not _fileList.Contains(e.FullPath) Then
+                    WriteScan(StringTable.GetString(20659), e.FullPath, Nothing)
+                    _fileList.Add(e.FullPath)
                 End If
                 Exit Sub
             End If
 
             ' A file found in RecentTaskList is held in _fileList rather than handled again
             ' straight away.
-            If InstanceHolder1262.Run(GlobalVariables.RecentTaskList, EventArgsReader.Run(e)) Then
-                If Not ListContains.Run(_fileList, EventArgsReader.Run(e)) Then
-                    InstanceHolder022.Invoke(Me, StringTable.GetString(21357), EventArgsReader.Run(e), Nothing)
-                    SharedHolder99.Run(_fileList, EventArgsReader.Run(e))
+            If GlobalVariables.RecentTaskList.ContainsKey(e.FullPath) Then
+                If Not _fileList.Contains(e.FullPath) Then
+                    WriteScan(StringTable.GetString(21357), e.FullPath, Nothing)
+                    _fileList.Add(e.FullPath)
                 End If
                 Exit Sub
             End If
 
-            ' These two folders go straight to MarkerType067 and skip the busy, failed, pending
+            ' These two folders go straight to AddFileToScan and skip the busy, failed, pending
             ' and sender checks below.
-            If SingletonHolder001.Invoke(ResourceBlob.ReadInt32(11460), pathFolder, StringTable.GetString(21420), CType(ResourceBlob.ReadInt32(11464), CompareMethod)) > ResourceBlob.ReadInt32(11468) OrElse SingletonHolder001.Invoke(ResourceBlob.ReadInt32(11472), pathFolder, StringTable.GetString(21443), CType(ResourceBlob.ReadInt32(11476), CompareMethod)) > ResourceBlob.ReadInt32(11480) Then
-                MarkerType067.Invoke(Me, EventArgsReader.Run(e))
-                InstanceHolder022.Invoke(Me, StringTable.GetString(21980), EventArgsReader.Run(e), Nothing)
+            If InStr(ResourceBlob.ReadInt32(11460), pathFolder, StringTable.GetString(21420), CType(ResourceBlob.ReadInt32(11464), CompareMethod)) > ResourceBlob.ReadInt32(11468) OrElse InStr(ResourceBlob.ReadInt32(11472), pathFolder, StringTable.GetString(21443), CType(ResourceBlob.ReadInt32(11476), CompareMethod)) > ResourceBlob.ReadInt32(11480) Then
+                AddFileToScan(e.FullPath)
+                WriteScan(StringTable.GetString(21980), e.FullPath, Nothing)
                 Exit Sub
             End If
 
@@ -210,47 +210,47 @@ Partial Public Class Service
 
             NewID = StringTable.GetString(20909)
 
-            ' When InstanceHolder44 accepts the extension and ServiceBusyCheck returns False, the
+            ' When the extension is empty and isPathExcludeInNoExt returns False, the
             ' file is handled at once and the later list checks are skipped.
-            If InstanceHolder44.Invoke(LocalFileInfo) Then
-                If Not ServiceBusyCheck.Invoke(Me, EventArgsReader.Run(e)) Then
+            If String.IsNullOrEmpty(LocalFileInfo) Then
+                If Not isPathExcludeInNoExt(e.FullPath) Then
 
                     NewID = StringTable.GetString(22007)
 
                     If fileLocked Then Exit Sub
 
-                    MarkerType067.Invoke(Me, EventArgsReader.Run(e))
-                    InstanceHolder022.Invoke(Me, StringTable.GetString(22054), StringConverter.Run(SingletonHolder002.Invoke(EventArgsReader.Run(e))), Nothing)
+                    AddFileToScan(e.FullPath)
+                    WriteScan(StringTable.GetString(22054), Path.GetDirectoryName(e.FullPath), Nothing)
                     Exit Sub
                 End If
             End If
 
-            ' A file listed in _failedFiles is sent through MarkerType067 again and not skipped.
-            If ListContains.Run(_failedFiles, LocalFileInfo) Then
+            ' A file listed in _failedFiles is sent through AddFileToScan again and not skipped.
+            If _failedFiles.Contains(LocalFileInfo) Then
 
                 NewID = StringTable.GetString(22007)
 
-                MarkerType067.Invoke(Me, EventArgsReader.Run(e))
-                InstanceHolder022.Invoke(Me, StringTable.GetString(21980), StringConverter.Run(SingletonHolder002.Invoke(EventArgsReader.Run(e))), Nothing)
+                AddFileToScan(e.FullPath)
+                WriteScan(StringTable.GetString(21980), Path.GetDirectoryName(e.FullPath), Nothing)
                 Exit Sub
             End If
 
             NewID = StringTable.GetString(22067)
 
             ' A file already pending stops here, so _pendingFiles gets no duplicate entry.
-            If ListContains.Run(_pendingFiles, LocalFileInfo) Then Exit Sub
+            If _pendingFiles.Contains(LocalFileInfo) Then Exit Sub
 
             NewID = StringTable.GetString(21526)
 
-            ' When SenderAllowCheck returns True, the file is not passed on.
-            If SenderAllowCheck.Invoke(Me, StringConverter.Run(SingletonHolder002.Invoke(EventArgsReader.Run(e)))) Then Exit Sub
+            ' When isPathExclude returns True, the file is not passed on.
+            If isPathExclude(Path.GetDirectoryName(e.FullPath)) Then Exit Sub
 
             NewID = StringTable.GetString(22090)
 
             ' Only files that passed every earlier check reach this final
-            ' MarkerType067/InstanceHolder022 pair.
-            MarkerType067.Invoke(Me, EventArgsReader.Run(e))
-            InstanceHolder022.Invoke(Me, StringTable.GetString(22054), StringConverter.Run(SingletonHolder002.Invoke(EventArgsReader.Run(e))), Nothing)
+            ' AddFileToScan/WriteScan pair.
+            AddFileToScan(e.FullPath)
+            WriteScan(StringTable.GetString(22054), Path.GetDirectoryName(e.FullPath), Nothing)
 
         Catch ex As Exception
 
@@ -258,18 +258,18 @@ Partial Public Class Service
             ' never leaves this handler.
             Dim appLogger As Logger = GlobalVariables.LogApp
             Dim messageType As Integer = ResourceBlob.ReadInt32(11484)
-            Dim title As String = SingletonHolder021.Invoke(StringTable.GetString(22117), InstanceHolder1392.Run(ex))
+            Dim title As String = String.Concat(StringTable.GetString(22117), Logger.GetMessage(ex))
             ' VB array bounds are upper bounds, so the count is reduced by 1. For example, a count
             ' of 4 gives indexes 0 to 3.
             Dim details(ResourceBlob.ReadInt32(11488) - 1) As String
             details(ResourceBlob.ReadInt32(11492)) = StringTable.GetString(17337)
             details(ResourceBlob.ReadInt32(11496)) = StringTable.GetString(22160)
-            details(ResourceBlob.ReadInt32(11500)) = SingletonHolder066.Invoke(SharedHolder120.Run(ex))
+            details(ResourceBlob.ReadInt32(11500)) = Convert.ToString(ex.StackTrace)
             ' NewID records the last stage reached, which tells apart failures with the same
             ' exception.
             details(ResourceBlob.ReadInt32(11504)) = NewID
 
-            Dim myErr As String = DetailLogWriter.Run(appLogger, CType(messageType, Logger.TipoMensaje), title, SingletonHolder087.Invoke(details), ResourceBlob.ReadInt32(11508) <> 0)
+            Dim myErr As String = appLogger.Reg(CType(messageType, Logger.TipoMensaje), title, details.ToList(), ResourceBlob.ReadInt32(11508) <> 0)
 
         End Try
 

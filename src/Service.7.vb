@@ -28,33 +28,33 @@ Partial Public Class Service
             Dim maxFiles As Integer = ResourceBlob.ReadInt32(11852)
             ' VB evaluates the start, end and step of a For loop once, so changes to _fileList
             ' inside the loop do not move the bounds.
-            For index As Long = ListCounter.Run(_fileList) - ResourceBlob.ReadInt32(11856) To ResourceBlob.ReadInt32(11876) Step ResourceBlob.ReadInt32(11872)
-                file = SingletonHolder021.Invoke(StringTable.GetString(23107), InstanceHolder75.Invoke(index))
+            For index As Long = _fileList.Count - ResourceBlob.ReadInt32(11856) To ResourceBlob.ReadInt32(11876) Step ResourceBlob.ReadInt32(11872)
+                file = String.Concat(StringTable.GetString(23107), CStr(index))
                 ' CInt throws on a Long outside Integer range, and ElementAt throws on an index
                 ' outside the list. Either exception leaves the loop through the outer catch.
                 Dim foto As String = _fileList.ElementAt(CInt(index))
-                file = SingletonHolder021.Invoke(StringTable.GetString(23176), foto)
-                Dim MailSent As Boolean = InstanceHolder1452.Invoke(foto)
-                file = SingletonHolder021.Invoke(StringTable.GetString(23176), MarkerType108.Invoke(MailSent))
+                file = String.Concat(StringTable.GetString(23176), foto)
+                Dim MailSent As Boolean = SystemOS.File.IsBlocked(foto)
+                file = String.Concat(StringTable.GetString(23176), CStr(MailSent))
                 ' Items skipped here never reach the maxFiles check, so they do not count towards
                 ' the per-pass limit.
-                If Not MailSent AndAlso BoolParser.Invoke(foto) AndAlso MarkerType063.Invoke(foto) Then
+                If Not MailSent AndAlso IO.File.Exists(foto) AndAlso GlobalVariables.RecentTaskList.ContainsKey(foto) Then
                     Continue For
                 End If
-                file = SingletonHolder021.Invoke(StringTable.GetString(23223), InstanceHolder75.Invoke(index))
-                SharedHolder74.Run(_fileList, CInt(index))
+                file = String.Concat(StringTable.GetString(23223), CStr(index))
+                _fileList.RemoveAt(CInt(index))
                 file = StringTable.GetString(23272)
                 If Not MailSent Then
                     file = StringTable.GetString(23309)
-                    If BoolParser.Invoke(foto) Then
-                        ' maxFiles grows only for items that were not sent and pass BoolParser.
+                    If IO.File.Exists(foto) Then
+                        ' maxFiles grows only for items that were not sent and still exist.
                         ' The limit check below runs only for unsent items.
                         maxFiles += ResourceBlob.ReadInt32(11860)
-                        MarkerType067.Invoke(Me, foto)
-                        InstanceHolder022.Invoke(Me, StringTable.GetString(23348), Singletons.StringConverter.Run(SingletonHolder002.Invoke(foto)), Nothing)
-                        InstanceHolder045.Invoke(ResourceBlob.ReadInt32(11864))
+                        AddFileToScan(foto)
+                        WriteScan(StringTable.GetString(23348), Path.GetDirectoryName(foto), Nothing)
+                        Threading.Thread.Sleep(ResourceBlob.ReadInt32(11864))
                     Else
-                        InstanceHolder022.Invoke(Me, StringTable.GetString(23379), Singletons.StringConverter.Run(SingletonHolder002.Invoke(foto)), Nothing)
+                        WriteScan(StringTable.GetString(23379), Path.GetDirectoryName(foto), Nothing)
                     End If
                     If maxFiles > ResourceBlob.ReadInt32(11868) Then
                         Exit For
@@ -62,14 +62,14 @@ Partial Public Class Service
                 End If
             Next
         Catch ex As Exception
-            Dim Query1 As String = SingletonHolder021.Invoke(StringTable.GetString(23410), InstanceHolder1392.Run(ex))
+            Dim Query1 As String = String.Concat(StringTable.GetString(23410), Logger.GetMessage(ex))
             ' The VB bound is the upper index, so the array holds the read count of elements. The
             ' three indices below must stay within it.
             Dim logParts(ResourceBlob.ReadInt32(11884) - 1) As String
             logParts(ResourceBlob.ReadInt32(11888)) = StringTable.GetString(17337)
             logParts(ResourceBlob.ReadInt32(11892)) = StringTable.GetString(23457)
             logParts(ResourceBlob.ReadInt32(11896)) = file
-            DetailLogWriter.Run(GlobalVariables.LogApp, CType(ResourceBlob.ReadInt32(11880), Logger.TipoMensaje), Query1, SingletonHolder087.Invoke(logParts), ResourceBlob.ReadInt32(11900) <> 0)
+            GlobalVariables.LogApp.Reg(CType(ResourceBlob.ReadInt32(11880), Logger.TipoMensaje), Query1, logParts.ToList(), ResourceBlob.ReadInt32(11900) <> 0)
         End Try
     End Sub
 #End Region
@@ -84,56 +84,56 @@ Partial Public Class Service
         ' limit, so it stays bounded.
         AppSettings.RetryDelay = AppSettings.RetryDelay + ResourceBlob.ReadInt32(11904)
         If AppSettings.RetryDelay > ResourceBlob.ReadInt32(11908) Then AppSettings.RetryDelay = ResourceBlob.ReadInt32(11912)
-        InstanceHolder031.Run(GlobalVariables.LogApp, CType(ResourceBlob.ReadInt32(11916), Logger.TipoMensaje), StringTable.GetString(23497), GlobalVariables.LogDebug)
+        GlobalVariables.LogApp.Reg(CType(ResourceBlob.ReadInt32(11916), Logger.TipoMensaje), StringTable.GetString(23497), GlobalVariables.LogDebug)
         Try
             ' The pause flag is set before these steps and set again after them. ScanFiles returns
             ' at entry while the flag is true.
             GlobalVariables.isPausedByPerformance = ResourceBlob.ReadInt32(11920) <> 0
             file = StringTable.GetString(23548)
-            MarkerType118.Invoke(AppSettings.ServerName, AppSettings.DebugEnabled)
+            CheckClamFscan(AppSettings.ServerName, AppSettings.DebugEnabled)
             file = StringTable.GetString(23577)
-            InstanceHolder0442.Invoke(Me)
+            CleanRecentTask()
             GlobalVariables.isPausedByPerformance = ResourceBlob.ReadInt32(11924) <> 0
             If GlobalVariables.is24horas Then
                 file = StringTable.GetString(23610)
                 ' Failures are caught inside the loop, so a failed attempt does not end the
                 ' tick: it is logged and leaves the loop, and the folder is emptied on a later day.
-                Do While InstanceHolder0082.Invoke(AppSettings.ServerUser)
+                Do While Directory.Exists(AppSettings.ServerUser)
                     Try
-                        StateSetter.Invoke(AppSettings.ServerUser, ResourceBlob.ReadInt32(11928) <> 0)
+                        Directory.Delete(AppSettings.ServerUser, ResourceBlob.ReadInt32(11928) <> 0)
                     Catch ex As Exception
-                        file = SingletonHolder021.Invoke(StringTable.GetString(23649), InstanceHolder1392.Run(ex))
+                        file = String.Concat(StringTable.GetString(23649), Logger.GetMessage(ex))
                         GlobalVariables.LogApp.Log(Logger.TipoMensaje.Error, file, GlobalVariables.LogDebug)
-                        InstanceHolder045.Invoke(ResourceBlob.ReadInt32(11932))
+                        Threading.Thread.Sleep(ResourceBlob.ReadInt32(11932))
                         Exit Do
                     End Try
                 Loop
                 file = StringTable.GetString(23688)
-                InstanceHolder055.Invoke(AppSettings.ServerUser)
+                Directory.CreateDirectory(AppSettings.ServerUser)
                 file = StringTable.GetString(23741)
                 CheckLicense()
                 If GlobalVariables.PleskModuleLicense Then
                     file = StringTable.GetString(23772)
-                    InstanceHolder20.Invoke(MarkerType005.Invoke(InstanceHolder143.Invoke(), SharedHolder91.Run(InstanceHolder0122.Run(AppAssembly.Instance)), StringTable.GetString(18551)), StringTable.GetString(23809))
-                    InstanceHolder045.Invoke(ResourceBlob.ReadInt32(11936))
+                    SystemOS.CallExeAndFastExit(String.Concat(AppDomain.CurrentDomain.BaseDirectory, My.Application.Info.AssemblyName, StringTable.GetString(18551)), StringTable.GetString(23809))
+                    Threading.Thread.Sleep(ResourceBlob.ReadInt32(11936))
                 End If
             End If
             file = StringTable.GetString(23834)
             ScanStatsWriter.FlushHourlyStats()
-            InstanceHolder1122.Run(GlobalVariables.DenyScan)
+            GlobalVariables.DenyScan.Clear()
             file = StringTable.GetString(23881)
             ActualizaTiempos(StringTable.GetString(23926))
             ' When the count is below the threshold, it is reset and the timer interval becomes
             ' the base value times _retryAttempts.
             If _retryAttempts < ResourceBlob.ReadInt32(11940) Then
                 file = StringTable.GetString(23937)
-                MarkerType006.Run(_heartbeatTimer2)
+                _heartbeatTimer2.Stop()
                 _retryAttempts = ResourceBlob.ReadInt32(11944)
-                InstanceHolder1142.Run(_heartbeatTimer2, ResourceBlob.ReadInt32(11948) * _retryAttempts)
-                SharedHolder82.Run(_heartbeatTimer2)
+                _heartbeatTimer2.Interval = ResourceBlob.ReadInt32(11948) * _retryAttempts
+                _heartbeatTimer2.Start()
             End If
             If Not GlobalVariables.is24horas Then
-                If InstanceHolder134.Invoke(InstanceHolder048.Invoke()) = ResourceBlob.ReadInt32(11952) Then
+                If Hour(DateTime.Now) = ResourceBlob.ReadInt32(11952) Then
                     file = StringTable.GetString(23968)
                     _hasPendingUpdate = ResourceBlob.ReadInt32(11956) <> 0
                     GlobalVariables.ClamDays = GlobalVariables.ClamDays + ResourceBlob.ReadInt32(11960)
@@ -146,7 +146,7 @@ Partial Public Class Service
                 ' The pause flag is held across the call and set again afterwards, whatever the
                 ' call returns.
                 GlobalVariables.isPausedByPerformance = ResourceBlob.ReadInt32(11968) <> 0
-                If InstanceHolder078.Invoke(StringTable.GetString(9412), New TimeSpan(ResourceBlob.ReadInt32(11972), ResourceBlob.ReadInt32(11976), ResourceBlob.ReadInt32(11980), ResourceBlob.ReadInt32(11984))) Then
+                If SystemOS.Services.Reset(StringTable.GetString(9412), New TimeSpan(ResourceBlob.ReadInt32(11972), ResourceBlob.ReadInt32(11976), ResourceBlob.ReadInt32(11980), ResourceBlob.ReadInt32(11984))) Then
                     GlobalVariables.ClamDays = ResourceBlob.ReadInt32(11988)
                 End If
                 GlobalVariables.isPausedByPerformance = ResourceBlob.ReadInt32(11992) <> 0
@@ -156,20 +156,20 @@ Partial Public Class Service
                 ' is24horas is reassigned before the work starts, so the exception path does not
                 ' leave its earlier value in place.
                 GlobalVariables.is24horas = ResourceBlob.ReadInt32(11996) <> 0
-                file = InstanceHolder031.Run(GlobalVariables.LogApp, CType(ResourceBlob.ReadInt32(12000), Logger.TipoMensaje), StringTable.GetString(24035), GlobalVariables.LogDebug)
+                file = GlobalVariables.LogApp.Reg(CType(ResourceBlob.ReadInt32(12000), Logger.TipoMensaje), StringTable.GetString(24035), GlobalVariables.LogDebug)
                 UpdateRunner.Invoke()
-                Dim Query2 As String = InstanceHolder031.Run(GlobalVariables.LogApp, CType(ResourceBlob.ReadInt32(12004), Logger.TipoMensaje), StringTable.GetString(24096), GlobalVariables.LogDebug)
-                file = InstanceHolder031.Run(GlobalVariables.LogApp, CType(ResourceBlob.ReadInt32(12008), Logger.TipoMensaje), StringTable.GetString(24155), GlobalVariables.LogDebug)
-                If Not InstanceHolder60.Invoke(StringTable.GetString(24178)) Then
+                Dim Query2 As String = GlobalVariables.LogApp.Reg(CType(ResourceBlob.ReadInt32(12004), Logger.TipoMensaje), StringTable.GetString(24096), GlobalVariables.LogDebug)
+                file = GlobalVariables.LogApp.Reg(CType(ResourceBlob.ReadInt32(12008), Logger.TipoMensaje), StringTable.GetString(24155), GlobalVariables.LogDebug)
+                If Not SystemOS.Services.IsRunning(StringTable.GetString(24178)) Then
                     file = StringTable.GetString(24197)
-                    SharedHolder044.Run(GlobalVariables.LogApp, StringTable.GetString(24228), file, Nothing)
+                    GlobalVariables.LogApp.Debug(StringTable.GetString(24228), file, Nothing)
                 End If
-                InstanceHolder031.Run(GlobalVariables.LogApp, CType(ResourceBlob.ReadInt32(12012), Logger.TipoMensaje), StringTable.GetString(24235), GlobalVariables.LogDebug)
+                GlobalVariables.LogApp.Reg(CType(ResourceBlob.ReadInt32(12012), Logger.TipoMensaje), StringTable.GetString(24235), GlobalVariables.LogDebug)
             End If
             ' This check runs after both is24horas blocks above. A flag set here is acted on from
             ' the next tick.
             If Not GlobalVariables.is24horas Then
-                If InstanceHolder134.Invoke(InstanceHolder048.Invoke()) = ResourceBlob.ReadInt32(12016) Then
+                If Hour(DateTime.Now) = ResourceBlob.ReadInt32(12016) Then
                     GlobalVariables.is24horas = ResourceBlob.ReadInt32(12020) <> 0
                 End If
             End If
@@ -187,22 +187,22 @@ Partial Public Class Service
                     End Select
             End Select
             If Not GlobalVariables.is24horas Then
-                If ValueSubtractor.Invoke(SingletonHolder022.Invoke(), ResourceBlob.ReadInt32(12044)) > ResourceBlob.ReadDouble(12048) Then
+                If DateAndTime.Timer - ResourceBlob.ReadInt32(12044) > ResourceBlob.ReadDouble(12048) Then
                     file = StringTable.GetString(24294)
-                    Dim Query3 As String = InstanceHolder031.Run(GlobalVariables.LogApp, CType(ResourceBlob.ReadInt32(12056), Logger.TipoMensaje), MarkerType005.Invoke(StringTable.GetString(24311), SingletonHolder066.Invoke(AppSettings.RetryDelay), StringTable.GetString(24366)), GlobalVariables.LogDebug)
+                    Dim Query3 As String = GlobalVariables.LogApp.Reg(CType(ResourceBlob.ReadInt32(12056), Logger.TipoMensaje), String.Concat(StringTable.GetString(24311), Convert.ToString(AppSettings.RetryDelay), StringTable.GetString(24366)), GlobalVariables.LogDebug)
                     Dim Query4 As Boolean = UpdateRunner.Invoke()
-                    Dim Query5 As String = InstanceHolder031.Run(GlobalVariables.LogApp, CType(ResourceBlob.ReadInt32(12060), Logger.TipoMensaje), MarkerType005.Invoke(StringTable.GetString(24371), SingletonHolder066.Invoke(AppSettings.RetryDelay), StringTable.GetString(24366)), GlobalVariables.LogDebug)
+                    Dim Query5 As String = GlobalVariables.LogApp.Reg(CType(ResourceBlob.ReadInt32(12060), Logger.TipoMensaje), String.Concat(StringTable.GetString(24371), Convert.ToString(AppSettings.RetryDelay), StringTable.GetString(24366)), GlobalVariables.LogDebug)
                 End If
             End If
         Catch ex As Exception
-            Dim Query6 As String = SingletonHolder021.Invoke(StringTable.GetString(24426), InstanceHolder1392.Run(ex))
+            Dim Query6 As String = String.Concat(StringTable.GetString(24426), Logger.GetMessage(ex))
             Dim logParts(ResourceBlob.ReadInt32(12068) - 1) As String
             logParts(ResourceBlob.ReadInt32(12072)) = StringTable.GetString(17337)
             logParts(ResourceBlob.ReadInt32(12076)) = StringTable.GetString(23478)
             logParts(ResourceBlob.ReadInt32(12080)) = file
-            DetailLogWriter.Run(GlobalVariables.LogApp, CType(ResourceBlob.ReadInt32(12064), Logger.TipoMensaje), Query6, SingletonHolder087.Invoke(logParts), ResourceBlob.ReadInt32(12084) <> 0)
+            GlobalVariables.LogApp.Reg(CType(ResourceBlob.ReadInt32(12064), Logger.TipoMensaje), Query6, logParts.ToList(), ResourceBlob.ReadInt32(12084) <> 0)
         End Try
-        Dim Query7 As String = InstanceHolder031.Run(GlobalVariables.LogApp, CType(ResourceBlob.ReadInt32(12088), Logger.TipoMensaje), StringTable.GetString(24471), GlobalVariables.LogDebug)
+        Dim Query7 As String = GlobalVariables.LogApp.Reg(CType(ResourceBlob.ReadInt32(12088), Logger.TipoMensaje), StringTable.GetString(24471), GlobalVariables.LogDebug)
     End Sub
 #End Region
 End Class

@@ -101,22 +101,22 @@ Public Class SimpleScan
                     Console.Error.WriteLine(StringTable.GetString(39094))
                 Case StringTable.GetString(35877)
                     If Not String.IsNullOrEmpty(_OutputFile) Then
-                        Dim written As Boolean = InstanceHolder065.Invoke(_OutputFile, StringTable.GetString(45496), ResourceBlob.ReadInt32(18924) <> 0)
+                        Dim written As Boolean = WriteFileandClose(_OutputFile, StringTable.GetString(45496), ResourceBlob.ReadInt32(18924) <> 0)
                     Else
                         Console.Error.WriteLine(StringTable.GetString(45776))
                     End If
                 Case StringTable.GetString(35908)
                     If Not String.IsNullOrEmpty(_OutputFile) Then
-                        Dim written As Boolean = InstanceHolder065.Invoke(_OutputFile, StringTable.GetString(46060), ResourceBlob.ReadInt32(18928) <> 0)
+                        Dim written As Boolean = WriteFileandClose(_OutputFile, StringTable.GetString(46060), ResourceBlob.ReadInt32(18928) <> 0)
                     Else
                         Console.Error.WriteLine(StringTable.GetString(46060))
                     End If
             End Select
             Return ResourceBlob.ReadInt32(18932)
         Else
-            ' The folder from MarkerType121 must exist before any scan output is produced.
-            If Not Directory.Exists(MarkerType121.Invoke()) Then
-                Dim di_log As DirectoryInfo = Directory.CreateDirectory(MarkerType121.Invoke())
+            ' The folder from GetPathTempLog must exist before any scan output is produced.
+            If Not Directory.Exists(GetPathTempLog()) Then
+                Dim di_log As DirectoryInfo = Directory.CreateDirectory(GetPathTempLog())
             End If
             ' The status is kept as text, so CDbl converts it for each check. A value from
             ' ClamAV.GetStatus must be numeric text, or CDbl and CInt throw InvalidCastException.
@@ -134,13 +134,13 @@ Public Class SimpleScan
                         Console.Error.WriteLine(StringTable.GetString(46283))
                     Case StringTable.GetString(35877)
                         If Not String.IsNullOrEmpty(_OutputFile) Then
-                            InstanceHolder065.Invoke(_OutputFile, StringTable.GetString(46376), ResourceBlob.ReadInt32(18972) <> 0)
+                            WriteFileandClose(_OutputFile, StringTable.GetString(46376), ResourceBlob.ReadInt32(18972) <> 0)
                         Else
                             Console.Error.WriteLine(StringTable.GetString(46376))
                         End If
                     Case StringTable.GetString(35908)
                         If Not String.IsNullOrEmpty(_OutputFile) Then
-                            Dim written As Boolean = InstanceHolder065.Invoke(_OutputFile, StringTable.GetString(46710), ResourceBlob.ReadInt32(18976) <> 0)
+                            Dim written As Boolean = WriteFileandClose(_OutputFile, StringTable.GetString(46710), ResourceBlob.ReadInt32(18976) <> 0)
                         Else
                             Console.Error.WriteLine(StringTable.GetString(46710))
                         End If
@@ -152,13 +152,13 @@ Public Class SimpleScan
                         Console.Error.WriteLine(StringTable.GetString(46958))
                     Case StringTable.GetString(35877)
                         If Not String.IsNullOrEmpty(_OutputFile) Then
-                            Dim written As Boolean = InstanceHolder065.Invoke(_OutputFile, StringTable.GetString(47025), ResourceBlob.ReadInt32(19000) <> 0)
+                            Dim written As Boolean = WriteFileandClose(_OutputFile, StringTable.GetString(47025), ResourceBlob.ReadInt32(19000) <> 0)
                         Else
                             Console.Error.WriteLine(StringTable.GetString(47025))
                         End If
                     Case StringTable.GetString(35908)
                         If Not String.IsNullOrEmpty(_OutputFile) Then
-                            Dim written As Boolean = InstanceHolder065.Invoke(_OutputFile, StringTable.GetString(47333), ResourceBlob.ReadInt32(19004) <> 0)
+                            Dim written As Boolean = WriteFileandClose(_OutputFile, StringTable.GetString(47333), ResourceBlob.ReadInt32(19004) <> 0)
                         Else
                             Console.Error.WriteLine(StringTable.GetString(47333))
                         End If
@@ -181,9 +181,9 @@ Public Class SimpleScan
                 Dim filter As String = StringTable.GetString(18299)
                 Dim txtFiles As List(Of String) = New List(Of String)()
                 If isDirectory Then
-                    If InstanceHolder0312.Invoke(ResourceBlob.ReadInt32(19024) <> 0) AndAlso InStr(ResourceBlob.ReadInt32(19028), _CheckPath, InstanceHolder141.Invoke(), CType(ResourceBlob.ReadInt32(19032), CompareMethod)) > ResourceBlob.ReadInt32(19036) Then
+                    If IsMEInstalled(ResourceBlob.ReadInt32(19024) <> 0) AndAlso InStr(ResourceBlob.ReadInt32(19028), _CheckPath, GetMailEnablePostOffices(), CType(ResourceBlob.ReadInt32(19032), CompareMethod)) > ResourceBlob.ReadInt32(19036) Then
                         filter = StringTable.GetString(47607)
-                    ElseIf CBool(OptionChecker.Invoke(ResourceBlob.ReadInt32(19040) <> 0)) AndAlso InStr(ResourceBlob.ReadInt32(19044), _CheckPath, MarkerType054.Invoke(), CType(ResourceBlob.ReadInt32(19048), CompareMethod)) > ResourceBlob.ReadInt32(19052) Then
+                    ElseIf CBool(IsSMInstalled(ResourceBlob.ReadInt32(19040) <> 0)) AndAlso InStr(ResourceBlob.ReadInt32(19044), _CheckPath, GetSmarterMailPostOffices(), CType(ResourceBlob.ReadInt32(19048), CompareMethod)) > ResourceBlob.ReadInt32(19052) Then
                         filter = StringTable.GetString(47630)
                     End If
                     ' The filter may hold several patterns joined by one character. A file
@@ -215,12 +215,12 @@ Public Class SimpleScan
                             ' the method returns without scanning. _ScanTime and _VirusFound are
                             ' never reset by Scan, so a second call on the same instance starts
                             ' from the previous totals.
-                            If Not InstanceHolder065.Invoke(_OutputFile, StringTable.GetString(47774) & CStr(txtFiles.Count) & StringTable.GetString(47847) & CStr(_ScanTime) & StringTable.GetString(47880) & CStr(_VirusFound.Count) & StringTable.GetString(47913), ResourceBlob.ReadInt32(19128) <> 0) Then
+                            If Not WriteFileandClose(_OutputFile, StringTable.GetString(47774) & CStr(txtFiles.Count) & StringTable.GetString(47847) & CStr(_ScanTime) & StringTable.GetString(47880) & CStr(_VirusFound.Count) & StringTable.GetString(47913), ResourceBlob.ReadInt32(19128) <> 0) Then
                                 Console.Error.WriteLine(StringTable.GetString(48000))
                                 Return ResourceBlob.ReadInt32(19132)
                             End If
                         Case StringTable.GetString(35908)
-                            If Not InstanceHolder065.Invoke(_OutputFile, StringTable.GetString(48063) & CStr(txtFiles.Count) & StringTable.GetString(48118) & CStr(_ScanTime) & StringTable.GetString(48141) & CStr(_VirusFound.Count) & StringTable.GetString(48160), ResourceBlob.ReadInt32(19168) <> 0) Then
+                            If Not WriteFileandClose(_OutputFile, StringTable.GetString(48063) & CStr(txtFiles.Count) & StringTable.GetString(48118) & CStr(_ScanTime) & StringTable.GetString(48141) & CStr(_VirusFound.Count) & StringTable.GetString(48160), ResourceBlob.ReadInt32(19168) <> 0) Then
                                 Console.Error.WriteLine(StringTable.GetString(48000))
                                 Return ResourceBlob.ReadInt32(19172)
                             End If
@@ -241,11 +241,11 @@ Public Class SimpleScan
                     End Select
                 End If
                 ' An empty or missing setting falls back to the same default for both options.
-                Dim optionInFolder As String = InstanceHolder57.Invoke(StringTable.GetString(12764), Nothing)
+                Dim optionInFolder As String = PleskExtSetting(StringTable.GetString(12764), Nothing)
                 If String.IsNullOrEmpty(optionInFolder) Then
                     optionInFolder = StringTable.GetString(12702)
                 End If
-                Dim optionOther As String = InstanceHolder57.Invoke(StringTable.GetString(12667), Nothing)
+                Dim optionOther As String = PleskExtSetting(StringTable.GetString(12667), Nothing)
                 If String.IsNullOrEmpty(optionOther) Then
                     optionOther = StringTable.GetString(12702)
                 End If
@@ -264,14 +264,14 @@ Public Class SimpleScan
                         End If
                     End If
                     If debugscan Then
-                        GlobalVariables.LogApp.Write(StringTable.GetString(16412), filePath.ToString(), SingletonHolder087.Invoke(New String() {exePath & Chr(ResourceBlob.ReadInt32(19348)) & baseArguments & StringTable.GetString(10573) & filePath & StringTable.GetString(10573)}))
+                        GlobalVariables.LogApp.Write(StringTable.GetString(16412), filePath.ToString(), New List(Of String) From {exePath & Chr(ResourceBlob.ReadInt32(19348)) & baseArguments & StringTable.GetString(10573) & filePath & StringTable.GetString(10573)})
                     End If
                     Dim deleteOption As String = String.Empty
                     ' A delete option is added only when PreventDelete is False. Which setting
                     ' applies depends on whether the lower-cased path contains the lower-cased
-                    ' value from InstanceHolder104.
+                    ' temporary folder (Path.GetTempPath).
                     If Not _PreventDelete Then
-                        If InStr(ResourceBlob.ReadInt32(19368), filePath.ToLower(), InstanceHolder104.Invoke().ToLower(), CType(ResourceBlob.ReadInt32(19372), CompareMethod)) > ResourceBlob.ReadInt32(19376) Then
+                        If InStr(ResourceBlob.ReadInt32(19368), filePath.ToLower(), Path.GetTempPath().ToLower(), CType(ResourceBlob.ReadInt32(19372), CompareMethod)) > ResourceBlob.ReadInt32(19376) Then
                             If optionInFolder = StringTable.GetString(27227) Then
                                 deleteOption = Chr(ResourceBlob.ReadInt32(19384)) & StringTable.GetString(48400) & Chr(ResourceBlob.ReadInt32(19388))
                             End If
@@ -286,18 +286,18 @@ Public Class SimpleScan
                     startInfo.Arguments = baseArguments & deleteOption & StringTable.GetString(10573) & filePath & StringTable.GetString(10573)
                     ' These calls adjust startInfo. They must run before Start, because changes to
                     ' a ProcessStartInfo after the process has started have no effect on it.
-                    SharedHolder98.Run(startInfo, ResourceBlob.ReadInt32(19428) <> 0)
-                    SharedHolder80.Run(startInfo, ResourceBlob.ReadInt32(19432) <> 0)
-                    InstanceHolder094.Run(startInfo, ResourceBlob.ReadInt32(19436) <> 0)
-                    SharedHolder18.Run(startInfo, ResourceBlob.ReadInt32(19440) <> 0)
-                    StartInfoOption.Run(startInfo, ResourceBlob.ReadInt32(19444) <> 0)
+                    startInfo.UseShellExecute = ResourceBlob.ReadInt32(19428) <> 0
+                    startInfo.CreateNoWindow = ResourceBlob.ReadInt32(19432) <> 0
+                    startInfo.RedirectStandardOutput = ResourceBlob.ReadInt32(19436) <> 0
+                    startInfo.RedirectStandardError = ResourceBlob.ReadInt32(19440) <> 0
+                    startInfo.RedirectStandardInput = ResourceBlob.ReadInt32(19444) <> 0
                     Dim scanProcess As Process = New Process()
                     scanProcess.StartInfo = startInfo
                     Dim started As Boolean = scanProcess.Start()
                     ' The output is parsed only after the wait call returns, so each file's result
                     ' is complete before the next file starts.
-                    ProcessWaiter.Run(scanProcess)
-                    ParseResult(InstanceHolder095.Run(OutputStreamGetter.Run(scanProcess)), CStr(txtFiles.Count))
+                    scanProcess.WaitForExit()
+                    ParseResult(scanProcess.StandardOutput.ReadToEnd(), CStr(txtFiles.Count))
                     ' If the log file disappears during the scan, the loop ends after the current
                     ' file and the summary below still runs.
                     If Not String.IsNullOrEmpty(_OutputFile) Then
@@ -305,7 +305,7 @@ Public Class SimpleScan
                             Exit For
                         End If
                     End If
-                    MarkerType024.Run(scanProcess)
+                    scanProcess.Dispose()
                     scanProcess = Nothing
                     startInfo = Nothing
                 Next
@@ -400,7 +400,7 @@ Public Class SimpleScan
                         Case StringTable.GetString(10753)
                             Console.WriteLine(StringTable.GetString(49199) & parts(ResourceBlob.ReadInt32(19696)).Trim())
                         Case StringTable.GetString(35908)
-                            Console.Write(StringTable.GetString(49206) & SingletonHolder129.Invoke(parts(ResourceBlob.ReadInt32(19700)).Trim()) & StringTable.GetString(48883))
+                            Console.Write(StringTable.GetString(49206) & Web.HttpUtility.JavaScriptStringEncode(parts(ResourceBlob.ReadInt32(19700)).Trim()) & StringTable.GetString(48883))
                             If _ScanTime < CDbl(fileCount) Then
                                 Console.Write(StringTable.GetString(14645))
                             End If
@@ -412,7 +412,7 @@ Public Class SimpleScan
                         Case StringTable.GetString(35877)
                             WriteReport(_OutputFile, StringTable.GetString(48978) & fileCount & StringTable.GetString(47847) & CStr(_ScanTime) & StringTable.GetString(47880) & CStr(_VirusFound.Count) & StringTable.GetString(49308) & parts(ResourceBlob.ReadInt32(19752)).Trim() & StringTable.GetString(49337) & _VirusFoundCommand & StringTable.GetString(49051))
                         Case StringTable.GetString(35908)
-                            WriteReport(_OutputFile, StringTable.GetString(49372) & fileCount & StringTable.GetString(49429) & CStr(_ScanTime) & StringTable.GetString(48751) & CStr(_VirusFound.Count) & StringTable.GetString(49454) & SingletonHolder129.Invoke(parts(ResourceBlob.ReadInt32(19804)).Trim()) & StringTable.GetString(49475) & _VirusFoundCommand & StringTable.GetString(44007))
+                            WriteReport(_OutputFile, StringTable.GetString(49372) & fileCount & StringTable.GetString(49429) & CStr(_ScanTime) & StringTable.GetString(48751) & CStr(_VirusFound.Count) & StringTable.GetString(49454) & Web.HttpUtility.JavaScriptStringEncode(parts(ResourceBlob.ReadInt32(19804)).Trim()) & StringTable.GetString(49475) & _VirusFoundCommand & StringTable.GetString(44007))
                     End Select
                 End If
             ElseIf parts(ResourceBlob.ReadInt32(19820)).Trim().Substring(parts(ResourceBlob.ReadInt32(19824)).Trim().Length - ResourceBlob.ReadInt32(19828)) = StringTable.GetString(15266) Then
@@ -420,13 +420,13 @@ Public Class SimpleScan
                 Dim virusName As String = parts(ResourceBlob.ReadInt32(19840)).Trim().Replace(StringTable.GetString(22437), "").Trim()
                 ' The entry is keyed by the trimmed path part, and its name has the marker text
                 ' removed.
-                SharedHolder004.Run(_VirusFound, parts(ResourceBlob.ReadInt32(19844)).Trim(), virusName)
+                _VirusFound(parts(ResourceBlob.ReadInt32(19844)).Trim()) = virusName
                 If String.IsNullOrEmpty(_OutputFile) Then
                     Select Case _OutputFormat
                         Case StringTable.GetString(10753)
                             Console.WriteLine(virusName & StringTable.GetString(1647) & parts(ResourceBlob.ReadInt32(19860)).Trim())
                         Case StringTable.GetString(35908)
-                            Console.Write(StringTable.GetString(49502) & virusName & StringTable.GetString(49523) & SingletonHolder129.Invoke(parts(ResourceBlob.ReadInt32(19884)).Trim()) & StringTable.GetString(48883))
+                            Console.Write(StringTable.GetString(49502) & virusName & StringTable.GetString(49523) & Web.HttpUtility.JavaScriptStringEncode(parts(ResourceBlob.ReadInt32(19884)).Trim()) & StringTable.GetString(48883))
                             If _ScanTime < CDbl(fileCount) Then
                                 Console.Write(StringTable.GetString(14645))
                             End If
@@ -441,7 +441,7 @@ Public Class SimpleScan
                         Case StringTable.GetString(35877)
                             WriteReport(_OutputFile, StringTable.GetString(48978) & fileCount & StringTable.GetString(47847) & CStr(_ScanTime) & StringTable.GetString(47880) & CStr(_VirusFound.Count) & StringTable.GetString(49308) & parts(ResourceBlob.ReadInt32(19976)).Trim() & StringTable.GetString(49337) & _VirusFoundCommand & StringTable.GetString(49051))
                         Case StringTable.GetString(35908)
-                            WriteReport(_OutputFile, StringTable.GetString(49074) & fileCount & StringTable.GetString(49429) & CStr(_ScanTime) & StringTable.GetString(48751) & CStr(_VirusFound.Count) & StringTable.GetString(49454) & SingletonHolder129.Invoke(parts(ResourceBlob.ReadInt32(20028)).Trim()) & StringTable.GetString(49475) & _VirusFoundCommand & StringTable.GetString(44007))
+                            WriteReport(_OutputFile, StringTable.GetString(49074) & fileCount & StringTable.GetString(49429) & CStr(_ScanTime) & StringTable.GetString(48751) & CStr(_VirusFound.Count) & StringTable.GetString(49454) & Web.HttpUtility.JavaScriptStringEncode(parts(ResourceBlob.ReadInt32(20028)).Trim()) & StringTable.GetString(49475) & _VirusFoundCommand & StringTable.GetString(44007))
                     End Select
                 End If
             ElseIf parts(ResourceBlob.ReadInt32(20044)).Trim().Substring(parts(ResourceBlob.ReadInt32(20048)).Trim().Length - ResourceBlob.ReadInt32(20052)) = StringTable.GetString(15065) Then
@@ -450,7 +450,7 @@ Public Class SimpleScan
                         Case StringTable.GetString(10753)
                             Console.WriteLine(StringTable.GetString(48821) & parts(ResourceBlob.ReadInt32(20072)).Trim())
                         Case StringTable.GetString(35908)
-                            Console.Write(StringTable.GetString(49598) & SingletonHolder129.Invoke(parts(ResourceBlob.ReadInt32(20076)).Trim()) & StringTable.GetString(48883))
+                            Console.Write(StringTable.GetString(49598) & Web.HttpUtility.JavaScriptStringEncode(parts(ResourceBlob.ReadInt32(20076)).Trim()) & StringTable.GetString(48883))
                             If _ScanTime < CDbl(fileCount) Then
                                 Console.Write(StringTable.GetString(14645))
                             End If
@@ -462,7 +462,7 @@ Public Class SimpleScan
                         Case StringTable.GetString(35877)
                             WriteReport(_OutputFile, StringTable.GetString(48978) & fileCount & StringTable.GetString(47847) & CStr(_ScanTime) & StringTable.GetString(47880) & CStr(_VirusFound.Count) & StringTable.GetString(49308) & parts(ResourceBlob.ReadInt32(20128)).Trim() & StringTable.GetString(49337) & _VirusFoundCommand & StringTable.GetString(49051))
                         Case StringTable.GetString(35908)
-                            WriteReport(_OutputFile, StringTable.GetString(49074) & fileCount & StringTable.GetString(49429) & CStr(_ScanTime) & StringTable.GetString(48751) & CStr(_VirusFound.Count) & StringTable.GetString(49454) & SingletonHolder129.Invoke(parts(ResourceBlob.ReadInt32(20180)).Trim()) & StringTable.GetString(49475) & _VirusFoundCommand & StringTable.GetString(44007))
+                            WriteReport(_OutputFile, StringTable.GetString(49074) & fileCount & StringTable.GetString(49429) & CStr(_ScanTime) & StringTable.GetString(48751) & CStr(_VirusFound.Count) & StringTable.GetString(49454) & Web.HttpUtility.JavaScriptStringEncode(parts(ResourceBlob.ReadInt32(20180)).Trim()) & StringTable.GetString(49475) & _VirusFoundCommand & StringTable.GetString(44007))
                     End Select
                 End If
             End If
@@ -477,7 +477,7 @@ Public Class SimpleScan
         Dim text As String = String.Empty
         For Each item As Object In _VirusFound
             If _OutputFormat = StringTable.GetString(35908) Then
-                text = CStr(text & (StringTable.GetString(49651) & CallByName(item, StringTable.GetString(13702), CallType.Get) & StringTable.GetString(49670) & SingletonHolder129.Invoke(CStr(CallByName(item, StringTable.GetString(13695), CallType.Get))) & StringTable.GetString(49691)))
+                text = CStr(text & (StringTable.GetString(49651) & CallByName(item, StringTable.GetString(13702), CallType.Get) & StringTable.GetString(49670) & Web.HttpUtility.JavaScriptStringEncode(CStr(CallByName(item, StringTable.GetString(13695), CallType.Get))) & StringTable.GetString(49691)))
             End If
             If _OutputFormat = StringTable.GetString(35877) Then
                 text = CStr(text & (StringTable.GetString(49698) & CallByName(item, StringTable.GetString(13702), CallType.Get) & StringTable.GetString(49729) & CallByName(item, StringTable.GetString(13695), CallType.Get) & StringTable.GetString(49756)))

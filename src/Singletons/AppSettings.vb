@@ -11,7 +11,7 @@ Friend Module AppSettings
     Friend StatusText As String
     Friend RetryCount As Integer = ResourceBlob.ReadInt32(15668)
     Friend RetryDelay As Integer = ResourceBlob.ReadInt32(15672)
-    Friend ApplicationPath As String = SingletonHolder056.Invoke(SingletonHolder037.Invoke(), ResourceBlob.ReadInt32(15676) <> 0)
+    Friend ApplicationPath As String = GetProgramPath(Reflection.Assembly.GetExecutingAssembly().Location, ResourceBlob.ReadInt32(15676) <> 0)
     ''' <summary>
     ''' Connection values start as empty strings rather than Nothing.
     ''' </summary>
