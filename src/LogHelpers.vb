@@ -8,7 +8,7 @@ Public Class LogUtils
 End Class
 
 ''' <summary>
-''' Texts of the configuration-file watch (Service.2.vb). Target is the WMI event property that
+''' Texts of the configuration-file watch (Service.ConfigWatch.vb). Target is the WMI event property that
 ''' holds the new instance.
 ''' </summary>
 Public Class Texts

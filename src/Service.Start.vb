@@ -93,7 +93,7 @@ Partial Public Class Service
             GlobalVariables.LogApp.Log(Logger.TipoMensaje.Informacion, "WMI watch started", GlobalVariables.LogDebug)
         End If
 
-        ' Periods: 14.5 s as Service.8.vb's comments give; the others are plain ones (the scan
+        ' Periods: 14.5 s as Service.LoadWatch.vb's comments give; the others are plain ones (the scan
         ' tick an hour, as it acts once in a given hour).
         _cleanupTimer = NewTimer(14500, AddressOf OnPerformanceTimerElapsed, AddressOf CleanRecentTask, AddressOf CleanRecentNoExe)
         _retryTimer = NewTimer(5000, AddressOf DetectNewTask)

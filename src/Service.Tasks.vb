@@ -37,7 +37,7 @@ End Class
 
 Namespace QuarantineTasks
     ''' <summary>
-    ''' Service.9.vb imports this, so RegEx does not hide System.Text.RegularExpressions.Regex from the
+    ''' Service.TaskMonitor.vb imports this, so RegEx does not hide System.Text.RegularExpressions.Regex from the
     ''' other Service files.
     ''' </summary>
     Public Module TaskFields
