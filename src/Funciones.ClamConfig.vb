@@ -4,21 +4,21 @@ Partial Public Module Funciones
     ' --- RUTINA PARA GENERAR LOS FICHEROS DE CONFIGURACION DE CLAM
     Public Sub ResetConfClam()
         ' CREAR LAS CARPETAS SI NO EXISTEN
-        If Not IO.Directory.Exists(AppSettings.ServerPassword) Then IO.Directory.CreateDirectory(AppSettings.ServerPassword)
+        If Not IO.Directory.Exists(AppSettings.ClamDatabasePath) Then IO.Directory.CreateDirectory(AppSettings.ClamDatabasePath)
         ' Both folders must exist before the configuration that names them is written.
-        If Not IO.Directory.Exists(AppSettings.ServerUser) Then IO.Directory.CreateDirectory(AppSettings.ServerUser)
+        If Not IO.Directory.Exists(AppSettings.ClamTempPath) Then IO.Directory.CreateDirectory(AppSettings.ClamTempPath)
         ' --- CONFIGURACION MODIFICADA
         GlobalVariables.ClamSettingReload = True
         Dim LogFile As String = PleskExtSetting(ConfigConstants.LogFile)
         ' --- GENERAR EL FICHERO DE CONFIGURACION
         Dim CfgClam As New Text.StringBuilder
         ' CARPETA DE BASES DE DATOS
-        CfgClam.AppendLine(ConfigClamConstants.DatabaseDirectory & AppSettings.ServerPassword)
+        CfgClam.AppendLine(ConfigClamConstants.DatabaseDirectory & AppSettings.ClamDatabasePath)
         ' CARPETA TEMPORAL
-        CfgClam.AppendLine(ConfigClamConstants.TemporaryDirectory & AppSettings.ServerUser)
+        CfgClam.AppendLine(ConfigClamConstants.TemporaryDirectory & AppSettings.ClamTempPath)
         If IsEmpty(LogFile) Then
             ' An empty log setting falls back to a default path built from the server name.
-            CfgClam.AppendLine(ConfigClamConstants.LogFileDefecto & AppSettings.ServerName & ConfigClamConstants.NombreLog)
+            CfgClam.AppendLine(ConfigClamConstants.LogFileDefecto & AppSettings.ClamBinPath & ConfigClamConstants.NombreLog)
         Else
             CfgClam.AppendLine(ConfigClamConstants.LogFile & LogFile)
         End If
@@ -56,24 +56,24 @@ Partial Public Module Funciones
         CfgClam.AppendLine(ConfigClamConstants.AlertOLE2Macros)
         CfgClam.AppendLine(ConfigClamConstants.HeuristicAlerts)
         CfgClam.AppendLine(ConfigClamConstants.DetectPUA)
-        WriteFileandClose(AppSettings.ServerHost & ConfigClamConstants.FicheroClamd, CfgClam.ToString(), False)
+        WriteFileandClose(AppSettings.ClamConfigPath & ConfigClamConstants.FicheroClamd, CfgClam.ToString(), False)
         ' --- GENERAR EL FICHERO DE ACTUALIZACION
         CfgClam.Clear()
         ' Both files use the same database folder, so updates land where the scanner reads
         ' signatures.
-        CfgClam.AppendLine(ConfigClamConstants.DatabaseDirectory & AppSettings.ServerPassword)
+        CfgClam.AppendLine(ConfigClamConstants.DatabaseDirectory & AppSettings.ClamDatabasePath)
         CfgClam.AppendLine(ConfigClamConstants.UpdateLogFile)
         CfgClam.AppendLine(ConfigClamConstants.DatabaseMirror)
         CfgClam.AppendLine(ConfigClamConstants.Checks)
         CfgClam.AppendLine(ConfigClamConstants.ConnectTimeout)
         ' The update file points back at the clamd file, so that file is written first.
-        CfgClam.AppendLine(ConfigClamConstants.NotifyClamd & AppSettings.ServerHost & ConfigClamConstants.FicheroClamd)
-        WriteFileandClose(AppSettings.ServerHost & ConfigClamConstants.FicheroFreshClam, CfgClam.ToString(), False)
+        CfgClam.AppendLine(ConfigClamConstants.NotifyClamd & AppSettings.ClamConfigPath & ConfigClamConstants.FicheroClamd)
+        WriteFileandClose(AppSettings.ClamConfigPath & ConfigClamConstants.FicheroFreshClam, CfgClam.ToString(), False)
     End Sub
     ' --- RUTINA PARA OBTENER UN VALOR DEL CLAMD.CONF
     Public Function GetConfClam(setting As String) As String
         GetConfClam = String.Empty
-        Dim ClamdConf As String = ReadFileandClose(AppSettings.ServerHost & ConfigClamConstants.FicheroClamd, Nothing)
+        Dim ClamdConf As String = ReadFileandClose(AppSettings.ClamConfigPath & ConfigClamConstants.FicheroClamd, Nothing)
         ' A missing or empty file returns an empty string, which is the same result as a setting
         ' that is not found.
         If IsEmpty(ClamdConf) Then Return GetConfClam

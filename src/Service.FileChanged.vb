@@ -27,9 +27,9 @@ Partial Public Class Service
             Dim fileLocked As Boolean
             Dim LocalFileInfo As String
 
-            ' The first entry in _changedFiles that matches the changed path ends handling. The
+            ' The first entry in _excludedFolders that matches the changed path ends handling. The
             ' debug log below is written only for that first match.
-            For Each CurrentPath As String In _changedFiles
+            For Each CurrentPath As String In _excludedFolders
                 If InStr(ResourceBlob.ReadInt32(11168), LCase(Path.GetDirectoryName(e.FullPath)), LCase(CurrentPath), CType(ResourceBlob.ReadInt32(11172), CompareMethod)) > ResourceBlob.ReadInt32(11176) Then
                     If AppSettings.DebugEnabled Then
                         If String.Compare(SubFolder, String.Concat(LCase(StringTable.GetString(18569).Replace(ChrW(ResourceBlob.ReadInt32(11180)), String.Empty)), StringTable.GetString(15026)), ResourceBlob.ReadInt32(11184) <> 0) <> 0 Then
@@ -108,9 +108,9 @@ Partial Public Class Service
             ' name compares to 0.
             If GlobalVariables.MailScan Then
                 If String.Compare(GlobalVariables.MailServer, StringTable.GetString(15913), ResourceBlob.ReadInt32(11272) <> 0) = 0 AndAlso GlobalVariables.MailFilter Then
-                    ' A file already in _pendingFiles under MailPath is skipped, so it is not
+                    ' A file already in _excludedExtensions under MailPath is skipped, so it is not
                     ' handled twice.
-                    If _pendingFiles.Contains(LocalFileInfo) Then
+                    If _excludedExtensions.Contains(LocalFileInfo) Then
                         If InStr(ResourceBlob.ReadInt32(11276), pathFolder, LCase(GlobalVariables.MailPath), CType(ResourceBlob.ReadInt32(11280), CompareMethod)) > ResourceBlob.ReadInt32(11284) Then
                             Exit Sub
                         End If
@@ -179,7 +179,7 @@ Partial Public Class Service
             End If
 
             ' Like the pause case, the file only goes into _fileList here.
-            If AppSettings.PortNumber > ResourceBlob.ReadInt32(11456) Then
+            If AppSettings.DiagnosticMode > ResourceBlob.ReadInt32(11456) Then
                 If Not _fileList.Contains(e.FullPath) Then
                     WriteScan(StringTable.GetString(20659), e.FullPath, Nothing)
                     _fileList.Add(e.FullPath)
@@ -225,8 +225,8 @@ Partial Public Class Service
                 End If
             End If
 
-            ' A file listed in _failedFiles is sent through AddFileToScan again and not skipped.
-            If _failedFiles.Contains(LocalFileInfo) Then
+            ' A file listed in _includedExtensions is sent through AddFileToScan again and not skipped.
+            If _includedExtensions.Contains(LocalFileInfo) Then
 
                 NewID = StringTable.GetString(22007)
 
@@ -237,8 +237,8 @@ Partial Public Class Service
 
             NewID = StringTable.GetString(22067)
 
-            ' A file already pending stops here, so _pendingFiles gets no duplicate entry.
-            If _pendingFiles.Contains(LocalFileInfo) Then Exit Sub
+            ' A file already pending stops here, so _excludedExtensions gets no duplicate entry.
+            If _excludedExtensions.Contains(LocalFileInfo) Then Exit Sub
 
             NewID = StringTable.GetString(21526)
 

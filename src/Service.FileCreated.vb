@@ -108,9 +108,9 @@ Partial Public Class Service
 
             CurrentTAsk = StringTable.GetString(20450)
 
-            ' The first entry of _changedFiles that passes the test against pPath ends the
+            ' The first entry of _excludedFolders that passes the test against pPath ends the
             ' handler.
-            For Each watchedPath As String In _changedFiles
+            For Each watchedPath As String In _excludedFolders
                 If InStr(ResourceBlob.ReadInt32(10812), pPath, LCase(watchedPath), CType(ResourceBlob.ReadInt32(10816), CompareMethod)) > ResourceBlob.ReadInt32(10820) Then
                     Return
                 End If
@@ -148,8 +148,8 @@ Partial Public Class Service
             ' text, and MailFilter is set.
             If GlobalVariables.MailScan AndAlso String.Compare(GlobalVariables.MailServer, StringTable.GetString(15913), ResourceBlob.ReadInt32(10836) <> 0) = 0 AndAlso GlobalVariables.MailFilter Then
 
-                ' The mail-path test applies only to extensions listed in _pendingFiles.
-                If _pendingFiles.Contains(pExtension) Then
+                ' The mail-path test applies only to extensions listed in _excludedExtensions.
+                If _excludedExtensions.Contains(pExtension) Then
 
                     If InStr(ResourceBlob.ReadInt32(10840), pPath, LCase(GlobalVariables.MailPath), CType(ResourceBlob.ReadInt32(10844), CompareMethod)) > ResourceBlob.ReadInt32(10848) Then
 
@@ -211,7 +211,7 @@ Partial Public Class Service
 
             ' Above this port value, the file is queued at most once and the handler returns
             ' whether or not it was added.
-            If AppSettings.PortNumber > ResourceBlob.ReadInt32(10928) Then
+            If AppSettings.DiagnosticMode > ResourceBlob.ReadInt32(10928) Then
 
                 If Not _fileList.Contains(e.FullPath) Then
 
@@ -286,7 +286,7 @@ Partial Public Class Service
             ' If either check passes, a file is queued here only when both isPathExclude and
             ' isPathExcludeInNoExt return False. A file already in _fileList falls through to the
             ' stages below.
-            If String.IsNullOrEmpty(pExtension) OrElse _failedFiles.Contains(pExtension) Then
+            If String.IsNullOrEmpty(pExtension) OrElse _includedExtensions.Contains(pExtension) Then
 
                 If isPathExclude(e.FullPath) OrElse isPathExcludeInNoExt(e.FullPath) Then
 
@@ -306,8 +306,8 @@ Partial Public Class Service
 
             CurrentTAsk = StringTable.GetString(20981)
 
-            ' Extensions in _pendingFiles are never queued by the final step.
-            If _pendingFiles.Contains(pExtension) Then
+            ' Extensions in _excludedExtensions are never queued by the final step.
+            If _excludedExtensions.Contains(pExtension) Then
 
                 Return
 

@@ -28,7 +28,7 @@ Partial Public Class Service
 
             ' The first matching entry ends handling. The debug log is optional, but the
             ' Return runs either way.
-            For Each rutaLista As String In _changedFiles
+            For Each rutaLista As String In _excludedFolders
                 If InStr(ResourceBlob.ReadInt32(11048), directorioOperacion, LCase(rutaLista), CType(ResourceBlob.ReadInt32(11052), CompareMethod)) > ResourceBlob.ReadInt32(11056) Then
                     If AppSettings.DebugEnabled Then
                         If String.Compare(nombreArchivo, String.Concat(LCase(StringTable.GetString(18569).Replace(ChrW(ResourceBlob.ReadInt32(11060)), String.Empty)), StringTable.GetString(15026)), ResourceBlob.ReadInt32(11064) <> 0) <> 0 Then
@@ -49,7 +49,7 @@ Partial Public Class Service
 
             ' The port and pause checks come before the directory and task checks, so while
             ' either holds, every rename reaching here is queued rather than scanned.
-            If AppSettings.PortNumber > ResourceBlob.ReadInt32(11076) Then
+            If AppSettings.DiagnosticMode > ResourceBlob.ReadInt32(11076) Then
                 ' A path already in _fileList is not queued again, so repeated renames of one
                 ' file queue it once. The branch returns whether or not it added anything.
                 If Not _fileList.Contains(f.FullPath) Then
@@ -113,7 +113,7 @@ Partial Public Class Service
 
             If String.IsNullOrEmpty(extAnterior) Then
                 If SystemOS.File.Size(f.OldFullPath) < ResourceBlob.ReadInt32(11116) Then
-                    If _pendingFiles.Contains(extFile) Then
+                    If _excludedExtensions.Contains(extFile) Then
                         ScanStatsWriter.UpdateScanStats(StringTable.GetString(15242))
                         Return
                     End If
@@ -128,9 +128,9 @@ Partial Public Class Service
             End If
 
             ' Reached only when the earlier String.IsNullOrEmpty checks did not return. Here a new
-            ' extension that is in _failedFiles, or not in _pendingFiles, is sent to scan.
+            ' extension that is in _includedExtensions, or not in _excludedExtensions, is sent to scan.
             If String.IsNullOrEmpty(extAnterior) Then
-                If _failedFiles.Contains(extFile) OrElse Not _pendingFiles.Contains(extFile) Then
+                If _includedExtensions.Contains(extFile) OrElse Not _excludedExtensions.Contains(extFile) Then
                     WriteScan(StringTable.GetString(21466), String.Concat(f.OldFullPath, StringTable.GetString(21493), f.FullPath), Nothing)
                     AddFileToScan(f.FullPath)
                     Return
@@ -138,7 +138,7 @@ Partial Public Class Service
             End If
 
             If String.IsNullOrEmpty(extFile) Then
-                If Not _failedFiles.Contains(extAnterior) Then
+                If Not _includedExtensions.Contains(extAnterior) Then
                     ScanStatsWriter.UpdateScanStats(StringTable.GetString(15242))
                     Return
                 End If
@@ -146,16 +146,16 @@ Partial Public Class Service
 
             step_progress = StringTable.GetString(20909)
 
-            ' A new extension listed in _failedFiles always triggers a scan from here on.
-            If _failedFiles.Contains(extFile) Then
+            ' A new extension listed in _includedExtensions always triggers a scan from here on.
+            If _includedExtensions.Contains(extFile) Then
                 WriteScan(StringTable.GetString(21466), String.Concat(f.OldFullPath, StringTable.GetString(21493), f.FullPath), Nothing)
                 AddFileToScan(f.FullPath)
                 Return
             End If
 
             ' `AndAlso` binds tighter than `OrElse`. This reads as "String.Compare returns 0,
-            ' or both extensions are in _pendingFiles".
-            If String.Compare(extAnterior, extFile, ResourceBlob.ReadInt32(11124) <> 0) = 0 OrElse _pendingFiles.Contains(extAnterior) AndAlso _pendingFiles.Contains(extFile) Then
+            ' or both extensions are in _excludedExtensions".
+            If String.Compare(extAnterior, extFile, ResourceBlob.ReadInt32(11124) <> 0) = 0 OrElse _excludedExtensions.Contains(extAnterior) AndAlso _excludedExtensions.Contains(extFile) Then
                 ScanStatsWriter.UpdateScanStats(StringTable.GetString(15242))
                 Return
             End If

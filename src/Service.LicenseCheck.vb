@@ -83,14 +83,14 @@ Partial Public Class Service
                     If Not IsNothing(_processWatcher) Then
                         _processWatcher.Stop()
                     End If
-                    If Not IsNothing(_cleanupTimer) Then
-                        _cleanupTimer.Stop()
+                    If Not IsNothing(_performanceTimer) Then
+                        _performanceTimer.Stop()
                     End If
                     If Not IsNothing(_licenseTimer) Then
                         _licenseTimer.Stop()
                     End If
-                    If Not IsNothing(_heartbeatTimer2) Then
-                        _heartbeatTimer2.Stop()
+                    If Not IsNothing(_scanTimer) Then
+                        _scanTimer.Stop()
                     End If
                     Logger.EscribirLog(GlobalVariables.LogApp, Logger.TipoMensaje.Critico, ParametrosSistema.Item("LicenciaBloqueada"), Debug)
                     File.WriteAllText(ParametrosSistema.Item("RutaBloqueo"), ParametrosSistema.Item("MensajeLicenciaBloqueada"))
@@ -157,14 +157,14 @@ Partial Public Class Service
                         If Not IsNothing(_processWatcher) Then
                             _processWatcher.Stop()
                         End If
-                        If Not IsNothing(_cleanupTimer) Then
-                            _cleanupTimer.Stop()
+                        If Not IsNothing(_performanceTimer) Then
+                            _performanceTimer.Stop()
                         End If
                         If Not IsNothing(_licenseTimer) Then
                             _licenseTimer.Stop()
                         End If
-                        If Not IsNothing(_heartbeatTimer2) Then
-                            _heartbeatTimer2.Stop()
+                        If Not IsNothing(_scanTimer) Then
+                            _scanTimer.Stop()
                         End If
                         Logger.EscribirLog(GlobalVariables.LogApp, Logger.TipoMensaje.Critico, ParametrosSistema.Item("LicenciaBloqueada"), Debug)
                         File.WriteAllText(ParametrosSistema.Item("RutaBloqueo"), ParametrosSistema.Item("MensajeVersionBloqueada"))

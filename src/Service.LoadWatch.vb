@@ -10,25 +10,25 @@ Partial Public Class Service
 
         'Incrementamos en uno cada medio minuto
         Dim dbgemsg As String = ""
-        ' RetryCount cycles through 1, 2, 3, 4, 5, 0 across six ticks, because 6 is reset to 0.
+        ' PerformancePhase cycles through 1, 2, 3, 4, 5, 0 across six ticks, because 6 is reset to 0.
         ' Every Select Case below keys on this phase.
-        AppSettings.RetryCount += 1
-        If AppSettings.RetryCount > 5 Then AppSettings.RetryCount = 0
+        AppSettings.PerformancePhase += 1
+        If AppSettings.PerformancePhase > 5 Then AppSettings.PerformancePhase = 0
 
-        LogManager(GlobalVariables.LogApp, Logger.TipoMensaje.Informacion, "Segundos acumulados 14.5 secs: " & AppSettings.RetryCount, GlobalVariables.LogDebug)
+        LogManager(GlobalVariables.LogApp, Logger.TipoMensaje.Informacion, "Segundos acumulados 14.5 secs: " & AppSettings.PerformancePhase, GlobalVariables.LogDebug)
 
         ' dbgemsg holds the last step marker reached, so the error log in the Catch shows where a
         ' tick failed.
         Try
 
-            If (_isPaused) Then
+            If (_stopRequested) Then
                 Me.RequestStop("Solicitud de parada pendiente tipo a")
 
-                _isPaused = (True = False)
+                _stopRequested = (True = False)
             End If
 
-            If (_hasPendingUpdate) Then
-                _hasPendingUpdate = (True = False)
+            If (_startRequested) Then
+                _startRequested = (True = False)
 
                 dbgemsg = LogManager(GlobalVariables.LogApp, Logger.TipoMensaje.Informacion, "Solicitud de arranque pendiente", GlobalVariables.LogDebug)
                 RequestStart(True)
@@ -39,7 +39,7 @@ Partial Public Class Service
             MonitorService(Me)
 
             dbgemsg = "@ T1b"
-            Select Case (AppSettings.RetryCount)
+            Select Case (AppSettings.PerformancePhase)
                 Case = 0
                     dbgemsg = LogManager(GlobalVariables.LogApp, Logger.TipoMensaje.Informacion, "MMTK Inicio", GlobalVariables.LogDebug)
                     cFunctions.Logger(GlobalVariables.ServerPerformance)
@@ -57,17 +57,17 @@ Partial Public Class Service
                     LogManager(GlobalVariables.LogApp, Logger.TipoMensaje.Informacion, "SERVER PERFORMANCE: CPU: " & cFunctions.GetCPUPerformance(GlobalVariables.ServerPerformance) & " - RAM: " & Trim(cFunctions.GetRAMPerformance(GlobalVariables.ServerPerformance)) & ".", GlobalVariables.LogDebug)
                 Case = 5 'Diag.
                     ' Whenever the marker file exists and is at most eight hours old, this resets
-                    ' _lastErrorCode to 480.
+                    ' _diagnosticTicks to 480.
                     ' Diagnostic mode then adds one per tick, so reaching 1041 takes 561 ticks
                     ' without this reset.
                     If cCommon.FileExists("C:\Servidor\Diag.SVD") AndAlso Not cCommon.IsFileOlderThan("C:\Servidor\Diag.SVD", New TimeSpan(0, 8, 0, 0)) Then
-                        _lastErrorCode = 480
-                        AppSettings.PortNumber = 480
+                        _diagnosticTicks = 480
+                        AppSettings.DiagnosticMode = 480
                     End If
 
                     ' Stopping returns early. This skips the scan, the load checks, the licence
                     ' check and the closing log for this tick.
-                    If (_lastErrorCode > 1040) Then
+                    If (_diagnosticTicks > 1040) Then
                         dbgemsg = LogManager(GlobalVariables.LogApp, Logger.TipoMensaje.Informacion, "Monitorización de Servidor finalizada.", "Traza: " & dbgemsg & " Se continua.", True)
 
                         StopService(Me)
@@ -91,43 +91,43 @@ Partial Public Class Service
             ' stops the cleanup timer only for the PauseServer call and then clears the flag.
             If cStrings.Between(cpuPerformance) > 98 Then
                 GlobalVariables.isPausedByPerformance = True
-                StopTimer(_cleanupTimer)
+                StopTimer(_performanceTimer)
                 dbgemsg = LogManager(GlobalVariables.LogApp, Logger.TipoMensaje.Informacion, "Server PAUSE TRUE " & "Causa: CPU > 98%. " & cpuPerformance & ".", GlobalVariables.LogDebug)
                 figure_out.PauseServer(1)
 
                 GlobalVariables.isPausedByPerformance = False
-                StartTimer(_cleanupTimer)
+                StartTimer(_performanceTimer)
                 cFunctions.Logger(GlobalVariables.ServerPerformance)
             End If
 
             dbgemsg = "@ T5"
             If cStrings.Between(ramPerformance) > 98 Then
                 GlobalVariables.isPausedByPerformance = True
-                StopTimer(_cleanupTimer)
+                StopTimer(_performanceTimer)
                 dbgemsg = LogManager(GlobalVariables.LogApp, Logger.TipoMensaje.Informacion, "Server PAUSE TRUE " & "Causa: RAM > 98%. " & ramPerformance & ".", GlobalVariables.LogDebug)
                 figure_out.PauseServer(1)
 
                 GlobalVariables.isPausedByPerformance = False
-                StartTimer(_cleanupTimer)
+                StartTimer(_performanceTimer)
                 cFunctions.Logger(GlobalVariables.ServerPerformance)
             End If
 
             dbgemsg = "@ T6"
             ' Phases 0 and 2 turn on diagnostic mode from a marker file at most eight hours old,
             ' the age at which the mode ends below. Phases 1 and 3 flush the daily stats.
-            Select Case (AppSettings.RetryCount)
+            Select Case (AppSettings.PerformancePhase)
                 Case = 0
-                    If AppSettings.PortNumber <> 480 Then
+                    If AppSettings.DiagnosticMode <> 480 Then
                         If cCommon.FileExists("C:\Servidor\Diag.SVD") AndAlso Not cCommon.IsFileOlderThan("C:\Servidor\Diag.SVD", New TimeSpan(0, 8, 0, 0)) Then
-                            AppSettings.PortNumber = 480
+                            AppSettings.DiagnosticMode = 480
                         End If
                     End If
                 Case = 1
                     ScanStatsWriter.FlushDailyStats()
                 Case = 2
-                    If AppSettings.PortNumber <> 480 Then
+                    If AppSettings.DiagnosticMode <> 480 Then
                         If cCommon.FileExists("C:\Servidor\Diag.SVD") AndAlso Not cCommon.IsFileOlderThan("C:\Servidor\Diag.SVD", New TimeSpan(0, 8, 0, 0)) Then
-                            AppSettings.PortNumber = 480
+                            AppSettings.DiagnosticMode = 480
                         End If
                     End If
                 Case = 3
@@ -141,11 +141,11 @@ Partial Public Class Service
             ' Each tick in diagnostic mode counts toward the stop threshold. The mode ends once
             ' the marker file is older than eight hours, since TimeSpan(0, 8, 0, 0) is 0 days and
             ' 8 hours.
-            If AppSettings.PortNumber = 480 Then
-                _lastErrorCode += 1
+            If AppSettings.DiagnosticMode = 480 Then
+                _diagnosticTicks += 1
                 dbgemsg = LogManager(GlobalVariables.LogApp, Logger.TipoMensaje.Informacion, "Modo de diagnóstico activo.", GlobalVariables.LogDebug)
                 If cCommon.IsFileOlderThan("C:\Servidor\Diag.SVD", New TimeSpan(0, 8, 0, 0)) Then
-                    AppSettings.PortNumber = 0
+                    AppSettings.DiagnosticMode = 0
                 End If
             End If
 

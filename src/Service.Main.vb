@@ -8,7 +8,7 @@ Partial Public Class Service
     Public Shared Sub Main(ByVal args As String())
         ' Debug entries are written when either the settings flag or the global flag is on.
         If AppSettings.DebugEnabled OrElse GlobalVariables.LogDebug Then
-            Logger.Debug(AppSettings.Log, StringTable.GetString(17337), StringTable.GetString(26715) & AppSettings.PortNumber, Nothing)
+            Logger.Debug(AppSettings.Log, StringTable.GetString(17337), StringTable.GetString(26715) & AppSettings.DiagnosticMode, Nothing)
         End If
 
         If AppSettings.DebugEnabled OrElse GlobalVariables.LogDebug Then

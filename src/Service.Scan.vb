@@ -57,10 +57,10 @@ End Class
 ''' </summary>
 Friend NotInheritable Class UpdateRunner
     Public Shared Function Invoke() As Boolean
-        Dim freshclam As String = Singletons.AppSettings.ServerName & "freshclam.exe"
+        Dim freshclam As String = Singletons.AppSettings.ClamBinPath & "freshclam.exe"
         Try
             GlobalVariables.LogApp.Log(Logger.TipoMensaje.Informacion, "ClamAV update: " & freshclam, GlobalVariables.LogDebug)
-            Using update As Process = Process.Start(New ProcessStartInfo(freshclam, "--config-file=""" & Singletons.AppSettings.ServerHost & ConfigClamConstants.FicheroFreshClam & """") With {.UseShellExecute = False, .CreateNoWindow = True})
+            Using update As Process = Process.Start(New ProcessStartInfo(freshclam, "--config-file=""" & Singletons.AppSettings.ClamConfigPath & ConfigClamConstants.FicheroFreshClam & """") With {.UseShellExecute = False, .CreateNoWindow = True})
                 update.WaitForExit()
                 GlobalVariables.LogApp.Log(Logger.TipoMensaje.Informacion, "ClamAV update ended with code " & update.ExitCode, GlobalVariables.LogDebug)
                 Return update.ExitCode = 0

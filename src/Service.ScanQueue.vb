@@ -67,7 +67,7 @@ Partial Public Class Service
         ScanStatsWriter.UpdateScanStats(StringTable.GetString(15233))
 
         Try
-            Dim EXEfile As String = AppSettings.ServerName & "runClamProc.exe"
+            Dim EXEfile As String = AppSettings.ClamBinPath & "runClamProc.exe"
             Dim args As String = StringTable.GetString(27152) & ChrW(ResourceBlob.ReadInt32(13720)) & StringTable.GetString(10573) & filePath & StringTable.GetString(10573)
 
             ' Temp-folder files are checked against DataDirectory and all other files against

@@ -24,7 +24,7 @@ Partial Public Class Service
         Dim file As String = StringTable.GetString(23078)
         Try
             If Not AppSettings.IsVerboseLogging Then Exit Sub
-            If AppSettings.PortNumber > ResourceBlob.ReadInt32(11848) Then Exit Sub
+            If AppSettings.DiagnosticMode > ResourceBlob.ReadInt32(11848) Then Exit Sub
             Dim maxFiles As Integer = ResourceBlob.ReadInt32(11852)
             ' VB evaluates the start, end and step of a For loop once, so changes to _fileList
             ' inside the loop do not move the bounds.
@@ -90,7 +90,7 @@ Partial Public Class Service
             ' at entry while the flag is true.
             GlobalVariables.isPausedByPerformance = ResourceBlob.ReadInt32(11920) <> 0
             file = StringTable.GetString(23548)
-            CheckClamFscan(AppSettings.ServerName, AppSettings.DebugEnabled)
+            CheckClamFscan(AppSettings.ClamBinPath, AppSettings.DebugEnabled)
             file = StringTable.GetString(23577)
             CleanRecentTask()
             GlobalVariables.isPausedByPerformance = ResourceBlob.ReadInt32(11924) <> 0
@@ -98,9 +98,9 @@ Partial Public Class Service
                 file = StringTable.GetString(23610)
                 ' Failures are caught inside the loop, so a failed attempt does not end the
                 ' tick: it is logged and leaves the loop, and the folder is emptied on a later day.
-                Do While Directory.Exists(AppSettings.ServerUser)
+                Do While Directory.Exists(AppSettings.ClamTempPath)
                     Try
-                        Directory.Delete(AppSettings.ServerUser, ResourceBlob.ReadInt32(11928) <> 0)
+                        Directory.Delete(AppSettings.ClamTempPath, ResourceBlob.ReadInt32(11928) <> 0)
                     Catch ex As Exception
                         file = String.Concat(StringTable.GetString(23649), Logger.GetMessage(ex))
                         GlobalVariables.LogApp.Log(Logger.TipoMensaje.Error, file, GlobalVariables.LogDebug)
@@ -109,7 +109,7 @@ Partial Public Class Service
                     End Try
                 Loop
                 file = StringTable.GetString(23688)
-                Directory.CreateDirectory(AppSettings.ServerUser)
+                Directory.CreateDirectory(AppSettings.ClamTempPath)
                 file = StringTable.GetString(23741)
                 CheckLicense()
                 If GlobalVariables.PleskModuleLicense Then
@@ -127,15 +127,15 @@ Partial Public Class Service
             ' the base value times _retryAttempts.
             If _retryAttempts < ResourceBlob.ReadInt32(11940) Then
                 file = StringTable.GetString(23937)
-                _heartbeatTimer2.Stop()
+                _scanTimer.Stop()
                 _retryAttempts = ResourceBlob.ReadInt32(11944)
-                _heartbeatTimer2.Interval = ResourceBlob.ReadInt32(11948) * _retryAttempts
-                _heartbeatTimer2.Start()
+                _scanTimer.Interval = ResourceBlob.ReadInt32(11948) * _retryAttempts
+                _scanTimer.Start()
             End If
             If Not GlobalVariables.is24horas Then
                 If Hour(DateTime.Now) = ResourceBlob.ReadInt32(11952) Then
                     file = StringTable.GetString(23968)
-                    _hasPendingUpdate = ResourceBlob.ReadInt32(11956) <> 0
+                    _startRequested = ResourceBlob.ReadInt32(11956) <> 0
                     GlobalVariables.ClamDays = GlobalVariables.ClamDays + ResourceBlob.ReadInt32(11960)
                 End If
             End If

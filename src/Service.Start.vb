@@ -20,9 +20,9 @@ Partial Public Class Service
         excludedPaths = New List(Of String)
         _fileList = New List(Of String)
         _fileStates = New Dictionary(Of String, Boolean)
-        _changedFiles = New List(Of String)
-        _pendingFiles = New List(Of String)
-        _failedFiles = New List(Of String)
+        _excludedFolders = New List(Of String)
+        _excludedExtensions = New List(Of String)
+        _includedExtensions = New List(Of String)
         ignoredFiles = New List(Of String)
         fileStates2 = New Dictionary(Of String, Boolean)
         _directoryWatchers = New Dictionary(Of String, FileSystemWatcher)
@@ -36,13 +36,13 @@ Partial Public Class Service
 
         ' ClamAV's folders; its temporary folder is a folder of its own under the temp path, as
         ' OnScanTimerElapsed deletes it.
-        AppSettings.ServerName = GetPathBin() & "\"
-        AppSettings.ServerHost = GetPathBin() & "\"
-        AppSettings.ServerUser = GetPathTemp() & "\clamav\"
-        AppSettings.ServerPassword = GetPathVar() & "\"
+        AppSettings.ClamBinPath = GetPathBin() & "\"
+        AppSettings.ClamConfigPath = GetPathBin() & "\"
+        AppSettings.ClamTempPath = GetPathTemp() & "\clamav\"
+        AppSettings.ClamDatabasePath = GetPathVar() & "\"
         quarantine_folder = GetAppPath() & "quarantine"
         Directory.CreateDirectory(quarantine_folder)
-        GlobalVariables.LogApp.Log(Logger.TipoMensaje.Informacion, "Folders: ClamAV " & AppSettings.ServerName & ", quarantine " & quarantine_folder, GlobalVariables.LogDebug)
+        GlobalVariables.LogApp.Log(Logger.TipoMensaje.Informacion, "Folders: ClamAV " & AppSettings.ClamBinPath & ", quarantine " & quarantine_folder, GlobalVariables.LogDebug)
 
         ScanFiles(Nothing, Nothing, Nothing)
         ' The include, exclude and scan logs are written when debug logging is on, as in Main.
@@ -95,11 +95,11 @@ Partial Public Class Service
 
         ' Periods: 14.5 s as Service.LoadWatch.vb's comments give; the others are plain ones (the scan
         ' tick an hour, as it acts once in a given hour).
-        _cleanupTimer = NewTimer(14500, AddressOf OnPerformanceTimerElapsed, AddressOf CleanRecentTask, AddressOf CleanRecentNoExe)
-        _retryTimer = NewTimer(5000, AddressOf DetectNewTask)
+        _performanceTimer = NewTimer(14500, AddressOf OnPerformanceTimerElapsed, AddressOf CleanRecentTask, AddressOf CleanRecentNoExe)
+        _taskTimer = NewTimer(5000, AddressOf DetectNewTask)
         _heartbeatTimer = NewTimer(5000, AddressOf OnFirstTimerElapsed)
-        ' OnScanTimerElapsed stops, resets and restarts _heartbeatTimer2, so that timer is its own.
-        _heartbeatTimer2 = NewTimer(3600000, AddressOf OnScanTimerElapsed)
+        ' OnScanTimerElapsed stops, resets and restarts _scanTimer, so that timer is its own.
+        _scanTimer = NewTimer(3600000, AddressOf OnScanTimerElapsed)
         _licenseTimer = NewTimer(3600000, AddressOf OnSecondTimerElapsed)
         GlobalVariables.LogApp.Log(Logger.TipoMensaje.Informacion, "Timers started", GlobalVariables.LogDebug)
 
@@ -118,7 +118,7 @@ Partial Public Class Service
             _processWatcher.Stop()
             _processWatcher.Dispose()
         End If
-        For Each timer As Timers.Timer In {_cleanupTimer, _retryTimer, _heartbeatTimer, _heartbeatTimer2, _licenseTimer}
+        For Each timer As Timers.Timer In {_performanceTimer, _taskTimer, _heartbeatTimer, _scanTimer, _licenseTimer}
             If timer IsNot Nothing Then
                 timer.Stop()
                 timer.Dispose()
@@ -196,12 +196,12 @@ Partial Public Class Service
         LoadSettingRules(currentRules, "IncludeRules")
         excludedPaths.Clear()
         excludedPaths.AddRange(GetSettingFile("ExcludeNoExt"))
-        _changedFiles.Clear()
-        _changedFiles.AddRange(GetSettingFile("ExcludeFolders"))
-        _pendingFiles.Clear()
-        _pendingFiles.AddRange(GetSettingFile("ExcludeExtensions"))
-        _failedFiles.Clear()
-        _failedFiles.AddRange(GetSettingFile("IncludeExtensions"))
+        _excludedFolders.Clear()
+        _excludedFolders.AddRange(GetSettingFile("ExcludeFolders"))
+        _excludedExtensions.Clear()
+        _excludedExtensions.AddRange(GetSettingFile("ExcludeExtensions"))
+        _includedExtensions.Clear()
+        _includedExtensions.AddRange(GetSettingFile("IncludeExtensions"))
     End Sub
 
 End Class

@@ -23,7 +23,7 @@ Partial Public Class Service
 
         Try
             'Disables Monitoring Timer
-            StopTimer(_retryTimer)
+            StopTimer(_taskTimer)
 
             'Checking Recent Task
             Dim tmpArray() As String = IO.Directory.GetFiles(quarantine_folder, "*.na", IO.SearchOption.AllDirectories)
@@ -103,11 +103,11 @@ Partial Public Class Service
             Logger.WriteLog(LogApp, Logger.TipoMensaje.Aviso, "Task Pending to Check. Waiting next window...", Msg, LogDebug)
 
             'Iniciate monitor timer again 
-            StartTimer(_retryTimer)
+            StartTimer(_taskTimer)
         Catch ex As Exception
             Logger.WriteLog(LogApp, Logger.TipoMensaje.Error, $"Monitoring Error: {ex.Message}", Msg, LogDebug)
             Logger.LogError(ex)
-            StartTimer(_retryTimer)
+            StartTimer(_taskTimer)
         End Try
 
         Logger.WriteLog(LogApp, Logger.TipoMensaje.Informacion, $"Monitor Tick End", LogDebug)

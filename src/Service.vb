@@ -13,10 +13,10 @@ Partial Public Class Service
     Private Shared _batchSize As Integer
     Private _fileList As Generic.List(Of String)
     Private _fileStates As Generic.Dictionary(Of String, Boolean)
-    Private _isPaused As Boolean
+    Private _stopRequested As Boolean
     Private _hasSettingsChanged As Boolean
-    Private _hasPendingUpdate As Boolean
-    Private _lastErrorCode As Integer
+    Private _startRequested As Boolean
+    Private _diagnosticTicks As Integer
     Private _isSyncing As Boolean
     Friend WithEvents SettingsWatcher As IO.FileSystemWatcher
     Private _directoryWatchers As Generic.Dictionary(Of String, IO.FileSystemWatcher)
@@ -27,9 +27,9 @@ Partial Public Class Service
     Private ReadOnly _ignoredPathsByRoot As Generic.Dictionary(Of String, Generic.List(Of String))
     Private ReadOnly _extensionMap As Generic.Dictionary(Of String, Generic.List(Of String))
     Private ReadOnly _excludedNames As Generic.List(Of String)
-    Private _changedFiles As Generic.List(Of String)
-    Private _pendingFiles As Generic.List(Of String)
-    Private _failedFiles As Generic.List(Of String)
+    Private _excludedFolders As Generic.List(Of String)
+    Private _excludedExtensions As Generic.List(Of String)
+    Private _includedExtensions As Generic.List(Of String)
     Private Shared _heartbeatCount As Integer
     ''' <summary>
     ''' System.Timers.Timer raises Elapsed on thread-pool threads, so these timers' handlers can run
@@ -37,12 +37,12 @@ Partial Public Class Service
     ''' </summary>
     Private _heartbeatTimer As Timers.Timer
     Private Shared _cleanupCounter As Integer
-    Private _cleanupTimer As Timers.Timer
+    Private _performanceTimer As Timers.Timer
     Private _scanIntervalMinutes As Integer
     Private _licenseTimer As Timers.Timer
-    Private _retryTimer As Timers.Timer
+    Private _taskTimer As Timers.Timer
     Private _retryAttempts As Integer
-    Private _heartbeatTimer2 As Timers.Timer
+    Private _scanTimer As Timers.Timer
     Private _components As System.ComponentModel.IContainer
 
     ''' <summary>

@@ -86,11 +86,11 @@ Public Class SimpleScan
     End Property
 
     Public Function Execute(Optional debugscan As Boolean = False) As Integer
-        ' The ServerUser folder is created if it is set and missing. CreateDirectory also creates
+        ' The ClamTempPath folder is created if it is set and missing. CreateDirectory also creates
         ' any missing parent folders.
-        If Not String.IsNullOrEmpty(AppSettings.ServerUser) Then
-            If Not Directory.Exists(AppSettings.ServerUser) Then
-                Dim di_log As DirectoryInfo = Directory.CreateDirectory(AppSettings.ServerUser)
+        If Not String.IsNullOrEmpty(AppSettings.ClamTempPath) Then
+            If Not Directory.Exists(AppSettings.ClamTempPath) Then
+                Dim di_log As DirectoryInfo = Directory.CreateDirectory(AppSettings.ClamTempPath)
             End If
         End If
         ' An empty path is reported in the chosen format and returns at once, without starting the
@@ -226,9 +226,9 @@ Public Class SimpleScan
                             End If
                     End Select
                 End If
-                ' The scanner executable path is AppSettings.ServerName with a fixed string
+                ' The scanner executable path is AppSettings.ClamBinPath with a fixed string
                 ' appended.
-                Dim exePath As String = AppSettings.ServerName & StringTable.GetString(12799)
+                Dim exePath As String = AppSettings.ClamBinPath & StringTable.GetString(12799)
                 Dim baseArguments As String = StringTable.GetString(27152) & Chr(ResourceBlob.ReadInt32(19176))
                 ' With no log file, a format-specific opening is written here, and the matching
                 ' closing is written after the loop.

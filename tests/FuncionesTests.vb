@@ -13,10 +13,10 @@ Public Class FuncionesTests
     <Fact>
     Public Sub ResetConfClamWritesClamdAndFreshclamConf()
         Dim root As String = NewFolder()
-        Singletons.AppSettings.ServerPassword = root & "db/"
-        Singletons.AppSettings.ServerUser = root & "tmp/"
-        Singletons.AppSettings.ServerHost = root
-        Singletons.AppSettings.ServerName = root & "bin/"
+        Singletons.AppSettings.ClamDatabasePath = root & "db/"
+        Singletons.AppSettings.ClamTempPath = root & "tmp/"
+        Singletons.AppSettings.ClamConfigPath = root
+        Singletons.AppSettings.ClamBinPath = root & "bin/"
         GlobalVariables.SurgemailRoot = root
 
         ResetConfClam()
@@ -24,7 +24,7 @@ Public Class FuncionesTests
         Dim clamd As String() = File.ReadAllLines(root & "clamd.conf")
         Assert.Contains("DatabaseDirectory " & root & "db/", clamd)
         Assert.Contains("TemporaryDirectory " & root & "tmp/", clamd)
-        ' No LogFile setting is stored, so the default log under ServerName is written.
+        ' No LogFile setting is stored, so the default log under ClamBinPath is written.
         Assert.Contains("LogFile " & root & "bin/clamd.log", clamd)
         Assert.True(Directory.Exists(root & "db/") AndAlso Directory.Exists(root & "tmp/"))
         Dim freshclam As String() = File.ReadAllLines(root & "freshclam.conf")

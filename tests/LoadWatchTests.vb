@@ -56,13 +56,13 @@ Public Class LoadWatchTests
     Private Function RunTick(phaseBefore As Integer, performance As Performance) As String
         Dim svc As New Service(New String() {})
         Dim cleanup As New Timers.Timer(60000)
-        LoadTaskLog.SetField(svc, "_cleanupTimer", cleanup)
+        LoadTaskLog.SetField(svc, "_performanceTimer", cleanup)
         Dim performanceBefore As Performance = GlobalVariables.ServerPerformance
         GlobalVariables.ServerPerformance = performance
         GlobalVariables.isShowPerformance = True
         GlobalVariables.isLoadLicense = True
         GlobalVariables.PleskModuleLicenseReCheck = Date.Now.AddHours(1)
-        Global.Singletons.AppSettings.RetryCount = phaseBefore
+        Global.Singletons.AppSettings.PerformancePhase = phaseBefore
         Try
             Dim handler As MethodInfo = GetType(Service).GetMethod("OnPerformanceTimerElapsed", BindingFlags.NonPublic Or BindingFlags.Instance)
             Return LoadTaskLog.Capture(Sub() handler.Invoke(svc, New Object() {Nothing, Nothing}))

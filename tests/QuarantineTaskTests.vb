@@ -7,7 +7,7 @@ Public Class QuarantineTaskTests
     Private Function RunTasks(folder As String, ByRef timerRestarted As Boolean) As String
         Dim svc As New Service(New String() {})
         Dim retry As New Timers.Timer(60000)
-        LoadTaskLog.SetField(svc, "_retryTimer", retry)
+        LoadTaskLog.SetField(svc, "_taskTimer", retry)
         svc.quarantine_folder = folder
         Try
             Dim text As String = LoadTaskLog.Capture(Sub() svc.DetectNewTask(Nothing, Nothing))

@@ -47,7 +47,7 @@ Public Class ServiceStartTests
         Dim rules As New Dictionary(Of String, List(Of String)) From {{"C:\old", New List(Of String)}}
         LoadTaskLog.SetField(svc, "_ignoredPathsByRoot", rules)
         Dim lists As New List(Of List(Of String))
-        For Each name As String In {"excludedPaths", "_changedFiles", "_pendingFiles", "_failedFiles"}
+        For Each name As String In {"excludedPaths", "_excludedFolders", "_excludedExtensions", "_includedExtensions"}
             Dim list As New List(Of String) From {"old"}
             LoadTaskLog.SetField(svc, name, list)
             lists.Add(list)
@@ -61,7 +61,7 @@ Public Class ServiceStartTests
     End Sub
 
     ''' <summary>
-    ''' The daily step of the scan timer's tick (OnScanTimerElapsed) empties the ServerUser folder;
+    ''' The daily step of the scan timer's tick (OnScanTimerElapsed) empties the ClamTempPath folder;
     ''' here the folder holds a file, so its delete (not recursive here) fails each time.
     ''' </summary>
     <Fact>
@@ -71,13 +71,13 @@ Public Class ServiceStartTests
         Dim folder As String = Path.Combine(Path.GetTempPath(), "user-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(folder)
         File.WriteAllText(Path.Combine(folder, "kept.txt"), "x")
-        Dim userBefore As String = Global.Singletons.AppSettings.ServerUser
+        Dim userBefore As String = Global.Singletons.AppSettings.ClamTempPath
         Dim dailyBefore As Boolean = GlobalVariables.is24horas
         Dim closed As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
         closed.Start()
         ParametrosSistema.Item("ServidorLicencias") = "http://127.0.0.1:" & CType(closed.LocalEndpoint, Net.IPEndPoint).Port
         closed.Stop()
-        Global.Singletons.AppSettings.ServerUser = folder
+        Global.Singletons.AppSettings.ClamTempPath = folder
         GlobalVariables.is24horas = True
         Dim tick As New Threading.Thread(Sub() GetType(Service).GetMethod("OnScanTimerElapsed", flags).Invoke(svc, New Object() {Nothing, Nothing}))
         Dim ended As Boolean
@@ -93,7 +93,7 @@ Public Class ServiceStartTests
             ' Lets a tick still trying to delete the folder end.
             File.Delete(Path.Combine(folder, "kept.txt"))
             tick.Join()
-            Global.Singletons.AppSettings.ServerUser = userBefore
+            Global.Singletons.AppSettings.ClamTempPath = userBefore
             GlobalVariables.is24horas = dailyBefore
             svc.Dispose()
         End Try

@@ -9,22 +9,22 @@ Friend Module AppSettings
     Friend ServicePath As String
     Public ServiceVersion As String
     Friend StatusText As String
-    Friend RetryCount As Integer = ResourceBlob.ReadInt32(15668)
+    Friend PerformancePhase As Integer = ResourceBlob.ReadInt32(15668)
     Friend RetryDelay As Integer = ResourceBlob.ReadInt32(15672)
     Friend ApplicationPath As String = GetProgramPath(Reflection.Assembly.GetExecutingAssembly().Location, ResourceBlob.ReadInt32(15676) <> 0)
     ''' <summary>
     ''' Connection values start as empty strings rather than Nothing.
     ''' </summary>
-    Friend ServerName As String = String.Empty
-    Friend ServerHost As String = String.Empty
-    Friend ServerUser As String = String.Empty
-    Friend ServerPassword As String = String.Empty
+    Friend ClamBinPath As String = String.Empty
+    Friend ClamConfigPath As String = String.Empty
+    Friend ClamTempPath As String = String.Empty
+    Friend ClamDatabasePath As String = String.Empty
     ''' <summary>
     ''' Read as a 32-bit value and widened, so the starting size cannot exceed Int32.MaxValue.
     ''' </summary>
     Friend MaxLogSize As Long = ResourceBlob.ReadInt32(15680)
     Friend SyncToken As Object = StringTable.GetString(10753)
-    Friend PortNumber As Integer = ResourceBlob.ReadInt32(15684)
+    Friend DiagnosticMode As Integer = ResourceBlob.ReadInt32(15684)
     Public Log As ElriZo.Logger = New ElriZo.Logger()
     Public IsServiceEnabled As Boolean = ResourceBlob.ReadInt32(15688) <> 0
     Public DebugEnabled As Boolean = ResourceBlob.ReadInt32(15692) <> 0
