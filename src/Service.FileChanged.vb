@@ -7,9 +7,9 @@ Partial Public Class Service
 
     Private Sub OnWatchedFileChanged(ByVal sender As Object, ByVal e As FileSystemEventArgs)
 
-        ' NewID marks the stage reached. It is reassigned before each stage so that the error log
+        ' currentStep marks the stage reached. It is reassigned before each stage so that the error log
         ' in the Catch block shows how far this event got before it failed.
-        Dim NewID As String = StringTable.GetString(21634)
+        Dim currentStep As String = StringTable.GetString(21634)
 
         Try
 
@@ -23,16 +23,16 @@ Partial Public Class Service
             If InStr(ResourceBlob.ReadInt32(11156), e.FullPath, StringTable.GetString(20388), CType(ResourceBlob.ReadInt32(11160), CompareMethod)) > ResourceBlob.ReadInt32(11164) Then Exit Sub
 
             Dim pathFolder As String = LCase(Path.GetDirectoryName(e.FullPath))
-            Dim SubFolder As String = LCase(Path.GetFileName(e.FullPath))
+            Dim fileName As String = LCase(Path.GetFileName(e.FullPath))
             Dim fileLocked As Boolean
-            Dim LocalFileInfo As String
+            Dim extension As String
 
             ' The first entry in _excludedFolders that matches the changed path ends handling. The
             ' debug log below is written only for that first match.
             For Each CurrentPath As String In _excludedFolders
                 If InStr(ResourceBlob.ReadInt32(11168), LCase(Path.GetDirectoryName(e.FullPath)), LCase(CurrentPath), CType(ResourceBlob.ReadInt32(11172), CompareMethod)) > ResourceBlob.ReadInt32(11176) Then
                     If AppSettings.DebugEnabled Then
-                        If String.Compare(SubFolder, String.Concat(LCase(StringTable.GetString(18569).Replace(ChrW(ResourceBlob.ReadInt32(11180)), String.Empty)), StringTable.GetString(15026)), ResourceBlob.ReadInt32(11184) <> 0) <> 0 Then
+                        If String.Compare(fileName, String.Concat(LCase(StringTable.GetString(18569).Replace(ChrW(ResourceBlob.ReadInt32(11180)), String.Empty)), StringTable.GetString(15026)), ResourceBlob.ReadInt32(11184) <> 0) <> 0 Then
                             AppSettings.Log.Debug(StringTable.GetString(21643), String.Concat(CurrentPath, StringTable.GetString(21256), e.FullPath), Nothing)
                         End If
                     End If
@@ -43,7 +43,7 @@ Partial Public Class Service
             Next
 
             If AppSettings.DebugEnabled Then
-                If String.Compare(SubFolder, String.Concat(LCase(StringTable.GetString(18569).Replace(ChrW(ResourceBlob.ReadInt32(11188)), String.Empty)), StringTable.GetString(15026)), ResourceBlob.ReadInt32(11192) <> 0) <> 0 Then
+                If String.Compare(fileName, String.Concat(LCase(StringTable.GetString(18569).Replace(ChrW(ResourceBlob.ReadInt32(11188)), String.Empty)), StringTable.GetString(15026)), ResourceBlob.ReadInt32(11192) <> 0) <> 0 Then
                     AppSettings.Log.Debug(StringTable.GetString(21688), e.FullPath, Nothing)
                 End If
             End If
@@ -60,27 +60,27 @@ Partial Public Class Service
                 Exit Sub
             End If
 
-            NewID = StringTable.GetString(21751)
+            currentStep = StringTable.GetString(21751)
 
             ' Locked files leave here, before their extension or destination is read.
             fileLocked = SystemOS.File.IsBlocked(e.FullPath)
             If fileLocked Then Exit Sub
 
-            NewID = StringTable.GetString(21766)
+            currentStep = StringTable.GetString(21766)
 
-            LocalFileInfo = LCase(Path.GetExtension(e.FullPath))
+            extension = LCase(Path.GetExtension(e.FullPath))
 
-            NewID = StringTable.GetString(21781)
+            currentStep = StringTable.GetString(21781)
 
             ' A result of 0 from any one of these seven comparisons sends the file to
             ' WriteExclude and stops. The OrElse chain stops at the first 0.
-            If String.Compare(LocalFileInfo, StringTable.GetString(18682), ResourceBlob.ReadInt32(11232) <> 0) = 0 OrElse String.Compare(LocalFileInfo, StringTable.GetString(15026), ResourceBlob.ReadInt32(11236) <> 0) = 0 OrElse String.Compare(LocalFileInfo, StringTable.GetString(18620), ResourceBlob.ReadInt32(11240) <> 0) = 0 OrElse String.Compare(LocalFileInfo, StringTable.GetString(8898), ResourceBlob.ReadInt32(11244) <> 0) = 0 OrElse String.Compare(LocalFileInfo, StringTable.GetString(20414), ResourceBlob.ReadInt32(11248) <> 0) = 0 OrElse String.Compare(LocalFileInfo, StringTable.GetString(18715), ResourceBlob.ReadInt32(11252) <> 0) = 0 OrElse String.Compare(LocalFileInfo, StringTable.GetString(18704), ResourceBlob.ReadInt32(11256) <> 0) = 0 Then
+            If String.Compare(extension, StringTable.GetString(18682), ResourceBlob.ReadInt32(11232) <> 0) = 0 OrElse String.Compare(extension, StringTable.GetString(15026), ResourceBlob.ReadInt32(11236) <> 0) = 0 OrElse String.Compare(extension, StringTable.GetString(18620), ResourceBlob.ReadInt32(11240) <> 0) = 0 OrElse String.Compare(extension, StringTable.GetString(8898), ResourceBlob.ReadInt32(11244) <> 0) = 0 OrElse String.Compare(extension, StringTable.GetString(20414), ResourceBlob.ReadInt32(11248) <> 0) = 0 OrElse String.Compare(extension, StringTable.GetString(18715), ResourceBlob.ReadInt32(11252) <> 0) = 0 OrElse String.Compare(extension, StringTable.GetString(18704), ResourceBlob.ReadInt32(11256) <> 0) = 0 Then
                 WriteExclude(StringTable.GetString(21800), e.FullPath, Nothing)
                 Exit Sub
             End If
 
             ' The exclusion check runs only for files that match this one extension.
-            If String.Compare(LocalFileInfo, StringTable.GetString(18551), ResourceBlob.ReadInt32(11260) <> 0) = 0 Then
+            If String.Compare(extension, StringTable.GetString(18551), ResourceBlob.ReadInt32(11260) <> 0) = 0 Then
                 If SystemOS.File.VericateWindowsFile(e.FullPath) Then
                     Exit Sub
                 End If
@@ -88,12 +88,12 @@ Partial Public Class Service
 
             ' The resolved destination decides whether the file is handled here or goes through
             ' the later checks.
-            Dim RecordReadPosix As String = isPathInclude(e.FullPath, LocalFileInfo)
+            Dim destination As String = isPathInclude(e.FullPath, extension)
 
-            If String.Compare(RecordReadPosix, StringTable.GetString(20498), ResourceBlob.ReadInt32(11264) <> 0) <> 0 Then
+            If String.Compare(destination, StringTable.GetString(20498), ResourceBlob.ReadInt32(11264) <> 0) <> 0 Then
                 ' Inside the first branch, a further result of 0 goes to WriteExclude. Any other
                 ' value takes the AddFileToScan/WriteScan path.
-                If String.Compare(RecordReadPosix, StringTable.GetString(20515), ResourceBlob.ReadInt32(11268) <> 0) = 0 Then
+                If String.Compare(destination, StringTable.GetString(20515), ResourceBlob.ReadInt32(11268) <> 0) = 0 Then
                     WriteExclude(StringTable.GetString(21821), e.FullPath, Nothing)
                     Exit Sub
                 End If
@@ -102,7 +102,7 @@ Partial Public Class Service
                 Exit Sub
             End If
 
-            NewID = StringTable.GetString(21887)
+            currentStep = StringTable.GetString(21887)
 
             ' The mail-path checks apply only when MailScan and MailFilter are set and the server
             ' name compares to 0.
@@ -110,12 +110,12 @@ Partial Public Class Service
                 If String.Compare(GlobalVariables.MailServer, StringTable.GetString(15913), ResourceBlob.ReadInt32(11272) <> 0) = 0 AndAlso GlobalVariables.MailFilter Then
                     ' A file already in _excludedExtensions under MailPath is skipped, so it is not
                     ' handled twice.
-                    If _excludedExtensions.Contains(LocalFileInfo) Then
+                    If _excludedExtensions.Contains(extension) Then
                         If InStr(ResourceBlob.ReadInt32(11276), pathFolder, LCase(GlobalVariables.MailPath), CType(ResourceBlob.ReadInt32(11280), CompareMethod)) > ResourceBlob.ReadInt32(11284) Then
                             Exit Sub
                         End If
                     End If
-                    If String.Compare(LocalFileInfo, StringTable.GetString(20596), ResourceBlob.ReadInt32(11288) <> 0) = 0 OrElse String.Compare(LocalFileInfo, StringTable.GetString(20605), ResourceBlob.ReadInt32(11292) <> 0) = 0 Then
+                    If String.Compare(extension, StringTable.GetString(20596), ResourceBlob.ReadInt32(11288) <> 0) = 0 OrElse String.Compare(extension, StringTable.GetString(20605), ResourceBlob.ReadInt32(11292) <> 0) = 0 Then
                         If InStr(ResourceBlob.ReadInt32(11296), pathFolder, LCase(GlobalVariables.MailTemp), CType(ResourceBlob.ReadInt32(11300), CompareMethod)) > ResourceBlob.ReadInt32(11304) Then
                             Exit Sub
                         End If
@@ -131,7 +131,7 @@ Partial Public Class Service
                     If Val(LCase(CStr(matchPosition))) > ResourceBlob.ReadDouble(11320) Then
                         Exit Sub
                     End If
-                    If String.Compare(LocalFileInfo, StringTable.GetString(18704), ResourceBlob.ReadInt32(11328) <> 0) = 0 OrElse String.Compare(LocalFileInfo, StringTable.GetString(20629), ResourceBlob.ReadInt32(11332) <> 0) = 0 OrElse String.Compare(LocalFileInfo, StringTable.GetString(8898), ResourceBlob.ReadInt32(11336) <> 0) = 0 Then
+                    If String.Compare(extension, StringTable.GetString(18704), ResourceBlob.ReadInt32(11328) <> 0) = 0 OrElse String.Compare(extension, StringTable.GetString(20629), ResourceBlob.ReadInt32(11332) <> 0) = 0 OrElse String.Compare(extension, StringTable.GetString(8898), ResourceBlob.ReadInt32(11336) <> 0) = 0 Then
                         If InStr(ResourceBlob.ReadInt32(11340), pathFolder, LCase(GlobalVariables.MailPathData), CType(ResourceBlob.ReadInt32(11344), CompareMethod)) > ResourceBlob.ReadInt32(11348) Then
                             Exit Sub
                         End If
@@ -208,14 +208,14 @@ Partial Public Class Service
             ' Stats are updated only for files that got past every skip and deferral above.
             ScanStatsWriter.UpdateScanStats(StringTable.GetString(20898))
 
-            NewID = StringTable.GetString(20909)
+            currentStep = StringTable.GetString(20909)
 
             ' When the extension is empty and isPathExcludeInNoExt returns False, the
             ' file is handled at once and the later list checks are skipped.
-            If String.IsNullOrEmpty(LocalFileInfo) Then
+            If String.IsNullOrEmpty(extension) Then
                 If Not isPathExcludeInNoExt(e.FullPath) Then
 
-                    NewID = StringTable.GetString(22007)
+                    currentStep = StringTable.GetString(22007)
 
                     If fileLocked Then Exit Sub
 
@@ -226,26 +226,26 @@ Partial Public Class Service
             End If
 
             ' A file listed in _includedExtensions is sent through AddFileToScan again and not skipped.
-            If _includedExtensions.Contains(LocalFileInfo) Then
+            If _includedExtensions.Contains(extension) Then
 
-                NewID = StringTable.GetString(22007)
+                currentStep = StringTable.GetString(22007)
 
                 AddFileToScan(e.FullPath)
                 WriteScan(StringTable.GetString(21980), Path.GetDirectoryName(e.FullPath), Nothing)
                 Exit Sub
             End If
 
-            NewID = StringTable.GetString(22067)
+            currentStep = StringTable.GetString(22067)
 
             ' A file already pending stops here, so _excludedExtensions gets no duplicate entry.
-            If _excludedExtensions.Contains(LocalFileInfo) Then Exit Sub
+            If _excludedExtensions.Contains(extension) Then Exit Sub
 
-            NewID = StringTable.GetString(21526)
+            currentStep = StringTable.GetString(21526)
 
             ' When isPathExclude returns True, the file is not passed on.
             If isPathExclude(Path.GetDirectoryName(e.FullPath)) Then Exit Sub
 
-            NewID = StringTable.GetString(22090)
+            currentStep = StringTable.GetString(22090)
 
             ' Only files that passed every earlier check reach this final
             ' AddFileToScan/WriteScan pair.
@@ -265,11 +265,11 @@ Partial Public Class Service
             details(ResourceBlob.ReadInt32(11492)) = StringTable.GetString(17337)
             details(ResourceBlob.ReadInt32(11496)) = StringTable.GetString(22160)
             details(ResourceBlob.ReadInt32(11500)) = Convert.ToString(ex.StackTrace)
-            ' NewID records the last stage reached, which tells apart failures with the same
+            ' currentStep records the last stage reached, which tells apart failures with the same
             ' exception.
-            details(ResourceBlob.ReadInt32(11504)) = NewID
+            details(ResourceBlob.ReadInt32(11504)) = currentStep
 
-            Dim myErr As String = appLogger.Reg(CType(messageType, Logger.TipoMensaje), title, details.ToList(), ResourceBlob.ReadInt32(11508) <> 0)
+            appLogger.Reg(CType(messageType, Logger.TipoMensaje), title, details.ToList(), ResourceBlob.ReadInt32(11508) <> 0)
 
         End Try
 

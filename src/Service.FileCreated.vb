@@ -339,7 +339,7 @@ Partial Public Class Service
             details(ResourceBlob.ReadInt32(11024)) = Convert.ToString(eg.StackTrace)
             ' Records the stage label that was current when the exception occurred.
             details(ResourceBlob.ReadInt32(11028)) = CurrentTAsk
-            Dim logResult As String = logApp.Reg(CType(messageType, Logger.TipoMensaje), message, details.ToList(), ResourceBlob.ReadInt32(11032) <> 0)
+            logApp.Reg(CType(messageType, Logger.TipoMensaje), message, details.ToList(), ResourceBlob.ReadInt32(11032) <> 0)
 
         End Try
 
