@@ -16,7 +16,7 @@ Partial Public Module Funciones
         Dim cmd As String = SmarterMailPath()
         ' A missing file or element throws out of this function; only a missing SmarterMail path
         ' becomes an empty result.
-        Return If(String.IsNullOrWhiteSpace(cmd), String.Empty, CStr(XDocument.Load(cmd & StringTable.GetString(7932)).Element(StringTable.GetString(7993)).Element(StringTable.GetString(8010)).Value))
+        Return If(String.IsNullOrWhiteSpace(cmd), String.Empty, XDocument.Load(cmd & StringTable.GetString(7932)).Element(StringTable.GetString(7993)).Element(StringTable.GetString(8010)).Value)
     End Function
 
     Function IsFilterSmarterMail() As Boolean
@@ -162,7 +162,7 @@ Partial Public Module Funciones
             If encode Is Nothing Then encode = GetISO(ResourceBlob.ReadInt32(1888) <> 0)
             Using fs As Stream = File.Open(pathfile, CType(ResourceBlob.ReadInt32(1892), FileMode), CType(ResourceBlob.ReadInt32(1896), FileAccess), CType(ResourceBlob.ReadInt32(1900), FileShare))
                 Using b As New StreamReader(fs, encode)
-                    _read = CStr(b.ReadToEnd)
+                    _read = b.ReadToEnd
                 End Using
             End Using
             ' _read is set only after a full read, so callers get either the whole file or an
@@ -177,7 +177,7 @@ Partial Public Module Funciones
             ' The writer creates the file if it is absent; append chooses between adding to and
             ' replacing its contents. Disposal flushes before the success result is returned.
             Using sw As StreamWriter = New StreamWriter(strFileName, append, GetISO(ResourceBlob.ReadInt32(1904) <> 0))
-                sw.Write(CStr(valueString))
+                sw.Write(valueString)
             End Using
             Return ResourceBlob.ReadInt32(1908) <> 0
         Catch ex As Exception

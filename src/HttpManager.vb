@@ -446,14 +446,14 @@ Public Class HttpManager
             _ResponseText = String.Empty
             _ResponseBinary = Nothing
 
-            Me.disposed = CType(True, Boolean)
+            Me.disposed = True
 
         End If
 
     End Sub
 
     Public Overloads Sub Dispose() Implements IDisposable.Dispose
-        Call Dispose(CType(True, Boolean))
+        Call Dispose(True)
         GC.SuppressFinalize(Me)
     End Sub
 #End Region

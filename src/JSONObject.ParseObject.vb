@@ -4,7 +4,7 @@ Partial Public Class JSONObject
         ' Each call discards the previous tree.
         _values = New Dictionary(Of String, Object)
         With _values
-            If (Left(obj.GetType().Name.ToString(), Singletons.IntConstants.ReadInt32(5808)) = Singletons.StringConstants.GetString(14391)) Then
+            If (Left(obj.GetType().Name, Singletons.IntConstants.ReadInt32(5808)) = Singletons.StringConstants.GetString(14391)) Then
                 For Each ows As Object In obj
                     If (IsNothing(CallByName(ows, Singletons.StringConstants.GetString(14362), CallType.Get))) Then
                         ' Add throws if two entries yield the same key, which stops the whole
@@ -13,7 +13,7 @@ Partial Public Class JSONObject
                     Else
                         ' Only a leading part of the value's type name is compared, with its
                         ' length set by a constant.
-                        Select Case Left(CallByName(ows, Singletons.StringConstants.GetString(14362), CallType.Get).GetType().Name.ToString(), Singletons.IntConstants.ReadInt32(5828))
+                        Select Case Left(CallByName(ows, Singletons.StringConstants.GetString(14362), CallType.Get).GetType().Name, Singletons.IntConstants.ReadInt32(5828))
                             Case Singletons.StringConstants.GetString(14251), Singletons.StringConstants.GetString(14266), Singletons.StringConstants.GetString(14275), Singletons.StringConstants.GetString(14288), Singletons.StringConstants.GetString(14301)
                                 .Add(CallByName(ows, Singletons.StringConstants.GetString(14355), CallType.Get), CallByName(ows, Singletons.StringConstants.GetString(14362), CallType.Get))
                             Case Singletons.StringConstants.GetString(14316)
@@ -38,7 +38,7 @@ Partial Public Class JSONObject
                     Else
                         ' Unlike the collection branch, this compares the whole type name, so
                         ' a field type only matches these cases by its exact name.
-                        Select Case obj.GetType().GetField(fields.Name).GetValue(obj).GetType().Name.ToString()
+                        Select Case obj.GetType().GetField(fields.Name).GetValue(obj).GetType().Name
                             Case Singletons.StringConstants.GetString(14251), Singletons.StringConstants.GetString(14266), Singletons.StringConstants.GetString(14275), Singletons.StringConstants.GetString(14288), Singletons.StringConstants.GetString(14301)
                                 .Add(fields.Name, obj.GetType().GetField(fields.Name).GetValue(obj))
                             Case Singletons.StringConstants.GetString(14316)

@@ -150,9 +150,9 @@ Partial Public Class JSONObject
                         Return """" & _key & """:" & "null"
                     End If
                 Case JSONType.Objectv
-                    Return CStr("""" & _key & """:" & JSONObject.Serialize(_rawValue, JSONType.array))
+                    Return """" & _key & """:" & JSONObject.Serialize(_rawValue, JSONType.array)
                 Case Else
-                    Return CStr("""" & _key & """:" & JSONObject.Serialize(_rawValue, JSONType.anObject))
+                    Return """" & _key & """:" & JSONObject.Serialize(_rawValue, JSONType.anObject)
             End Select
         End Function
 

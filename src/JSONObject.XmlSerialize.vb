@@ -31,14 +31,14 @@ Partial Public Class JSONObject
                 ' when indenting.
                 If Not String.IsNullOrWhiteSpace(strResultList) Then
                     If h > 0 Then strResultList &= Chr(13)
-                    If h > 0 Then strResultList &= New String(CChar(vbTab), CInt(intTabs))
+                    If h > 0 Then strResultList &= New String(CChar(vbTab), intTabs)
                 End If
                 strResultList = CStr(strResultList & ("""" & e & """") & strResult & """" & e & """")
             Else
                 strKey = CStr(strValue.Key)
                 strResult = strValue.Value
 
-                If h > 0 Then strResultList &= New String(CChar(vbTab), CInt(intTabs))
+                If h > 0 Then strResultList &= New String(CChar(vbTab), intTabs)
 
                 If strResult Is Nothing Then
                     strResultList = strResultList & """" & strKey & """:null"
@@ -48,7 +48,7 @@ Partial Public Class JSONObject
                     If h > 0 Then strResultList &= Chr(13)
                     strResultList &= SerializeValue(strKey, strResult, JSONType.undefined, intTabs)
                     If h > 0 Then intTabs -= 1
-                    If h > 0 Then strResultList &= New String(CChar(vbTab), CInt(intTabs))
+                    If h > 0 Then strResultList &= New String(CChar(vbTab), intTabs)
                     strResultList = strResultList & """" & strKey & """"
                 ElseIf GetType(ArrayList) = strResult.GetType() Then
                     If h > 0 Then

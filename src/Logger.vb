@@ -102,7 +102,7 @@ Public Class Logger
     End Function
 
     Public Overloads Function Reg(pNivel As Logger.TipoMensaje, sMensaje As String, Optional forceoutput As Boolean = False) As String
-        Dim Salida As String = Reg(pNivel, sMensaje, Nothing, forceoutput)
+        Reg(pNivel, sMensaje, Nothing, forceoutput)
         Return sMensaje
     End Function
 
@@ -221,7 +221,7 @@ Public Class Logger
                 statusMsg = String.Concat(statusMsg, rm.GetString("IncluyeParams"), Join(Data.ToArray(), ","), rm.GetString("FinLlaves"))
             End If
 
-            Dim fileTrazas As Boolean = WriteFileandClose(PathFile, statusMsg & vbCrLf, True)
+            WriteFileandClose(PathFile, statusMsg & vbCrLf, True)
             If Not IsNothing(Data) Then
                 Data.Clear()
             End If

@@ -100,7 +100,7 @@ Partial Public Class Service
                     If fs.CanWrite Then
                         Dim vmessage As New StringBuilder
                         Dim vDate = Date.Now()
-                        vmessage.Append(vDate.ToString() & " " & code.ToString() & " ")
+                        vmessage.Append(vDate.ToString() & " " & code & " ")
                         vmessage.Append(sMensaje)
                         If Not IsNothing(Data) Then
                             vmessage.Append("; " & Join(Data.ToArray(), ", ") & ";")
@@ -130,7 +130,7 @@ Partial Public Class Service
                     If fs.CanWrite Then
                         Dim vmessage As New StringBuilder
                         Dim vDate = Date.Now()
-                        vmessage.Append(vDate.ToString() & " " & code.ToString() & " ")
+                        vmessage.Append(vDate.ToString() & " " & code & " ")
                         vmessage.Append(sMensaje)
                         If Not IsNothing(Data) Then
                             vmessage.Append("; " & Join(Data.ToArray(), ", ") & ";")
@@ -160,7 +160,7 @@ Partial Public Class Service
                     If fs.CanWrite Then
                         Dim vmessage As New StringBuilder
                         Dim vDate = Date.Now()
-                        vmessage.Append(vDate.ToString() & " " & code.ToString() & " ")
+                        vmessage.Append(vDate.ToString() & " " & code & " ")
                         vmessage.Append(sMensaje)
                         If Not IsNothing(Data) Then
                             vmessage.Append("; " & Join(Data.ToArray(), ", ") & ";")

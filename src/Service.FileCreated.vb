@@ -104,8 +104,6 @@ Partial Public Class Service
             Dim pPath As String = LCase(Path.GetDirectoryName(e.FullPath))
 
 
-            Dim pChildPath As String = LCase(Path.GetFileName(e.FullPath))
-
             CurrentTAsk = StringTable.GetString(20450)
 
             ' The first entry of _excludedFolders that passes the test against pPath ends the

@@ -24,11 +24,11 @@ Partial Public Class Service
             If (_stopRequested) Then
                 Me.RequestStop("Solicitud de parada pendiente tipo a")
 
-                _stopRequested = (True = False)
+                _stopRequested = False
             End If
 
             If (_startRequested) Then
-                _startRequested = (True = False)
+                _startRequested = False
 
                 dbgemsg = LogManager(GlobalVariables.LogApp, Logger.TipoMensaje.Informacion, "Solicitud de arranque pendiente", GlobalVariables.LogDebug)
                 RequestStart(True)

@@ -75,7 +75,7 @@ Partial Public Class Service
                                 ' error or the scanner reply.
                                 Dim Msg As String = Task.Result.ErrorMessage & A.StringConstants.GetString(1647) & Task.Result.Response
                                 Tag = A.StringConstants.GetString(22688)
-                                If InStr(A.IntConstants.ReadInt32(11696), Msg.ToString(), A.StringConstants.GetString(22717), CType(A.IntConstants.ReadInt32(11700), CompareMethod)) > A.IntConstants.ReadInt32(11704) Then
+                                If InStr(A.IntConstants.ReadInt32(11696), Msg, A.StringConstants.GetString(22717), CType(A.IntConstants.ReadInt32(11700), CompareMethod)) > A.IntConstants.ReadInt32(11704) Then
                                     LogTaskEvent(A.StringConstants.GetString(22417) & CStr(Task.Result.StatusCode), Msg, Nothing)
                                     Tag = A.StringConstants.GetString(22717)
                                     UpdateScanStats(A.StringConstants.GetString(15065))
@@ -109,8 +109,8 @@ Partial Public Class Service
                                         GlobalVariables.isPausedByPerformance = CBool(A.IntConstants.ReadInt32(11736))
                                         Exit Sub
                                     End If
-                                ElseIf InStr(A.IntConstants.ReadInt32(11740), Msg.ToString(), A.StringConstants.GetString(22754), CType(A.IntConstants.ReadInt32(11744), CompareMethod)) > A.IntConstants.ReadInt32(11748) OrElse
-                                       InStr(A.IntConstants.ReadInt32(11752), Msg.ToString(), A.StringConstants.GetString(22781), CType(A.IntConstants.ReadInt32(11756), CompareMethod)) > A.IntConstants.ReadInt32(11760) Then
+                                ElseIf InStr(A.IntConstants.ReadInt32(11740), Msg, A.StringConstants.GetString(22754), CType(A.IntConstants.ReadInt32(11744), CompareMethod)) > A.IntConstants.ReadInt32(11748) OrElse
+                                       InStr(A.IntConstants.ReadInt32(11752), Msg, A.StringConstants.GetString(22781), CType(A.IntConstants.ReadInt32(11756), CompareMethod)) > A.IntConstants.ReadInt32(11760) Then
                                     Tag = A.StringConstants.GetString(22754)
                                     ' The Nothing test runs first so ToString is never called on a
                                     ' missing name.
@@ -126,7 +126,7 @@ Partial Public Class Service
                                     Else
                                         UpdateScanStats(A.StringConstants.GetString(15065))
                                     End If
-                                ElseIf InStr(A.IntConstants.ReadInt32(11764), Msg.ToString(), A.StringConstants.GetString(22808), CType(A.IntConstants.ReadInt32(11768), CompareMethod)) > A.IntConstants.ReadInt32(11772) Then
+                                ElseIf InStr(A.IntConstants.ReadInt32(11764), Msg, A.StringConstants.GetString(22808), CType(A.IntConstants.ReadInt32(11768), CompareMethod)) > A.IntConstants.ReadInt32(11772) Then
                                     LogTaskEvent(A.StringConstants.GetString(22417) & CStr(Task.Result.StatusCode), Msg, Nothing)
                                     Tag = A.StringConstants.GetString(22847)
                                     UpdateScanStats(A.StringConstants.GetString(15242))

@@ -90,7 +90,7 @@ Public Class SimpleScan
         ' any missing parent folders.
         If Not String.IsNullOrEmpty(AppSettings.ClamTempPath) Then
             If Not Directory.Exists(AppSettings.ClamTempPath) Then
-                Dim di_log As DirectoryInfo = Directory.CreateDirectory(AppSettings.ClamTempPath)
+                Directory.CreateDirectory(AppSettings.ClamTempPath)
             End If
         End If
         ' An empty path is reported in the chosen format and returns at once, without starting the
@@ -101,13 +101,13 @@ Public Class SimpleScan
                     Console.Error.WriteLine(StringTable.GetString(39094))
                 Case StringTable.GetString(35877)
                     If Not String.IsNullOrEmpty(_OutputFile) Then
-                        Dim written As Boolean = WriteFileandClose(_OutputFile, StringTable.GetString(45496), ResourceBlob.ReadInt32(18924) <> 0)
+                        WriteFileandClose(_OutputFile, StringTable.GetString(45496), ResourceBlob.ReadInt32(18924) <> 0)
                     Else
                         Console.Error.WriteLine(StringTable.GetString(45776))
                     End If
                 Case StringTable.GetString(35908)
                     If Not String.IsNullOrEmpty(_OutputFile) Then
-                        Dim written As Boolean = WriteFileandClose(_OutputFile, StringTable.GetString(46060), ResourceBlob.ReadInt32(18928) <> 0)
+                        WriteFileandClose(_OutputFile, StringTable.GetString(46060), ResourceBlob.ReadInt32(18928) <> 0)
                     Else
                         Console.Error.WriteLine(StringTable.GetString(46060))
                     End If
@@ -116,7 +116,7 @@ Public Class SimpleScan
         Else
             ' The folder from GetPathTempLog must exist before any scan output is produced.
             If Not Directory.Exists(GetPathTempLog()) Then
-                Dim di_log As DirectoryInfo = Directory.CreateDirectory(GetPathTempLog())
+                Directory.CreateDirectory(GetPathTempLog())
             End If
             ' The status is kept as text, so CDbl converts it for each check. A value from
             ' ClamAV.GetStatus must be numeric text, or CDbl and CInt throw InvalidCastException.
@@ -140,7 +140,7 @@ Public Class SimpleScan
                         End If
                     Case StringTable.GetString(35908)
                         If Not String.IsNullOrEmpty(_OutputFile) Then
-                            Dim written As Boolean = WriteFileandClose(_OutputFile, StringTable.GetString(46710), ResourceBlob.ReadInt32(18976) <> 0)
+                            WriteFileandClose(_OutputFile, StringTable.GetString(46710), ResourceBlob.ReadInt32(18976) <> 0)
                         Else
                             Console.Error.WriteLine(StringTable.GetString(46710))
                         End If
@@ -152,13 +152,13 @@ Public Class SimpleScan
                         Console.Error.WriteLine(StringTable.GetString(46958))
                     Case StringTable.GetString(35877)
                         If Not String.IsNullOrEmpty(_OutputFile) Then
-                            Dim written As Boolean = WriteFileandClose(_OutputFile, StringTable.GetString(47025), ResourceBlob.ReadInt32(19000) <> 0)
+                            WriteFileandClose(_OutputFile, StringTable.GetString(47025), ResourceBlob.ReadInt32(19000) <> 0)
                         Else
                             Console.Error.WriteLine(StringTable.GetString(47025))
                         End If
                     Case StringTable.GetString(35908)
                         If Not String.IsNullOrEmpty(_OutputFile) Then
-                            Dim written As Boolean = WriteFileandClose(_OutputFile, StringTable.GetString(47333), ResourceBlob.ReadInt32(19004) <> 0)
+                            WriteFileandClose(_OutputFile, StringTable.GetString(47333), ResourceBlob.ReadInt32(19004) <> 0)
                         Else
                             Console.Error.WriteLine(StringTable.GetString(47333))
                         End If
@@ -196,10 +196,10 @@ Public Class SimpleScan
                     txtFiles.Add(_CheckPath)
                 End If
                 If debugscan Then
-                    GlobalVariables.LogApp.Write(StringTable.GetString(16412), StringTable.GetString(47683) & _CheckPath.ToString(), Nothing)
+                    GlobalVariables.LogApp.Write(StringTable.GetString(16412), StringTable.GetString(47683) & _CheckPath, Nothing)
                 End If
                 If debugscan Then
-                    GlobalVariables.LogApp.Write(StringTable.GetString(16412), StringTable.GetString(47706) & filter.ToString(), Nothing)
+                    GlobalVariables.LogApp.Write(StringTable.GetString(16412), StringTable.GetString(47706) & filter, Nothing)
                 End If
                 If debugscan Then
                     GlobalVariables.LogApp.Write(StringTable.GetString(16412), txtFiles.Count.ToString(), Nothing)
@@ -264,7 +264,7 @@ Public Class SimpleScan
                         End If
                     End If
                     If debugscan Then
-                        GlobalVariables.LogApp.Write(StringTable.GetString(16412), filePath.ToString(), New List(Of String) From {exePath & Chr(ResourceBlob.ReadInt32(19348)) & baseArguments & StringTable.GetString(10573) & filePath & StringTable.GetString(10573)})
+                        GlobalVariables.LogApp.Write(StringTable.GetString(16412), filePath, New List(Of String) From {exePath & Chr(ResourceBlob.ReadInt32(19348)) & baseArguments & StringTable.GetString(10573) & filePath & StringTable.GetString(10573)})
                     End If
                     Dim deleteOption As String = String.Empty
                     ' A delete option is added only when PreventDelete is False. Which setting
@@ -293,7 +293,7 @@ Public Class SimpleScan
                     startInfo.RedirectStandardInput = ResourceBlob.ReadInt32(19444) <> 0
                     Dim scanProcess As Process = New Process()
                     scanProcess.StartInfo = startInfo
-                    Dim started As Boolean = scanProcess.Start()
+                    scanProcess.Start()
                     ' The output is parsed only after the wait call returns, so each file's result
                     ' is complete before the next file starts.
                     scanProcess.WaitForExit()

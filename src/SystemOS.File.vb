@@ -10,7 +10,7 @@ Partial Public Class SystemOS
                                              Optional ByVal extraValue As String = "") As Boolean
             Try
                 If Not Directory.Exists(folder) Then
-                    Dim di As DirectoryInfo = Directory.CreateDirectory(folder)
+                    Directory.CreateDirectory(folder)
                 End If
 
                 Dim shell As Object = CreateObject("")
@@ -24,7 +24,7 @@ Partial Public Class SystemOS
                 End If
 
                 CallByName(item, "", CallType.Let, "")
-                Dim result As Object = CallByName(item, "", CallType.Method)
+                CallByName(item, "", CallType.Method)
                 Return True
 
             Catch ex As Exception
@@ -108,7 +108,7 @@ Partial Public Class SystemOS
         Public Shared Function GetVersionInfo(ByVal filename As String) As String
             Dim m_VersionInfo As String = String.Empty
             Try
-                m_VersionInfo = Trim(FileVersionInfo.GetVersionInfo(filename).FileVersion).ToString
+                m_VersionInfo = Trim(FileVersionInfo.GetVersionInfo(filename).FileVersion)
             Catch ex As Exception
             End Try
             Return m_VersionInfo

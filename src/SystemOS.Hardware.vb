@@ -187,7 +187,7 @@ Partial Public Class SystemOS
 
                 ' 3400 MHz becomes "3.40GHz". FormatNumber uses the current culture, so the
                 ' decimal separator may be a comma.
-                Return FormatNumber(Math.Round(mhzpro / 1000, 2, MidpointRounding.AwayFromZero), 2).ToString & "GHz"
+                Return FormatNumber(Math.Round(mhzpro / 1000, 2, MidpointRounding.AwayFromZero), 2) & "GHz"
 
             End If
 

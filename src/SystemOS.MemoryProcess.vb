@@ -141,7 +141,7 @@ Partial Public Class SystemOS
                         pid = pidFinded
                         ' Marks the defaulted pid so that an error on this path is logged even
                         ' when debug logging is off.
-                        AndExe = CBool(1)
+                        AndExe = True
                     End If
 
 

@@ -90,8 +90,7 @@ Partial Public Class SystemOS
         Public Shared Function TempPath() As String
             ' Returns the parent of the application folder, e.g. "C:\App\bin" gives "C:\App", and
             ' Nothing when that folder is a drive root.
-            Dim TmpPath As String = IO.Path.GetDirectoryName(My.Application.Info.DirectoryPath)
-            Return TmpPath
+            Return IO.Path.GetDirectoryName(My.Application.Info.DirectoryPath)
         End Function
         Public Shared Function DesktopPath() As String
             Return Environment.GetFolderPath(Environment.SpecialFolder.Desktop)
@@ -126,7 +125,7 @@ Partial Public Class SystemOS
         End Sub
         Public Shared Sub CreateDirectoryFullControl(dirpath As String)
             If Not Directory.Exists(dirpath) Then
-                Dim dirInfo As DirectoryInfo = Directory.CreateDirectory(dirpath)
+                Directory.CreateDirectory(dirpath)
             End If
             ' Access is set whether the folder was just created or already existed.
             SetFullControl(dirpath)

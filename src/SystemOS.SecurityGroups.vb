@@ -22,7 +22,7 @@ Partial Public Class SystemOS
             Dim pathCfg As String = My.Computer.FileSystem.SpecialDirectories.Temp & "\rdp_logon_rights.inf"
             ' Exports the whole local security policy to a temporary INF file. That file is read
             ' and then deleted. The path is quoted, as the temp folder can hold spaces.
-            Dim output As String = RunProcess("secedit", "/export /cfg """ & pathCfg & """", Encoding.GetEncoding(850))
+            RunProcess("secedit", "/export /cfg """ & pathCfg & """", Encoding.GetEncoding(850))
             Dim content As String = ReadTextFile(pathCfg, Nothing)
             IO.File.Delete(pathCfg)
 

@@ -46,7 +46,7 @@ Partial Public Class SystemOS
                                 ' The value is cut at its first ".exe", found without regard to
                                 ' case. InStr is 1-based, so subtracting one gives the length
                                 ' before it. For example, C:\App\a.EXE -min becomes C:\App\a.exe.
-                                Dim temp_str1 As String = Left(temp_prog, InStr(1, temp_prog.ToString.ToLower, ".exe") - 1) & ".exe"
+                                Dim temp_str1 As String = Left(temp_prog, InStr(1, temp_prog.ToLower, ".exe") - 1) & ".exe"
                                 If InStr(1, temp_str1, Singletons.StringConstants.GetString(51521)) > 0 Then
                                     temp_str1 = Replace(temp_str1, Singletons.StringConstants.GetString(51521), Environ(Singletons.StringConstants.GetString(51538)))
                                 End If
@@ -76,7 +76,7 @@ Partial Public Class SystemOS
                         If ProgramName IsNot Nothing Then
                             Dim temp_prog As String = Trim(Replace(CStr(swRegKey.GetValue(ProgramName)), Chr(34), String.Empty))
                             If InStr(1, temp_prog.ToLower, ".exe") <> 0 Then
-                                Dim temp_str1 As String = Left(temp_prog, InStr(1, temp_prog.ToString.ToLower, ".exe") - 1) & ".exe"
+                                Dim temp_str1 As String = Left(temp_prog, InStr(1, temp_prog.ToLower, ".exe") - 1) & ".exe"
                                 If InStr(1, temp_str1, Singletons.StringConstants.GetString(51521)) > 0 Then
                                     temp_str1 = Replace(temp_str1, Singletons.StringConstants.GetString(51521), Environ(Singletons.StringConstants.GetString(51538)))
                                 End If

@@ -43,7 +43,7 @@ Namespace Global.Singletons
         End Sub
 
         Public Sub FlushHourlyStats()
-            Dim inicio As String = LogApp.WriteLog(Logger.TipoMensaje.Info, StringTable.GetString(15277))
+            LogApp.WriteLog(Logger.TipoMensaje.Info, StringTable.GetString(15277))
             Dim scanStats As New List(Of String)
             Dim newStats As New List(Of String)
 
@@ -74,7 +74,7 @@ Namespace Global.Singletons
                         VirusBorrados = ScanStatsHour(ScanStatsHour.First.Key).ScanStatsDeleted
                         DatoScanneado = ScanStatsHour(ScanStatsHour.First.Key).ScanStatsScanned
                         DatosRead = ScanStatsHour(ScanStatsHour.First.Key).ScanStatsRead
-                        newStats.Add(ScanStatsHour.First.Key.ToString & StringTable.GetString(1647) &
+                        newStats.Add(ScanStatsHour.First.Key & StringTable.GetString(1647) &
                                      Virus.ToString & StringTable.GetString(1647) &
                                      ficherosEscaneados.ToString & StringTable.GetString(1647) &
                                      VirusBorrados.ToString & StringTable.GetString(1647) &
@@ -112,7 +112,7 @@ Namespace Global.Singletons
                                     ' file's values added to it and replaces the old line. Any
                                     ' other key puts the pending hour's line in front of the
                                     ' existing line, and both are kept.
-                                    If ScanStatsHour.First.Key.ToString = claveLinea Then
+                                    If ScanStatsHour.First.Key = claveLinea Then
                                         ' Val reads only the leading number of each field and
                                         ' gives 0 when there is none, so a damaged field adds
                                         ' nothing.
@@ -121,7 +121,7 @@ Namespace Global.Singletons
                                         VirusBorrados += Val(partes(ResourceBlob.ReadInt32(7724)))
                                         DatoScanneado += Val(partes(ResourceBlob.ReadInt32(7728)))
                                         DatosRead += Val(partes(ResourceBlob.ReadInt32(7732)))
-                                        newStats.Add(ScanStatsHour.First.Key.ToString & StringTable.GetString(1647) &
+                                        newStats.Add(ScanStatsHour.First.Key & StringTable.GetString(1647) &
                                                      Virus.ToString & StringTable.GetString(1647) &
                                                      ficherosEscaneados.ToString & StringTable.GetString(1647) &
                                                      VirusBorrados.ToString & StringTable.GetString(1647) &
@@ -131,7 +131,7 @@ Namespace Global.Singletons
                                         ' line, so that line never ends the loop itself.
                                         Continue For
                                     End If
-                                    newStats.Add(ScanStatsHour.First.Key.ToString & StringTable.GetString(1647) &
+                                    newStats.Add(ScanStatsHour.First.Key & StringTable.GetString(1647) &
                                                  Virus.ToString & StringTable.GetString(1647) &
                                                  ficherosEscaneados.ToString & StringTable.GetString(1647) &
                                                  VirusBorrados.ToString & StringTable.GetString(1647) &
@@ -169,8 +169,7 @@ Namespace Global.Singletons
                 End If
 
             Catch ex As Exception
-                Dim TempString As String
-                TempString = LogApp.WriteLog(Logger.TipoMensaje.Info, StringTable.GetString(15424) & ex.Message)
+                LogApp.WriteLog(Logger.TipoMensaje.Info, StringTable.GetString(15424) & ex.Message)
             End Try
 
             ' The lists are cleared and released on every path, including after a caught
@@ -180,13 +179,12 @@ Namespace Global.Singletons
 
             scanStats = Nothing
             newStats = Nothing
-            Dim TempString1 As String = LogApp.WriteLog(Logger.TipoMensaje.Info, StringTable.GetString(15469))
+            LogApp.WriteLog(Logger.TipoMensaje.Info, StringTable.GetString(15469))
 
         End Sub
 
         Public Sub FlushDailyStats()
-            Dim TempString1 As String
-            TempString1 = LogApp.WriteLog(Logger.TipoMensaje.Info, StringTable.GetString(15512))
+            LogApp.WriteLog(Logger.TipoMensaje.Info, StringTable.GetString(15512))
 
             Dim newStats As New List(Of String)
             Dim scanStats As New List(Of String)
@@ -316,8 +314,7 @@ Namespace Global.Singletons
                     WriteFileandClose(StringTable.GetString(15537), Join(newStats.ToArray, StringTable.GetString(8907)), ResourceBlob.ReadInt32(8240) <> 0)
                 End If
             Catch ex As Exception
-                Dim TempString As String
-                TempString = LogApp.WriteLog(Logger.TipoMensaje.Info, StringTable.GetString(15565) & ex.Message)
+                LogApp.WriteLog(Logger.TipoMensaje.Info, StringTable.GetString(15565) & ex.Message)
             End Try
 
             scanStats.Clear()
