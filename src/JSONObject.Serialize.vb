@@ -5,7 +5,7 @@ Partial Public Class JSONObject
 
 
 
-    Private Shared Function UnescapeString(e As String) As Object
+    Private Shared Function EscapeJsonString(e As String) As Object
         ' Backslashes are doubled first so the backslashes added by the later replacements are not
         ' doubled again.
         e = Replace(e, "\", "\\")
@@ -21,7 +21,7 @@ Partial Public Class JSONObject
         e = Replace(e, Chr(13), "\r")
         e = Replace(e, vbTab, "\t")
         e = Replace(e, Chr(9), "\t")
-        UnescapeString = e
+        EscapeJsonString = e
     End Function
 #Region "Binder"
 
@@ -149,7 +149,7 @@ Partial Public Class JSONObject
 
                 Else
 
-                    Serialize = Serialize & ("""" & UnescapeString(value.ToString) & """")
+                    Serialize = Serialize & ("""" & EscapeJsonString(value.ToString) & """")
 
                 End If
 

@@ -41,7 +41,7 @@ Public Class Logger
 
     Private rm As New Resources.ResourceManager("Resources.Idiomas", GetType(My.Resources.Resources).Assembly)
 
-    Private sEventFileName As String = String.Concat(My.Application.Info.DirectoryPath, rm.GetString("BarraDir"))
+    Private sLogFolder As String = String.Concat(My.Application.Info.DirectoryPath, rm.GetString("BarraDir"))
 
     Private disposedValue As Boolean
 
@@ -53,13 +53,13 @@ Public Class Logger
             ' Ends the folder with the separator so the assembly name and file suffix can be
             ' appended directly in FileLog and Debug.
             If value Then
-                sEventFileName = String.Concat(CurDir(), rm.GetString("PleskLogFile"))
+                sLogFolder = String.Concat(CurDir(), rm.GetString("PleskLogFile"))
             Else
-                sEventFileName = My.Application.Info.DirectoryPath
+                sLogFolder = My.Application.Info.DirectoryPath
             End If
-            If Not String.IsNullOrEmpty(sEventFileName) Then
-                If Not sEventFileName.EndsWith(rm.GetString("BarraDir")) Then
-                    sEventFileName &= rm.GetString("BarraDir")
+            If Not String.IsNullOrEmpty(sLogFolder) Then
+                If Not sLogFolder.EndsWith(rm.GetString("BarraDir")) Then
+                    sLogFolder &= rm.GetString("BarraDir")
                 End If
             End If
             _PleskPathLog = value
@@ -212,7 +212,7 @@ Public Class Logger
     ''' It ignores Enable, Nivel and Tipo.
     ''' </summary>
     Public Sub Debug(code As String, sMensaje As String, Optional Data As List(Of String) = Nothing)
-        Dim PathFile As String = String.Concat(sEventFileName, My.Application.Info.AssemblyName, rm.GetString("Historico"))
+        Dim PathFile As String = String.Concat(sLogFolder, My.Application.Info.AssemblyName, rm.GetString("Historico"))
         Try
             Dim statusMsg As String = String.Empty
             statusMsg = String.Concat(Date.Now.ToString(), rm.GetString("Tabulado"), code, rm.GetString("Tabulado"))
@@ -235,7 +235,7 @@ Public Class Logger
     ''' reaches the caller.
     ''' </summary>
     Private Sub FileLog(pNivel As Logger.TipoMensaje, sMensaje As String, Optional Data As List(Of String) = Nothing)
-        Dim PathFile As String = String.Concat(sEventFileName, My.Application.Info.AssemblyName, rm.GetString("Historico"))
+        Dim PathFile As String = String.Concat(sLogFolder, My.Application.Info.AssemblyName, rm.GetString("Historico"))
         Try
             Dim statusMsg As String = String.Empty
             statusMsg = String.Concat(Date.Now.ToString(), rm.GetString("Tabulado"), pNivel.ToString(), rm.GetString("Tabulado"))

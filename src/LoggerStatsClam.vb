@@ -7,62 +7,62 @@ Public Class LoggerStatsClam
     ''' Counts are Doubles, exact up to 2^53 (9,007,199,254,740,992); beyond that, adding 1 no
     ''' longer changes the value.
     ''' </summary>
-    Private totalChecks As Double = 0
-    Private totalScan As Double = 0
-    Private normalChecks As Double = 0
-    Private virusChecks As Double = 0
-    Private totalError As Double = 0
+    Private readCount As Double = 0
+    Private filesCount As Double = 0
+    Private scannedCount As Double = 0
+    Private virusCount As Double = 0
+    Private deletedCount As Double = 0
 
     Sub UnknownThreatFound()
-        totalChecks += 1
+        readCount += 1
     End Sub
     Sub RootKitFound()
-        totalScan += 1
+        filesCount += 1
     End Sub
     Sub PolicyWarningFound()
-        normalChecks += 1
+        scannedCount += 1
     End Sub
     Sub VirusFound()
-        virusChecks += 1
+        virusCount += 1
     End Sub
     Sub SpywareFound()
-        totalError += 1
+        deletedCount += 1
     End Sub
 
     ''' <summary>
-    ''' Nothing ties the totals together, so normal plus virus need not equal scans.
+    ''' Nothing ties the totals together, so scanned plus virus need not equal files.
     ''' </summary>
     Sub Reset()
-        totalChecks = 0
-        totalScan = 0
-        normalChecks = 0
-        virusChecks = 0
-        totalError = 0
+        readCount = 0
+        filesCount = 0
+        scannedCount = 0
+        virusCount = 0
+        deletedCount = 0
     End Sub
 
     ReadOnly Property ScanStatsRead As Double
         Get
-            Return totalChecks
+            Return readCount
         End Get
     End Property
     ReadOnly Property ScanStatsFiles As Double
         Get
-            Return totalScan
+            Return filesCount
         End Get
     End Property
     ReadOnly Property ScanStatsScanned As Double
         Get
-            Return normalChecks
+            Return scannedCount
         End Get
     End Property
     ReadOnly Property ScanStatsVirus As Double
         Get
-            Return virusChecks
+            Return virusCount
         End Get
     End Property
     ReadOnly Property ScanStatsDeleted As Double
         Get
-            Return totalError
+            Return deletedCount
         End Get
     End Property
 

@@ -38,10 +38,10 @@ Partial Public Class Service
                     ' The file can disappear between GetFiles and this check.
                     If IO.File.Exists(Nombre) Then
 
-                        Dim dvc As String = getContent(Nombre)
+                        Dim taskText As String = getContent(Nombre)
 
                         ' toma le nombre del mail de la carpeta
-                        Dim name As String() = dvc.Split(b)
+                        Dim name As String() = taskText.Split(TaskFieldSeparator)
 
                         ' A task with fewer than three fields throws here and is reported by the
                         ' inner Catch.

@@ -4,7 +4,7 @@ Partial Public Class Service
     ''' <summary>
     ''' Separates the fields of a task file: field 2 is the mail's name, 3 the receiver, 4 the sender.
     ''' </summary>
-    Private Const b As Char = "|"c
+    Private Const TaskFieldSeparator As Char = "|"c
 
     Private Function getContent(taskPath As String) As String
         Return IO.File.ReadAllText(taskPath)

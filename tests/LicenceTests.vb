@@ -8,7 +8,7 @@ Imports System.Threading
 ''' A licence server for these tests on 127.0.0.1: every request gets the same refusing answer,
 ''' and its request line is kept, and its headers and body as sent.
 ''' </summary>
-Friend Class RefusingServer
+Friend Class FixedAnswerServer
     Implements IDisposable
 
     Private ReadOnly _listener As New TcpListener(IPAddress.Loopback, 0)
@@ -89,7 +89,7 @@ Public Class LicenceTests
         Dim due As DateTime = DateTime.Now.AddMinutes(-5)
         GlobalVariables.PleskModuleLicense = False
         GlobalVariables.PleskModuleLicenseReCheck = due
-        Using server As New RefusingServer("403 Forbidden", "licence refused")
+        Using server As New FixedAnswerServer("403 Forbidden", "licence refused")
             ParametrosSistema.Item("ServidorLicencias") = server.Address
             Run("CheckLicense")
             Run("CheckPleskLicense", True)
@@ -103,7 +103,7 @@ Public Class LicenceTests
     Public Sub AnAnswerThatIsNotJsonGrantsNothing()
         IO.File.Delete(Path.Combine(ProgramFolder, "PLSKMOD"))
         GlobalVariables.PleskModuleLicense = False
-        Using server As New RefusingServer("200 OK", "licence refused")
+        Using server As New FixedAnswerServer("200 OK", "licence refused")
             ParametrosSistema.Item("ServidorLicencias") = server.Address
             Run("CheckLicense")
             Assert.Single(server.Requests)
@@ -129,7 +129,7 @@ Public Class LicenceTests
     <Fact>
     Public Sub APromotionalCodeEndsWithTheDayTheServerGives()
         ' The server's answer to the activation is the code's last day, here long past.
-        Using server As New RefusingServer("200 OK", """2001-02-03""")
+        Using server As New FixedAnswerServer("200 OK", """2001-02-03""")
             ParametrosSistema.Item("ServidorLicencias") = server.Address
             Assert.False(CBool(Run("CheckIfPromocionalCodeIsValid", "PLSKSERV", PromoFile())))
             Assert.StartsWith("POST /service/license/activate/?status=PROMO-1&", server.Requests.Single())
@@ -141,7 +141,7 @@ Public Class LicenceTests
     Public Sub AnUploadSendsEachFieldDecodedAndEachFileEndedByALineBreak()
         Dim file As String = Path.GetTempFileName()
         IO.File.WriteAllText(file, "report")
-        Using server As New RefusingServer("200 OK", "ok")
+        Using server As New FixedAnswerServer("200 OK", "ok")
             Using http As New HttpManager("POST", server.Address & "/upload")
                 http.AddFile(file)
                 http.Send("a=1%2B1&b=x=y&c")
@@ -160,7 +160,7 @@ Public Class LicenceTests
     Public Sub APlainPostIsSentUrlEncodedAfterAnUploadAndForABinaryAnswer()
         Dim file As String = Path.GetTempFileName()
         IO.File.WriteAllText(file, "report")
-        Using server As New RefusingServer("200 OK", "ok")
+        Using server As New FixedAnswerServer("200 OK", "ok")
             Using http As New HttpManager("POST", server.Address)
                 http.AddFile(file)
                 http.Send("a=1")

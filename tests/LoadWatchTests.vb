@@ -5,11 +5,11 @@ Imports System.Text
 ''' Runs an action with GlobalVariables.LogApp writing every level to its file, and returns the text
 ''' the action added to the files of the log's folder.
 ''' </summary>
-Friend Module LoadTaskLog
+Friend Module LogCapture
 
     Friend Function Capture(action As Action) As String
         Dim log As Logger = GlobalVariables.LogApp
-        Dim folder As String = CStr(GetType(Logger).GetField("sEventFileName", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(log))
+        Dim folder As String = CStr(GetType(Logger).GetField("sLogFolder", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(log))
         Dim sizes As New Dictionary(Of String, Long)
         For Each f As String In Directory.GetFiles(folder)
             sizes(f) = New FileInfo(f).Length
@@ -56,7 +56,7 @@ Public Class LoadWatchTests
     Private Function RunTick(phaseBefore As Integer, performance As Performance) As String
         Dim svc As New Service(New String() {})
         Dim cleanup As New Timers.Timer(60000)
-        LoadTaskLog.SetField(svc, "_performanceTimer", cleanup)
+        LogCapture.SetField(svc, "_performanceTimer", cleanup)
         Dim performanceBefore As Performance = GlobalVariables.ServerPerformance
         GlobalVariables.ServerPerformance = performance
         GlobalVariables.isShowPerformance = True
@@ -65,7 +65,7 @@ Public Class LoadWatchTests
         Global.Singletons.AppSettings.PerformancePhase = phaseBefore
         Try
             Dim handler As MethodInfo = GetType(Service).GetMethod("OnPerformanceTimerElapsed", BindingFlags.NonPublic Or BindingFlags.Instance)
-            Return LoadTaskLog.Capture(Sub() handler.Invoke(svc, New Object() {Nothing, Nothing}))
+            Return LogCapture.Capture(Sub() handler.Invoke(svc, New Object() {Nothing, Nothing}))
         Finally
             GlobalVariables.ServerPerformance = performanceBefore
             cleanup.Dispose()
@@ -87,8 +87,8 @@ Public Class LoadWatchTests
     Public Sub OnlyALoadAbove98Pauses()
         ' Phase 1 takes no reading before the checks, so they read these values.
         Dim performance As New Performance(False, False)
-        LoadTaskLog.SetField(performance, "_cpuPercent", 99)
-        LoadTaskLog.SetField(performance, "_ramPercent", 98)
+        LogCapture.SetField(performance, "_cpuPercent", 99)
+        LogCapture.SetField(performance, "_ramPercent", 98)
         Dim text As String = RunTick(0, performance)
         Assert.Contains("Server PAUSE TRUE Causa: CPU > 98%. 99%.", text)
         Assert.DoesNotContain("Causa: RAM", text)
@@ -98,8 +98,8 @@ Public Class LoadWatchTests
     <Fact>
     Public Sub BetweenReadsTheNumberOfTheCpuAndRamTexts()
         Dim performance As New Performance(False, False)
-        LoadTaskLog.SetField(performance, "_cpuPercent", -1)
-        LoadTaskLog.SetField(performance, "_ramPercent", 99)
+        LogCapture.SetField(performance, "_cpuPercent", -1)
+        LogCapture.SetField(performance, "_ramPercent", 99)
         Assert.Equal(-1, cStrings.Between(cFunctions.GetCPUPerformance(performance)))
         Assert.Equal(99, cStrings.Between(cFunctions.GetRAMPerformance(performance)))
     End Sub

@@ -7,10 +7,10 @@ Public Class QuarantineTaskTests
     Private Function RunTasks(folder As String, ByRef timerRestarted As Boolean) As String
         Dim svc As New Service(New String() {})
         Dim retry As New Timers.Timer(60000)
-        LoadTaskLog.SetField(svc, "_taskTimer", retry)
+        LogCapture.SetField(svc, "_taskTimer", retry)
         svc.quarantine_folder = folder
         Try
-            Dim text As String = LoadTaskLog.Capture(Sub() svc.DetectNewTask(Nothing, Nothing))
+            Dim text As String = LogCapture.Capture(Sub() svc.DetectNewTask(Nothing, Nothing))
             timerRestarted = retry.Enabled
             Return text
         Finally

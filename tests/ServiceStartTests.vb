@@ -15,7 +15,7 @@ Public Class ServiceStartTests
         Dim task As String = Path.Combine(folder, "mail1.na")
         File.WriteAllText(task, "20240101|1|mail1")
         Try
-            Dim text As String = LoadTaskLog.Capture(
+            Dim text As String = LogCapture.Capture(
                 Sub()
                     GetType(Service).GetMethod("OnStart", flags).Invoke(svc, New Object() {New String() {}})
                     GetType(Service).GetField("quarantine_folder", flags).SetValue(svc, folder)
@@ -45,11 +45,11 @@ Public Class ServiceStartTests
         Dim flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
         Dim svc As New Service(New String() {})
         Dim rules As New Dictionary(Of String, List(Of String)) From {{"C:\old", New List(Of String)}}
-        LoadTaskLog.SetField(svc, "_ignoredPathsByRoot", rules)
+        LogCapture.SetField(svc, "_ignoredPathsByRoot", rules)
         Dim lists As New List(Of List(Of String))
         For Each name As String In {"excludedPaths", "_excludedFolders", "_excludedExtensions", "_includedExtensions"}
             Dim list As New List(Of String) From {"old"}
-            LoadTaskLog.SetField(svc, name, list)
+            LogCapture.SetField(svc, name, list)
             lists.Add(list)
         Next
         GetType(Service).GetMethod("ScanFiles", flags, Nothing, {GetType(String), GetType(String), GetType(String)}, Nothing).Invoke(svc, {"c:\conf\new.cfg", "c:", "\conf\"})
@@ -82,7 +82,7 @@ Public Class ServiceStartTests
         Dim tick As New Threading.Thread(Sub() GetType(Service).GetMethod("OnScanTimerElapsed", flags).Invoke(svc, New Object() {Nothing, Nothing}))
         Dim ended As Boolean
         Try
-            Dim text As String = LoadTaskLog.Capture(
+            Dim text As String = LogCapture.Capture(
                 Sub()
                     tick.Start()
                     ended = tick.Join(30000)
