@@ -93,8 +93,8 @@ Partial Public Class Service
             GlobalVariables.LogApp.Log(Logger.TipoMensaje.Informacion, "WMI watch started", GlobalVariables.LogDebug)
         End If
 
-        ' Periods: 14.5 s as Service.LoadWatch.vb's comments give; the others are plain ones (the scan
-        ' tick an hour, as it acts once in a given hour).
+        ' Periods: 14.5 s as Service.LoadWatch.vb's comments give; the scan tick an hour, as it acts
+        ' once in a given hour.
         _performanceTimer = NewTimer(14500, AddressOf OnPerformanceTimerElapsed, AddressOf CleanRecentTask, AddressOf CleanRecentNoExe)
         _taskTimer = NewTimer(5000, AddressOf DetectNewTask)
         _heartbeatTimer = NewTimer(5000, AddressOf OnFirstTimerElapsed)
@@ -164,7 +164,7 @@ Partial Public Class Service
     ''' Starts ClamAV's service when it is not running; restart resets it even when it runs.
     ''' </summary>
     Sub RequestStart(ByVal restart As Boolean)
-        ' 60 s is a plain wait for the service.
+        ' Waits up to 60 s for the service.
         If restart Then CheckFaultScan(60) Else ActivateFlexClamProc(60)
     End Sub
 
@@ -190,7 +190,7 @@ Partial Public Class Service
     ''' the drive and path are parts of).
     ''' </summary>
     Private Sub ScanFiles(ByVal name As String, ByVal drive As String, ByVal path As String)
-        ' The settings files (their names are plain ones); a rule line is a path, then after "|"
+        ' The settings files; a rule line is a path, then after "|"
         ' its extensions separated by ",".
         LoadSettingRules(_ignoredPathsByRoot, "ExcludeRules")
         LoadSettingRules(currentRules, "IncludeRules")
