@@ -8,8 +8,8 @@ Public Class LogUtils
 End Class
 
 ''' <summary>
-''' Texts of the configuration-file watch (Service.ConfigWatch.vb). Target is the WMI event property that
-''' holds the new instance.
+''' Texts of the configuration-file watch (Service.ConfigWatch.vb). Target is the WMI event
+''' property that holds the new instance.
 ''' </summary>
 Public Class Texts
     Public Const Target As String = "TargetInstance"

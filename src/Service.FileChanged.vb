@@ -30,7 +30,7 @@ Partial Public Class Service
             ' The first entry in _excludedFolders that matches the changed path ends handling. The
             ' debug log below is written only for that first match.
             For Each CurrentPath As String In _excludedFolders
-                If InStr(ResourceBlob.ReadInt32(11168), LCase(Path.GetDirectoryName(e.FullPath)), LCase(CurrentPath), CType(ResourceBlob.ReadInt32(11172), CompareMethod)) > ResourceBlob.ReadInt32(11176) Then
+                If InStr(ResourceBlob.ReadInt32(11168), pathFolder, LCase(CurrentPath), CType(ResourceBlob.ReadInt32(11172), CompareMethod)) > ResourceBlob.ReadInt32(11176) Then
                     If AppSettings.DebugEnabled Then
                         If String.Compare(fileName, String.Concat(LCase(StringTable.GetString(18569).Replace(ChrW(ResourceBlob.ReadInt32(11180)), String.Empty)), StringTable.GetString(15026)), ResourceBlob.ReadInt32(11184) <> 0) <> 0 Then
                             AppSettings.Log.Debug(StringTable.GetString(21643), String.Concat(CurrentPath, StringTable.GetString(21256), e.FullPath), Nothing)
